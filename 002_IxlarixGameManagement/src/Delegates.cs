@@ -1,0 +1,37 @@
+namespace Ixlarix.GameManagement
+{
+    #region Match Delegates
+
+    /// <summary>
+    /// All handlers take the (sender, EventArgs-derived) pair, so they can back standard .NET
+    /// events.
+    /// </summary>
+    public delegate void ChatMessageHandler(object sender, ChatMessageEventArgs e);
+
+    public delegate void GameMessageEventHandler(object sender, GameMessageEventArgs e);
+
+    public delegate void CardStackEventHandler(object sender, CardStackEventArgs e);
+
+    public delegate void CardEventHandler(object sender, CardEventArgs e);
+
+    public delegate void CardSetEventHandler(object sender, CardSetEventArgs e);
+
+    #endregion
+}
+
+/// <summary>
+/// Declared outside any namespace, so it sits in the global namespace.
+/// </summary>
+public enum DateInterval
+{
+    Day,
+    DayOfYear,
+    Hour,
+    Minute,
+    Month,
+    Quarter,
+    Second,
+    Weekday,
+    WeekOfYear,
+    Year
+}
