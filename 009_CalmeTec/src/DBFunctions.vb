@@ -74,7 +74,7 @@ Public Class DBFunctions
         Else
             ' DateDiff by year counts only calendar-year boundaries, so 31/12/2000 to 01/01/2001
             ' already gives 1.
-            GetEta = DateDiff(DateInterval.Year, DataNascita, Now)
+            GetEta = DateDiff(DateInterval.Year, CDate(DataNascita), Now)
             Try
                 ' The first six characters must be "dd/mm/". A 29/02 birthday in a non-leap year
                 ' fails CDate, and the uncorrected year difference is returned.

@@ -190,6 +190,7 @@ Public Class Log
         Catch ExceprionError
         End Try
 
+        LOG.AutoFlush = True
         LogFile = LOG
 
         Application.DoEvents()
