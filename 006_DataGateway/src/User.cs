@@ -3,7 +3,7 @@ using System.Collections.Generic;
 using System.Data;
 using System.Configuration;
 using MySql.Data.MySqlClient;
-using XDevelop.Crypto;
+using CalmeTec;
 using XDevelop.Providers;
 
 
