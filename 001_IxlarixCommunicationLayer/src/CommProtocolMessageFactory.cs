@@ -1,5 +1,7 @@
 using System;
 using System.Text;
+using EventMessageIds = Ixlarix.CommunicationLayer.CommProtocolMessageCodes;
+using CommandMessageIds = Ixlarix.CommunicationLayer.CommProtocolMessageCodes;
 
 namespace Ixlarix.CommunicationLayer
 {
@@ -534,6 +536,9 @@ namespace Ixlarix.CommunicationLayer
 		public IMessage CreateResponseMessageIsUserInChannel(IMessage sourceMessage, bool isInChannel)
 		{
 			IMessage message = new Message(MessageTypes.Document, (int)CommandMessageIds.IsUserInChannel);
+			message.CorrelationId = sourceMessage.MessageId;
+        	message.DestinationId = sourceMessage.SenderId;
+        	message.ContainerId = sourceMessage.ContainerId;
 			message.Body = string.Format("{0}", isInChannel);
 
 			return message;
@@ -725,7 +730,7 @@ namespace Ixlarix.CommunicationLayer
 		/// <returns>The message object.</returns>
 		public IMessage CreateResponseMessageGetSessionById(IMessage sourceMessage, ISession session)
 		{
-			IMessage message = new Message(MessageTypes.Command, (int)CommandMessageIds.GetSessionById);
+			IMessage message = new Message(MessageTypes.Document, (int)CommandMessageIds.GetSessionById);
 			message.CorrelationId = sourceMessage.MessageId;
         	message.DestinationId = sourceMessage.SenderId;
         	message.ContainerId = sourceMessage.ContainerId;

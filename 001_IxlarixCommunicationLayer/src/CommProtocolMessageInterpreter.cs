@@ -1143,14 +1143,7 @@ namespace Ixlarix.CommunicationLayer
             {
                 ParseChannelData(message.Body, out channelId, out channelName);
 
-                if (channel is ServerChannel)
-                {
-                    channel = new ServerChannel(channelId, channelName);
-                }
-                else
-                {
-                    channel = new ClientChannel(channelId, channelName);
-                }
+                channel = new ClientChannel(channelId, channelName);
 
                 channel.Initialize();
                 

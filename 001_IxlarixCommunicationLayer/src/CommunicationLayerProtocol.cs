@@ -259,7 +259,13 @@ namespace Ixlarix.CommunicationLayer
         /// them.
         /// </summary>
         GetStatusTorneoAndStart = 70,
-        TorneoEliminaAssenti = 71
+        TorneoEliminaAssenti = 71,
+
+        /// <summary>
+        /// The names the command factory gives to codes 69 and 70.
+        /// </summary>
+        M_LeavedPartita = LeavedMatch,
+        M_SendStatusTorneoAndStart = GetStatusTorneoAndStart
         #endregion
 
 
@@ -278,7 +284,9 @@ namespace Ixlarix.CommunicationLayer
         /// </summary>
         None = 0,
         OK = 200,
+        Success = OK,
         InvalidCredentials = 400,
+        BadRequest = InvalidCredentials,
         UserAlreadyConnected = 401,
         UserAlreadyInChannel = 402,
         UserAlreadyInSession = 403,
@@ -290,6 +298,95 @@ namespace Ixlarix.CommunicationLayer
         /// Codes travel as integers, so existing values must never be renumbered.
         /// </summary>
         FreeRoomAccess = 408,
+
+        /// <summary>
+        /// The names the game server gives to the refusal reasons above: it sets
+        /// ServerNotAvailable outside the server's hours, ServiceTemporarilyUnavailable in the
+        /// free hours, ConnectionAccessForbidden for an expired login and ConnectionAccessBanned
+        /// for a banned one.
+        /// </summary>
+        ServerNotAvailable = OutTimeRange,
+        ServiceTemporarilyUnavailable = FreeRoomAccess,
+        ConnectionAccessForbidden = SubscriptionExpired,
+        ConnectionAccessBanned = Banned,
+    }
+
+    /// <summary>
+    /// enum     : CommProtocolActionCodes
+    /// type     : public
+    /// purpose  : the codes of the game server's lobby requests sent through the channel
+    /// container; each number is the server's code for the same request.
+    /// </summary>
+    public enum CommProtocolActionCodes
+    {
+        RequestQueryMatchCount = 2028,
+        RequestQueryPlayerProfiles = 2029,
+        RequestSendChatMessage = 3008
+    }
+
+    /// <summary>
+    /// enum     : EventDataUpdated
+    /// type     : public
+    /// purpose  : the game server's event codes for changed player data; the number is the
+    /// server's code for the same event.
+    /// </summary>
+    public enum EventDataUpdated
+    {
+        PlayerDataUpdated = 1025
+    }
+
+    /// <summary>
+    /// The message codes under the names the handlers use in case labels, so they are int
+    /// constants of the one table above; Ok and Forbidden are the status codes the replies carry.
+    /// </summary>
+    internal static class MessageCodes
+    {
+        public const int UserConnected = (int)CommProtocolMessageCodes.UserConnected;
+        public const int UserDisconnected = (int)CommProtocolMessageCodes.UserDisconnected;
+        public const int ChannelCreated = (int)CommProtocolMessageCodes.ChannelCreated;
+        public const int ChannelDestroyed = (int)CommProtocolMessageCodes.ChannelDestroyed;
+        public const int SessionCreated = (int)CommProtocolMessageCodes.SessionCreated;
+        public const int SessionDestroyed = (int)CommProtocolMessageCodes.SessionDestroyed;
+        public const int UserJoinedChannel = (int)CommProtocolMessageCodes.UserJoinedChannel;
+        public const int UserLeavedChannel = (int)CommProtocolMessageCodes.UserLeavedChannel;
+        public const int UserJoinedSession = (int)CommProtocolMessageCodes.UserJoinedSession;
+        public const int UserLeavedSession = (int)CommProtocolMessageCodes.UserLeavedSession;
+        public const int MsgsEventSessionCreated = SessionCreated;
+        public const int MsgsEventSessionDestroyed = SessionDestroyed;
+        public const int MsgsEventUserJoinedChannel = UserJoinedChannel;
+        public const int MsgsEventUserLeavedChannel = UserLeavedChannel;
+        public const int Connect = (int)CommProtocolMessageCodes.Connect;
+        public const int Disconnect = (int)CommProtocolMessageCodes.Disconnect;
+        public const int GetUsers = (int)CommProtocolMessageCodes.GetUsers;
+        public const int GetUserById = (int)CommProtocolMessageCodes.GetUserById;
+        public const int IsUserOnline = (int)CommProtocolMessageCodes.IsUserOnline;
+        public const int CreateChannel = (int)CommProtocolMessageCodes.CreateChannel;
+        public const int DestroyChannel = (int)CommProtocolMessageCodes.DestroyChannel;
+        public const int GetChannels = (int)CommProtocolMessageCodes.GetChannels;
+        public const int GetChannelById = (int)CommProtocolMessageCodes.GetChannelById;
+        public const int IsUserInChannel = (int)CommProtocolMessageCodes.IsUserInChannel;
+        public const int JoinChannel = (int)CommProtocolMessageCodes.JoinChannel;
+        public const int LeaveChannel = (int)CommProtocolMessageCodes.LeaveChannel;
+        public const int CreateSession = (int)CommProtocolMessageCodes.CreateSession;
+        public const int DestroySession = (int)CommProtocolMessageCodes.DestroySession;
+        public const int GetSessions = (int)CommProtocolMessageCodes.GetSessions;
+        public const int GetSessionById = (int)CommProtocolMessageCodes.GetSessionById;
+        public const int IsUserInSession = (int)CommProtocolMessageCodes.IsUserInSession;
+        public const int JoinSession = (int)CommProtocolMessageCodes.JoinSession;
+        public const int LeaveSession = (int)CommProtocolMessageCodes.LeaveSession;
+        public const int LeavedMatch = (int)CommProtocolMessageCodes.LeavedMatch;
+        public const int GetStatusTorneoAndStart = (int)CommProtocolMessageCodes.GetStatusTorneoAndStart;
+        public const int TorneoEliminaAssenti = (int)CommProtocolMessageCodes.TorneoEliminaAssenti;
+        public const int Ok = (int)CommProtocolStatusCodes.OK;
+        public const int Forbidden = (int)CommProtocolStatusCodes.UserAlreadyInSession;
+    }
+
+    /// <summary>
+    /// Error messages reuse the code of the command they refuse.
+    /// </summary>
+    internal static class ErrorMessageIds
+    {
+        public const int ConnectionRefused = (int)CommProtocolMessageCodes.Connect;
     }
     #endregion
 }

@@ -5,7 +5,7 @@ namespace Ixlarix.CommunicationLayer
     /// <summary>
     /// Values go on the wire as numbers; keep them stable.
     /// </summary>
-    public enum MessageTypes {Event = 0, Command = 1, Document = 2, Error = 3};
+    public enum MessageTypes {Event = 0, Command = 1, Document = 2, Error = 3, Response = Document, MessageKind_Document = Document};
 
     /// <summary>
     /// interface     : IMessageConsumer

@@ -151,19 +151,19 @@ namespace Ixlarix.CommunicationLayer
         public static void Destroy()
         {
             MessageDispatcher.Instance.logger.Warn("Destroying message dispatcher");
-            MessageDispatcher.Instance.consumers.Clear();
             MessageDispatcher.Instance.incomingMessages.Clear();
             MessageDispatcher.Instance.incomingResponseMessages.Clear();
             MessageDispatcher.Instance.dispatchMessages = false;                       
 
-            // Runs after consumers.Clear(), so it finds no entries and calls Destroy on none.
-            foreach (IMessageConsumer consumer in MessageDispatcher.Instance.consumers.Values)
+            // A copy of the consumers, because each Destroy unregisters itself from the table.
+            foreach (IMessageConsumer consumer in new ArrayList(MessageDispatcher.Instance.consumers.Values))
             {
                 if (consumer != null)
                 {
                     consumer.Destroy();
                 }
             }
+            MessageDispatcher.Instance.consumers.Clear();
 
             if (MessageDispatcher.Instance.endPoint != null)
             {

@@ -1,6 +1,7 @@
 using System;
 using System.Text.RegularExpressions;
 using log4net;
+using CommProtocolCodes = Ixlarix.CommunicationLayer.CommProtocolMessageCodes;
 
 namespace Ixlarix.CommunicationLayer.Client
 {

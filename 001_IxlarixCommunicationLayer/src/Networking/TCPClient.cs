@@ -1403,10 +1403,12 @@ namespace Ixlarix.CommunicationLayer.Networking
 				m_ctxObj.State = ClientState.Connecting;
 				m_ctxObj.ConnectState = ConnectState.Connecting;
 
+				// connectDone is static and therefore shared by every TCPClient instance: it is reset
+				// here so that a second connect waits for its own ConnectCallback.
+				connectDone.Reset();
 				iaRes = m_sckClient.BeginConnect( ipendpoint, 
 					new AsyncCallback( ConnectCallback ), m_ctxObj );
-        // The call blocks until ConnectCallback runs. connectDone is static and therefore shared
-        // by every TCPClient instance.
+        // The call blocks until ConnectCallback runs.
         connectDone.WaitOne();
         return iaRes;
       }

@@ -10,41 +10,6 @@ using log4net;
 namespace Ixlarix.CommunicationLayer.Networking
 {
 	/// <summary>
-	/// Occurs when the TCPListener is started.
-	/// </summary>
-	public delegate void LstnStartEvtHandler(object sender, LstnStartEvtArgs lokea);
-
-	/// <summary>
-	/// Occurs when error on listener has been taken place.
-	/// </summary>
-	public delegate void ErrorEvtHandler(object sender, ErrorEvtArgs eea);
-
-	/// <summary>
-	/// Occurs when TCPListener is shutted down.
-	/// </summary>
-	public delegate void CntShutdownEvtHandler(object sender, CntShutdownEvtArgs csea);
-
-	/// <summary>
-	/// Occurs when a client has been connected.
-	/// </summary>
-	public delegate void CntConnectedEvtHandler(object sender, CntConnectedEvtArgs ccea);
-
-	/// <summary>
-	/// Occurs when a client was disconnected.
-	/// </summary>
-	public delegate void CntDisconnectedEvtHandler(object sender, CntDisconnectedEvtArgs cdea);
-
-	/// <summary>
-	/// Occurs when TCPListener has sent a message.
-	/// </summary>
-	public delegate void MsgSentEvtHandler(object sender, MsgSentEvtArgs msea);
-
-	/// <summary>
-	/// Occurs when TCPListener has received a message.
-	/// </summary>
-	public delegate void MsgRecvEvtHandler(object sender, MsgRecvEvtArgs mrea);
-
-	/// <summary>
 	/// TCPListener accept on a network the TCPClient connections and
 	/// receive and send data from and to them.
 	/// </summary>

@@ -262,7 +262,7 @@ namespace Ixlarix.CommunicationLayer.Server
                         oldpwd = password.Substring(0, indexOfPass);
                     }
                     else
-                        oldpwd = currentUser.Password;
+                        oldpwd = password;
                     logger.Warn("--------------------------> LENGHT:" + (oldpwd == null ? 0 : oldpwd.Length) + " " + password.Length);
 
                     if (oldpwd == currentUser.Password)
@@ -271,7 +271,10 @@ namespace Ixlarix.CommunicationLayer.Server
                         found = false;
 
                         UserEventArgs ue = new UserEventArgs(savedUseerID, username, "");
-                        UserDisconnecting(this, ue);
+                        if (null != UserDisconnecting)
+                        {
+                            UserDisconnecting(this, ue);
+                        }
                     }
                 }
             }
