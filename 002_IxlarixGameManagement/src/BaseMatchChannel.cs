@@ -5,11 +5,8 @@ using System.Security.Principal;
 using System.Web.Security;
 
 using Ixlarix.CommunicationLayer;
-using Ixlarix.DataGateway;
 using Ixlarix.GameManagement.Types;
 using Ixlarix.GameManagement.Tressette.Types;
-using Ixlarix.GameManagement.Components;
-using WebMatch = Ixlarix.GameManagement.Types.Match;
 using Ixlarix.GameManagement.Scopone.Types;
 
 namespace Ixlarix.GameManagement

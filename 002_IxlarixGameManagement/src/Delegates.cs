@@ -16,6 +16,16 @@ namespace Ixlarix.GameManagement
 
     public delegate void CardSetEventHandler(object sender, CardSetEventArgs e);
 
+    public delegate void MatchEventHandler(object sender, MatchEventArgs e);
+
+    public delegate void PlayerEventHandler(object sender, PlayerEventArgs e);
+
+    public delegate void PollEventHandler(object sender, PollEventArgs e);
+
+    public delegate void ProfileEventHandler(object sender, ProfileEventArgs e);
+
+    public delegate void MatchChannelEventHandler(object sender, MatchChannelEventArgs e);
+
     #endregion
 }
 

@@ -694,7 +694,7 @@ namespace Ixlarix.GameManagement
                 // order id, p.
                 Regex reUsers = new Regex("<us id=\"(?<userId>[^\"]+)\" p=\"(?<pos>[^\"]+)\" />", RegexOptions.Compiled|RegexOptions.IgnoreCase );
 
-                MatchCollection userMatches;
+                System.Text.RegularExpressions.MatchCollection userMatches;
 
                 userMatches = reUsers.Matches(usersString);
 
@@ -1166,7 +1166,7 @@ namespace Ixlarix.GameManagement
             if (message.Type == MessageTypes.Command && message.Code == (int) CommandMessage.QueryMatchChannelInfo)
             {
 
-                MatchCollection mc = reChannelId.Matches(message.Body);
+                System.Text.RegularExpressions.MatchCollection mc = reChannelId.Matches(message.Body);
 
                 foreach (Match m in mc)
                 {
@@ -1188,7 +1188,7 @@ namespace Ixlarix.GameManagement
             if (message.Type == MessageTypes.Command && message.Code == (int) CommandMessage.QueryMatchInfo)
             {
 
-                MatchCollection mc = reMatchId.Matches(message.Body);
+                System.Text.RegularExpressions.MatchCollection mc = reMatchId.Matches(message.Body);
 
                 foreach (Match m in mc)
                 {
@@ -1224,7 +1224,7 @@ namespace Ixlarix.GameManagement
             if (message.Type == MessageTypes.Command && message.Code == (int) CommandMessage.QueryPlayerProfiles)
             {
 
-                MatchCollection mc = reUserId.Matches(message.Body);
+                System.Text.RegularExpressions.MatchCollection mc = reUserId.Matches(message.Body);
 
                 foreach (Match m in mc)
                 {
@@ -1262,7 +1262,7 @@ namespace Ixlarix.GameManagement
             // DocumentMessage value.
             if (message.Type == MessageTypes.Response && message.Code == (int) CommandMessage.GetFriendsList)
             {
-                MatchCollection mc = reUsername.Matches(message.Body);
+                System.Text.RegularExpressions.MatchCollection mc = reUsername.Matches(message.Body);
                 foreach (Match m in mc)
                 {
                     string friendName = m.Groups["username"].Value;
@@ -1287,7 +1287,7 @@ namespace Ixlarix.GameManagement
                 // A CRLF is appended after each closing tag so that the greedy reSponsor match
                 // ends at that sponsor. Without it, a single-line body would come back as one
                 // match spanning every sponsor.
-                MatchCollection mc = reSponsor.Matches(message.Body.Replace("</s>", "</s>" + (char)13 + (char)10) );
+                System.Text.RegularExpressions.MatchCollection mc = reSponsor.Matches(message.Body.Replace("</s>", "</s>" + (char)13 + (char)10) );
 
                 Sponsor tsp;
                 foreach (Match m in mc)
@@ -1327,7 +1327,7 @@ namespace Ixlarix.GameManagement
             // code.
             if (message.Type == MessageTypes.Response && message.Code == (int) CommandMessage.GetBlackList)
             {
-                MatchCollection mc = reUsername.Matches(message.Body);
+                System.Text.RegularExpressions.MatchCollection mc = reUsername.Matches(message.Body);
                 foreach (Match m in mc)
                 {
                     string userName = m.Groups["username"].Value;
@@ -1356,7 +1356,7 @@ namespace Ixlarix.GameManagement
                     question = qm.Groups["question"].Value;
                 }
 
-                MatchCollection mc = reAllowedResponse.Matches(message.Body);
+                System.Text.RegularExpressions.MatchCollection mc = reAllowedResponse.Matches(message.Body);
                 int responseCode;
                 string responseMessage;
                 foreach (Match m in mc)
@@ -1851,7 +1851,7 @@ namespace Ixlarix.GameManagement
 			
 			// The card count is taken from this match collection, so the array has no empty slots.
 			// Each match reports Success.
-			MatchCollection mc = reCard.Matches(body);
+			System.Text.RegularExpressions.MatchCollection mc = reCard.Matches(body);
 				
 			cards = new Card[mc.Count];
 			foreach (Match m in mc)
@@ -1942,7 +1942,7 @@ namespace Ixlarix.GameManagement
 
             // Cards are read with the colourless pattern, so a digit that was meant as a colour
             // would become part of the value.
-            MatchCollection mc = reTressetteCard.Matches(body);
+            System.Text.RegularExpressions.MatchCollection mc = reTressetteCard.Matches(body);
 
             cards = new TressetteCard[mc.Count];
             foreach (Match m in mc)
@@ -2007,7 +2007,7 @@ namespace Ixlarix.GameManagement
             }
 
             
-            MatchCollection mc = reScoponeCard.Matches(body);
+            System.Text.RegularExpressions.MatchCollection mc = reScoponeCard.Matches(body);
 
             cards = new ScoponeCard[mc.Count];
             foreach (Match m in mc)
@@ -2549,7 +2549,7 @@ namespace Ixlarix.GameManagement
             // This inserts a line break after every step for the same reason as the sponsor list.
             // Otherwise the greedy "<step>(.+)</step>" would merge all the steps of a one-line
             // body into a single entry.
-            MatchCollection mc = reStep.Matches(body .Replace("</step>", "</step>" + (char) 13 + (char) 10));
+            System.Text.RegularExpressions.MatchCollection mc = reStep.Matches(body .Replace("</step>", "</step>" + (char) 13 + (char) 10));
 
             foreach (Match m in mc)
             {

@@ -7,8 +7,6 @@ using System.Runtime.CompilerServices;
 using Ixlarix.CommunicationLayer;
 using Ixlarix.CommunicationLayer.Client;
 using Ixlarix.GameManagement.Types;
-using Ixlarix.Utilities;
-using Ixlarix.DataUtilities;
 using log4net;
 using log4net.Config;
 

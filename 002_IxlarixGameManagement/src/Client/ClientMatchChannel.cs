@@ -11,14 +11,10 @@ using Ixlarix.CommunicationLayer.Client;
 
 using Ixlarix.GameManagement.Types;
 
-using Ixlarix.GameManagement.Scopone.Client;
 using Ixlarix.GameManagement.Scopone.Types;
 
-using Ixlarix.GameManagement.Tressette.Client;
 using Ixlarix.GameManagement.Tressette.Types;
 
-using Ixlarix.GameManagement.Burraco.Client;
-using Ixlarix.GameManagement.Burraco.Types;
 
 using System.Web;
 using pelvibex;

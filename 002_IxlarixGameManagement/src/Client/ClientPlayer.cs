@@ -3,8 +3,6 @@ using System.Web;
 using System.Web.Security;
 using log4net;
 using Ixlarix.CommunicationLayer;
-using Ixlarix.CommunicationLayer.SecureLayer;
-using Ixlarix.CommunicationLayer.DownloadLayer;
 using Ixlarix.CommunicationLayer.Client;
 using Ixlarix.GameManagement;
 using Ixlarix.GameManagement.Types;

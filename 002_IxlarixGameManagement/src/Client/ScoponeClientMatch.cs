@@ -7,10 +7,7 @@ using log4net;
 using Ixlarix.CommunicationLayer;
 using Ixlarix.CommunicationLayer.Client;
 using Ixlarix.GameManagement;
-using Ixlarix.GameManagement.Util.Exceptions;
-using Ixlarix.GameManagement.Logic;
 using Ixlarix.GameManagement.Scopone;
-using Ixlarix.GameManagement.Scopone.Logic;
 using Ixlarix.GameManagement.Scopone.Types;
 using Ixlarix.GameManagement.Types;
 

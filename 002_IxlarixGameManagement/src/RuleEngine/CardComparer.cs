@@ -2,10 +2,8 @@ using System.Collections;
 using System.Xml.XPath;
 using System.Configuration.Provider;
 using Ixlarix.GameManagement;
-using Ixlarix.GameManagement.Servers.Tressette;
 using Ixlarix.GameManagement.Tressette.Types;
 using VelveMex;
-using Ixlarix.Types;
 using Ixlarix.GameManagement.Types;
 using Ixlarix.GameManagement.RuleEngine;
 

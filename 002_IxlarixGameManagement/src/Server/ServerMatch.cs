@@ -28,6 +28,18 @@ namespace Ixlarix.GameManagement.Server
         private static int POLL_TIMEOUT = 60000;
         private static int LASTTURNNUMBERFOURPLAYERS = 6;
 
+        // The poll answers of PollManager, under the names this class reads them
+        private const int POLL_RESPONSE_ABBANDON = PollManager.POLL_WAITRETURN;
+        private const int POLL_RESPONSE_WAIT_ANOTHER = PollManager.POLL_ALLOWANOTHER;
+        private const int POLL_RESPONSE_CLOSE = PollManager.POLL_WAITANOTHER;
+        private const int POLL_RESPONSE_CLOSE_TERMINATE = PollManager.POLL_CLOSEMATCH;
+        private const int COMMAND_MESSAGE_ALLOW_ABBANDON_RESPONSE_ALLOW = PollManager.POLL_ALLOWABANDON;
+        private const int COMMAND_MESSAGE_ALLOW_ABBANDON_RESPONSE_DENY = PollManager.POLL_REFUSEABANDON;
+        private const int COMMAND_MESSAGE_ALLOW_SUSPENSION_RESPONSE_ALLOW = PollManager.POLL_ALLOWSUSPENSION;
+        private const int COMMAND_MESSAGE_ALLOW_SUSPENSION_RESPONSE_DENY = PollManager.POLL_REFUSESUSPENSION;
+        private const int COMMAND_MESSAGE_ALLOW_TECHNICAL_ABBANDON_RESPONSE_ALLOW = PollManager.POLL_ALLOWTECHNICALABANDON;
+        private const int COMMAND_MESSAGE_ALLOW_TECHNICAL_ABBANDON_RESPONSE_DENY = PollManager.POLL_REFUSETECHNICALABANDON;
+
         #endregion
 
         #region Events
@@ -796,7 +808,7 @@ namespace Ixlarix.GameManagement.Server
                     this.numOfUsers --;
                     this.numOfPlayers --;
                     this.leavedUsers[(int)leavingPlayer.TablePosition] = true;
-                    if (this.MatchStatus != MatchStatus.NonSet &&
+                    if (this.MatchStatus != MatchStatus.Created &&
                         this.MatchStatus != MatchStatus.WaitForStart &&
                         this.MatchStatus != MatchStatus.Completed &&
                         NumberOfPlayers > 0) {
@@ -1021,8 +1033,9 @@ namespace Ixlarix.GameManagement.Server
                         this.session.SendMessage(responseMessage);
                         break;
                     case GameProtocolMessageCodes.COMMAND_MESSAGE_ASK_FOR_SUBSTITUTION:
-                        GameProtocolMessageInterpreter.ParseCommandMessageSubstitution(commandMessage, out positionInt);
                         OnTablePosition position = OnTablePosition.None;
+                        GameProtocolMessageInterpreter.ParseCommandMessageSubstitution(commandMessage, out position);
+                        positionInt = (int)position;
                         if (positionInt == (int)OnTablePosition.Nord) {
                             this.NordPlayer.PlayingCardSet = this.leavedUserCards[(int)positionInt].Clone();
                         }
@@ -2571,7 +2584,7 @@ namespace Ixlarix.GameManagement.Server
         Coppia coppiaIn;
         Coppia coppiaOut;
 
-        if (this.TorneoTipologia == (int)Torneo.GiocatoriTipologiaType.Girone){
+        if (this.TorneoTipologia == 1){
             coppiaIn = (Coppia.GetCoppiaCognomiClass(this.torneoID, sfida.Coppia1Numero, sfida.Turno))[0];
             coppiaOut = (Coppia.GetCoppiaCognomiClass(this.torneoID, sfida.Coppia2Numero, sfida.Turno))[0];
         }else{
@@ -2605,7 +2618,7 @@ namespace Ixlarix.GameManagement.Server
             risultatoCoppiaOut = risultatoNordSud;
             
         }
-        sfida.Stato = Sfida.SfidaStato.GiocataApplicativo;
+        sfida.Stato = Sfida.SfidaStato.Conclusa;
         sfida.Update();
 
         ClassificaPosizione cla = new ClassificaPosizione();
@@ -2631,7 +2644,7 @@ namespace Ixlarix.GameManagement.Server
         cla.PartiteGiocate = sfida.Turno;
         cla.Update();
 
-        if (torneoTipologia == (int)Torneo.GiocatoriTipologiaType.Girone) {
+        if (torneoTipologia == 1) {
 
             Partecipante.UpdateScores(coppiaIn.Partecipante1ID, this.torneoID);
 
@@ -2916,7 +2929,7 @@ namespace Ixlarix.GameManagement.Server
 
         public override void SaveMatchModel() {
             try {
-                if (this.MatchStatus != MatchStatus.NonSet && this.MatchStatus != MatchStatus.WaitForStart && this.MatchStatus != MatchStatus.Completed) {
+                if (this.MatchStatus != MatchStatus.Created && this.MatchStatus != MatchStatus.WaitForStart && this.MatchStatus != MatchStatus.Completed) {
                     int numberOfPlayers = (int)this.MatchType;
                     string[] nicknames = new string[numberOfPlayers];
                     MatchDataGateway matchDataGateway = new MatchDataGateway();
@@ -3157,7 +3170,7 @@ namespace Ixlarix.GameManagement.Server
             #endregion
             #region DESERIALIZE NORDSUDCARDSETONTABLE
             if (nordSudCardSetOnTableMatch.Success) {
-                MatchCollection matches = CardSet.RegularExpression.Matches(nordSudCardSetOnTableMatch.Groups["cardSet"].Value);
+                System.Text.RegularExpressions.MatchCollection matches = CardSet.RegularExpression.Matches(nordSudCardSetOnTableMatch.Groups["cardSet"].Value);
                 this.nsCardSetOnTable.Clear();
                 foreach (Match match in matches) {
                     CardSet cardSetModel = new CardSet();
@@ -3168,7 +3181,7 @@ namespace Ixlarix.GameManagement.Server
             #endregion
             #region DESERIALIZE ESTOVESTCARDSETONTABLE
             if (estOvestCardSetOnTableMatch.Success) {
-                MatchCollection matches = CardSet.RegularExpression.Matches(estOvestCardSetOnTableMatch.Groups["cardSet"].Value);
+                System.Text.RegularExpressions.MatchCollection matches = CardSet.RegularExpression.Matches(estOvestCardSetOnTableMatch.Groups["cardSet"].Value);
                 this.eoCardSetOnTable.Clear();
                 foreach (Match match in matches) {
                     CardSet cardSetModel = new CardSet();

@@ -943,12 +943,12 @@ namespace Ixlarix.GameManagement.Server
                 e.TurnoID = 0;
                 return;
             }
-            else if(objTorneo.Stato == FenbeBex.Types.TorneoStato.TorneoIniziato)
+            else if(objTorneo.Stato == FenbeBex.Types.TorneoStato.Svolgimento)
             {
                 e.TurnoID = 0;
                 e.Stato = 1;
             }
-            else if(objTorneo.Stato == FenbeBex.Types.TorneoStato.TorneoNonIniziato)
+            else if(objTorneo.Stato == FenbeBex.Types.TorneoStato.Aperto)
             {
                 e.TurnoID = 0;
                 e.Stato = 0;
@@ -965,7 +965,7 @@ namespace Ixlarix.GameManagement.Server
                 e.Stato = 3;
                 return;
             }
-            else if (col[0].TurnoConcluso == Turno.TurnoStato.TurnoConcluso)
+            else if (col[0].TurnoConcluso == Turno.TurnoStato.Concluso)
             {
                 e.Stato = 3;
                 return;
@@ -973,7 +973,7 @@ namespace Ixlarix.GameManagement.Server
             else
             {
                 ServerMatchChannel TorneoMatch = ((ServerMatchChannel)matchChannels.GetMatchChannelById(matchChannels.GetMatchChannelId("Torneo")));
-                if (col[0].TurnoConcluso == Turno.TurnoStato.TurnoIniziato)
+                if (col[0].TurnoConcluso == Turno.TurnoStato.InCorso)
                 {
                     e.Stato = 2;
                     e.TurnoID = col[0].TurnoID;
@@ -1034,7 +1034,7 @@ namespace Ixlarix.GameManagement.Server
                     {
                         
                         TorneoMatch.StartTurno(e.TorneoID,  e.TurnoID);
-                        col[0].TurnoConcluso = Turno.TurnoStato.TurnoIniziato;
+                        col[0].TurnoConcluso = Turno.TurnoStato.InCorso;
                         col[0].Update(); 
                         return;
                     }
@@ -1057,12 +1057,12 @@ namespace Ixlarix.GameManagement.Server
                     e.TurnoID = 0;
                     return;
                 }
-                else if (objTorneo.Stato == FenbeBex.Types.TorneoStato.TorneoIniziato)
+                else if (objTorneo.Stato == FenbeBex.Types.TorneoStato.Svolgimento)
                 {
                     e.TurnoID = 0;
                     e.Stato = 1;
                 }
-                else if (objTorneo.Stato == FenbeBex.Types.TorneoStato.TorneoNonIniziato)
+                else if (objTorneo.Stato == FenbeBex.Types.TorneoStato.Aperto)
                 {
                     e.TurnoID = 0;
                     e.Stato = 0;
@@ -1125,7 +1125,7 @@ namespace Ixlarix.GameManagement.Server
                 if (!start)
                 {
                     Torneo objT = Torneo.GetItem(TorneoID);
-                    objT.Stato = FenbeBex.Types.TorneoStato.TorneoNonIniziato;
+                    objT.Stato = FenbeBex.Types.TorneoStato.Aperto;
                     objT.Update();
                 }
                 return;

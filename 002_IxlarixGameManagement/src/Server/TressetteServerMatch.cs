@@ -475,7 +475,7 @@ namespace Ixlarix.GameManagement.Server
             if (FenbeBex.Turno.IsCompleted(turno, this.TorneoID))
             {
                 FenbeBex.Turno tt = FenbeBex.Turno.GetItem(turno, this.TorneoID);
-                tt.TurnoConcluso = Turno.TurnoStato.Completato;
+                tt.TurnoConcluso = Turno.TurnoStato.Concluso;
                 tt.Update();
                 Torneo.IsCompleted(this.TorneoID);
             }
@@ -798,7 +798,7 @@ namespace Ixlarix.GameManagement.Server
 
 
 
-                    if (MatchStatus != MatchStatus.Undefined && 
+                    if (MatchStatus != MatchStatus.Created && 
                         MatchStatus != MatchStatus.WaitForStart && 
                         MatchStatus != MatchStatus.Completed &&
                         NumberOfPlayers > 0)
@@ -1600,7 +1600,7 @@ namespace Ixlarix.GameManagement.Server
 				{
 					NordPlayer.TressettePlayingCardSet = new TressetteCardSet(cards);
                     numOfCardsPlayer = NordPlayer.TressettePlayingCardSet.ListOfPlayingCards.Count;
-                    this.leavedUserCards[(int)Types.OnTablePosition.Nord] = NordPlayer.TressettePlayingCardSet.Clone();
+                    this.leavedUserCards[(int)OnTablePosition.Nord] = NordPlayer.TressettePlayingCardSet.Clone();
 				}
 				if (EstPlayer != null)
 				{
@@ -1616,25 +1616,25 @@ namespace Ixlarix.GameManagement.Server
 				{
 					NordPlayer.TressettePlayingCardSet = new TressetteCardSet(cards);
                     numOfCardsPlayer = NordPlayer.TressettePlayingCardSet.ListOfPlayingCards.Count;
-                    this.leavedUserCards[(int)Types.OnTablePosition.Nord] = NordPlayer.TressettePlayingCardSet.Clone();
+                    this.leavedUserCards[(int)OnTablePosition.Nord] = NordPlayer.TressettePlayingCardSet.Clone();
 				}
 				if (OvestPlayer != null)
 				{
 					OvestPlayer.TressettePlayingCardSet = new TressetteCardSet(cards2);
                     numOfCardsPlayer = OvestPlayer.TressettePlayingCardSet.ListOfPlayingCards.Count;
-                    this.leavedUserCards[(int)Types.OnTablePosition.Ovest] = OvestPlayer.TressettePlayingCardSet.Clone();
+                    this.leavedUserCards[(int)OnTablePosition.Ovest] = OvestPlayer.TressettePlayingCardSet.Clone();
 				}
 				if (SudPlayer != null)
 				{
 					SudPlayer.TressettePlayingCardSet = new TressetteCardSet(cards3);
                     numOfCardsPlayer = SudPlayer.TressettePlayingCardSet.ListOfPlayingCards.Count;
-                    this.leavedUserCards[(int)Types.OnTablePosition.Sud] = SudPlayer.TressettePlayingCardSet.Clone();
+                    this.leavedUserCards[(int)OnTablePosition.Sud] = SudPlayer.TressettePlayingCardSet.Clone();
 				}
 				if (EstPlayer != null)
 				{
 					EstPlayer.TressettePlayingCardSet = new TressetteCardSet(cards4);
                     numOfCardsPlayer = EstPlayer.TressettePlayingCardSet.ListOfPlayingCards.Count;
-                    this.leavedUserCards[(int)Types.OnTablePosition.Est] = EstPlayer.TressettePlayingCardSet.Clone();
+                    this.leavedUserCards[(int)OnTablePosition.Est] = EstPlayer.TressettePlayingCardSet.Clone();
 				}
 			}
             IMessage message = this.messageFactory.CreateEventMessageCardsDistributed(Guid.Empty, numOfCardsPlayer);
@@ -2151,7 +2151,7 @@ namespace Ixlarix.GameManagement.Server
 		private bool AllPlayersReadyToPlay()
 		{
 			bool ret = false;
-			if (this.MatchType != MatchType.Undefined)
+			if (this.MatchType != MatchType.NotSpecified)
 			{
 				if (this.MatchType == MatchType.TwoPlayer)
 				{
@@ -2767,7 +2767,7 @@ namespace Ixlarix.GameManagement.Server
         {
             try
             {
-                if (this.MatchStatus != MatchStatus.Undefined && this.MatchStatus != MatchStatus.WaitForStart && this.MatchStatus != MatchStatus.Completed)
+                if (this.MatchStatus != MatchStatus.Created && this.MatchStatus != MatchStatus.WaitForStart && this.MatchStatus != MatchStatus.Completed)
                 {
                     int numberOfPlayers = (int)this.MatchType;
                     string[] usernames = new string[numberOfPlayers];
@@ -3190,7 +3190,7 @@ namespace Ixlarix.GameManagement.Server
 
             if (mtchNSCardSetOnTable.Success)
             {
-                MatchCollection matches = CardSet.RegularExpression.Matches(mtchNSCardSetOnTable.Groups["cardSet"].Value);
+                System.Text.RegularExpressions.MatchCollection matches = CardSet.RegularExpression.Matches(mtchNSCardSetOnTable.Groups["cardSet"].Value);
                 this.nsCardSetOnTable.Clear();
                 foreach (Match match in matches)
                 {
@@ -3202,7 +3202,7 @@ namespace Ixlarix.GameManagement.Server
 
 			if (mtchEOCardSetOnTable.Success)
 			{
-                MatchCollection matches = CardSet.RegularExpression.Matches(mtchEOCardSetOnTable.Groups["cardSet"].Value);
+                System.Text.RegularExpressions.MatchCollection matches = CardSet.RegularExpression.Matches(mtchEOCardSetOnTable.Groups["cardSet"].Value);
                 this.eoCardSetOnTable.Clear();
                 foreach (Match match in matches)
                 {

@@ -5,9 +5,6 @@ using System.Drawing;
 
 namespace Ixlarix.GameManagement.Types
 {
-	public enum Suit{AND, ORI, SPA, LEV}
-	public enum CardValue{TWO=2, THREE, FOUR, FIVE, SIX, SEVEN, DEACE, SEVER, EIGHT, NINE, TEN}
-	
 	/// <summary>
 	/// Implementa la struttura di una carta da gioco
 	/// </summary>

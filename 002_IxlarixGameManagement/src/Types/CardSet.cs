@@ -295,7 +295,7 @@ namespace Ixlarix.GameManagement.Types
 				this.isOnPlayingTable = Convert.ToBoolean(match.Groups["isOnTable"].Value);
 				this.burracoType  = (BurracoTypeEnum) Convert.ToInt32( match.Groups["burracoType"].Value);
 				this.score = Convert.ToInt32( match.Groups["score"].Value);
-				MatchCollection coll = Card.RegularExpression.Matches(match.Groups["cards"].Value);
+				System.Text.RegularExpressions.MatchCollection coll = Card.RegularExpression.Matches(match.Groups["cards"].Value);
 
 				foreach(Match cardValue in coll)
 				{

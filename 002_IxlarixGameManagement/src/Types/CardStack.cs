@@ -284,7 +284,7 @@ namespace Ixlarix.GameManagement.Types
 
             if (m.Success)
             {
-                MatchCollection mCards = Card.RegularExpression.Matches(m.Groups["cards"].Value);
+                System.Text.RegularExpressions.MatchCollection mCards = Card.RegularExpression.Matches(m.Groups["cards"].Value);
                 Card card;
                 foreach (Match mCard in mCards)
                 {

@@ -9,6 +9,10 @@ namespace Ixlarix.GameManagement.Types
 		Success = 1,
 		Expired = 2,
 		Banned = 3,
+		/// <summary>
+		/// Valid credentials of an account that is not (or no longer) approved.
+		/// </summary>
+		ProfileNotApproved = 4,
 		UnknownError = 100
 	}
 }

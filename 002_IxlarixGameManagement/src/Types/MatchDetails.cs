@@ -59,7 +59,7 @@ namespace Ixlarix.GameManagement.Types
                 this.SetType = (MatchSetType)Convert.ToInt32(m.Groups["setType"].Value);
                 this.PlayerPosition = (OnTablePosition)Convert.ToInt32(m.Groups["playerPosition"].Value);
 
-                MatchCollection mc = reCardItem.Matches(modelData);
+                System.Text.RegularExpressions.MatchCollection mc = reCardItem.Matches(modelData);
 
                 // The array length is the numeric value of Type, so every po must be between 1 and
                 // that value, or the index is out of range.

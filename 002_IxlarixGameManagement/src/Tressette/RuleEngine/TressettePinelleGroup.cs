@@ -8,7 +8,7 @@ namespace Ixlarix.GameManagement.Tressette.RuleEngine
 	internal class TressettePinelleGroup
 	{
 		private int pinelleCount;
-		private Types.Suit scaleSuit;
+		private Ixlarix.GameManagement.Types.Suit scaleSuit;
 		private bool pinellaUsed;
 		private bool pinellaAlreadyPresent;
 		private Card falsePinella;
@@ -149,7 +149,7 @@ namespace Ixlarix.GameManagement.Tressette.RuleEngine
 		/// sets the right suit on the pinella group
 		/// </summary>
 		/// <returns></returns>
-		public bool SetSuit(Types.Suit scaleSuit)
+		public bool SetSuit(Ixlarix.GameManagement.Types.Suit scaleSuit)
 		{
 			bool validSuit			= true;
 			this.scaleSuit			= scaleSuit;
