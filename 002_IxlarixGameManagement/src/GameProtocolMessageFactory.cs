@@ -583,6 +583,15 @@ namespace Ixlarix.GameManagement
             return message;
         }
 
+        public IMessage CreateEventMessageCardSetPulledDown(Guid userId, Ixlarix.GameManagement.Scopone.Types.ScoponeCardSet cardSet)
+        {
+            Message message = new Message(MessageTypes.Response, GameProtocol.ResponseClientCardSetPulledDown);
+            message.SenderId = userId;
+            message.Body = FormatScoponeCardSet(cardSet);
+
+            return message;
+        }
+
         public IMessage CreateResponseMessageTakeACardFromStack(IMessage sourceMessage, Guid userId, Card card)
         {
             Message message = new Message(MessageTypes.Response, GameProtocol.ResponseClientAskTakeCardFromStack);

@@ -981,11 +981,12 @@ namespace Ixlarix.GameManagement.Client
                     if (playerID != Guid.Empty)
                     {
                         player = this.GetPlayerById(playerID);
-                        ((ClientPlayer)player).NumberOfCards -= 1;
-                        playersNumberOfCards[(int)player.TablePosition]--;
 
                         if (player != null)
                         {
+                            ((ClientPlayer)player).NumberOfCards -= 1;
+                            playersNumberOfCards[(int)player.TablePosition]--;
+
                             // Discard the card from the player's collection
                             player.DiscardCard(scoponeCard);
                             ((ClientPlayer)player).CanDiscard = false;

@@ -18,6 +18,8 @@ namespace Ixlarix.GameManagement.Scopone.Types
 		private int score;
         private BurracoTypeEnum burracoType;
         private Suit mainSuit;
+        private ArrayList scope;
+        private bool primieraDone;
 		#endregion
 
 		#region static properties
@@ -37,9 +39,16 @@ namespace Ixlarix.GameManagement.Scopone.Types
 		/// <summary>
 		/// The cards group accepts only self-closing tags beginning with "&lt;c" and containing no
 		/// slash before "/&gt;". A card whose serialized text contains another "/" stops the
-		/// pattern from matching.
+		/// pattern from matching. The cards that made a scopa follow in an optional
+		/// "&lt;scope&gt;" element.
 		/// </summary>
-		static private Regex reCardSet = new Regex(@"<cs id=""(?<cardSetId>[^""]+)"" ist=""(?<isTris>[^""]+)"" isot=""(?<isOnTable>[^""]+)"" bt=""(?<burracoType>[^""]+)"" sc=""(?<score>[^""]+)"">(?<cards>(<c[^/]*/>)*)</cs>", RegexOptions.IgnoreCase | RegexOptions.Compiled);
+		static private Regex reCardSet = new Regex(@"<cs id=""(?<cardSetId>[^""]+)"" ist=""(?<isTris>[^""]+)"" isot=""(?<isOnTable>[^""]+)"" bt=""(?<burracoType>[^""]+)"" sc=""(?<score>[^""]+)"">(?<cards>(<c[^/]*/>)*)(<scope>(?<scope>(<c[^/]*/>)*)</scope>)?</cs>", RegexOptions.IgnoreCase | RegexOptions.Compiled);
+
+		/// <summary>
+		/// Primiera value of each card value (index = CardValue): 7 is 21, 6 is 18, Asso 16, 5 15,
+		/// 4 14, 3 13, 2 12, the figures 10.
+		/// </summary>
+		static private int[] primieraPoints = new int[] { 0, 16, 12, 13, 14, 15, 18, 21, 10, 10, 10 };
 		#endregion
 
 		#region constructors
@@ -49,6 +58,7 @@ namespace Ixlarix.GameManagement.Scopone.Types
 		public ScoponeCardSet()
 		{
             cards = new ArrayList();
+            scope = new ArrayList();
 			isOnPlayingTable = false;
 			// Only this constructor leaves mainSuit unset, so its default is the first Suit value.
 			cardSetId = Guid.NewGuid();
@@ -64,6 +74,7 @@ namespace Ixlarix.GameManagement.Scopone.Types
 		public ScoponeCardSet( ScoponeCard[] arrayCards )
 		{
             cards = new ArrayList();
+            scope = new ArrayList();
 			isOnPlayingTable = false;
 			isTris = false;
 			score = 0;
@@ -88,6 +99,7 @@ namespace Ixlarix.GameManagement.Scopone.Types
 		public ScoponeCardSet( ScoponeCard[] arrayCards, Guid cardSetId )
 		{
             cards = new ArrayList();
+            scope = new ArrayList();
 			isOnPlayingTable = false;
 			isTris = false;
 			score = 0;
@@ -295,36 +307,112 @@ namespace Ixlarix.GameManagement.Scopone.Types
 
 
 		/// <summary>
-		/// Computes and stores the score of this cards set.
+		/// Computes and stores the score of this cards set (the pile a pair has taken): one point
+		/// for more than 20 cards, one for more than 5 Denari, one for the settebello and one for
+		/// each scopa. The primiera point is given by comparing the two piles' PrimieraValue.
 		/// </summary>
 		public int GetScore()
 		{
 			int totalScore = 0;
-			int numSetteBello = 0;
+			int numDenari = 0;
             foreach (ScoponeCard card in cards)
             {
-                // Card values 8 to 10, Due and Tre count toward a point: every third one adds 1,
-                // and a leftover one or two is dropped. Example: four such cards plus one Asso
-                // give 1 + 1 = 2.
-                if (((int)card.CardValue >= 8 && (int)card.CardValue <= 10) ||
-                    (card.CardValue == CardValue.Due) || (card.CardValue == CardValue.Tre))
+                if (card.Suit == Suit.Denari)
                 {
-                    numSetteBello++;
-                    if (numSetteBello == 3)
-                    {
-                        totalScore++;
-                        numSetteBello = 0;
-                    }
-                }
-                else if (card.CardValue == CardValue.Asso)
-                {
-                    totalScore++;
+                    numDenari++;
                 }
             }
+            if (cards.Count > 20)
+            {
+                totalScore++;
+            }
+            if (numDenari > 5)
+            {
+                totalScore++;
+            }
+            if (SetteBelloDone)
+            {
+                totalScore++;
+            }
+            totalScore += scope.Count;
 			// Overwrites Score as a side effect, replacing any value that was set or deserialized
 			// before.
 			score = totalScore;
 			return totalScore;
+		}
+
+		/// <summary>
+		/// Gets whether the set holds the settebello (the 7 of Denari).
+		/// </summary>
+		public bool SetteBelloDone
+		{
+			get
+			{
+				return ContainsCard(new ScoponeCard((int)Suit.Denari, (int)CardValue.Sette));
+			}
+		}
+
+		/// <summary>
+		/// Gets the cards that made a scopa, one per scopa.
+		/// </summary>
+		public ArrayList Scope
+		{
+			get
+			{
+				return scope;
+			}
+		}
+
+		/// <summary>
+		/// Gets the best primiera card of each suit (index = Suit); a missing suit gives null.
+		/// </summary>
+		public ScoponeCard[] PrimieraCards
+		{
+			get
+			{
+				ScoponeCard[] primiera = new ScoponeCard[4];
+				for (int i = 0; i < primiera.Length; i++)
+				{
+					primiera[i] = GetWonCard((Suit)i);
+				}
+				return primiera;
+			}
+		}
+
+		/// <summary>
+		/// Gets the primiera value: the sum of the primiera values of the best card of each suit,
+		/// or 0 when a suit is missing.
+		/// </summary>
+		public int PrimieraValue
+		{
+			get
+			{
+				int value = 0;
+				foreach (ScoponeCard card in PrimieraCards)
+				{
+					if (card == null)
+					{
+						return 0;
+					}
+					value += primieraPoints[(int)card.CardValue];
+				}
+				return value;
+			}
+		}
+
+		/// <summary>
+		/// Gets or sets whether this set won the primiera point.
+		/// </summary>
+		public bool PrimieraDone
+		{
+			get
+			{
+				return primieraDone;
+			}
+			set
+			{
+				primieraDone = value;
+			}
 		}
 
 		/// <summary>
@@ -359,35 +447,24 @@ namespace Ixlarix.GameManagement.Scopone.Types
         }
 
         /// <summary>
-        /// Restituisce la migliore carta...
+        /// Restituisce la migliore carta del seme principale per la primiera (null se il seme manca).
         /// </summary>
         /// <returns></returns>
         public ScoponeCard GetWonCard()
         {
+            return GetWonCard(this.MainSuit);
+        }
+
+        private ScoponeCard GetWonCard(Suit suit)
+        {
             ScoponeCard card = null;
 
-            // Sorts the set's own list in place, so the order seen by callers changes after this
-            // call.
-            this.SortByValue();
-
-            // An empty set throws here. If no card has the main suit, the lowest card by value
-            // comes back, with ties broken by suit.
-            card = (ScoponeCard)cards[0];
-                
             for (int i=0; i<cards.Count; i++)
             {
-                // Any card of the main suit beats any card of another suit; within the main suit
-                // the higher value wins.
-                if (((ScoponeCard)cards[i]).Suit == this.MainSuit) // E' del seme principale...
+                // Within the suit the higher primiera value wins: 7, 6, Asso, 5, 4, 3, 2, figures.
+                if (((ScoponeCard)cards[i]).Suit == suit) // E' del seme richiesto...
                 {
-                    if (card.Suit == this.MainSuit) // La carta vincente è del seme principale?
-                    {
-                        if ((int)((ScoponeCard)cards[i]).CardValue > (int)card.CardValue)
-                        {
-                            card = (ScoponeCard)cards[i];
-                        }
-                    }
-                    else
+                    if (card == null || primieraPoints[(int)((ScoponeCard)cards[i]).CardValue] > primieraPoints[(int)card.CardValue])
                     {
                         card = (ScoponeCard)cards[i];
                     }
@@ -413,7 +490,7 @@ namespace Ixlarix.GameManagement.Scopone.Types
 		/// <returns></returns>
         public ScoponeCardSet Clone()
 		{
-            // The new set starts with its own list; MainSuit is not copied, so the clone has its
+            // The new set starts with its own lists; MainSuit is not copied, so the clone has its
             // default suit.
             ScoponeCardSet clone = new ScoponeCardSet();
 			clone.BurracoType = this.BurracoType;
@@ -431,6 +508,7 @@ namespace Ixlarix.GameManagement.Scopone.Types
 				// The card objects are shared with the original, not duplicated.
 				clone.AddCard(card);
 			}
+			clone.Scope.AddRange(this.scope);
 
 			return clone;
 		}
@@ -453,7 +531,12 @@ namespace Ixlarix.GameManagement.Scopone.Types
                 ScoponeCard card = (ScoponeCard)cards[i];
 				sb.Append(card.Serialize());
 			}
-			sb.Append("</cs>");
+			sb.Append("<scope>");
+			foreach (ScoponeCard card in scope)
+			{
+				sb.Append(card.Serialize());
+			}
+			sb.Append("</scope></cs>");
 			return sb.ToString();
 		}
         
@@ -484,6 +567,12 @@ namespace Ixlarix.GameManagement.Scopone.Types
                     ScoponeCard card = new ScoponeCard();
 					card.Deserialize(mCard.Value);
 					this.AddCard(card);
+				}
+				foreach (Match mCard in ScoponeCard.RegularExpression.Matches(m.Groups["scope"].Value))
+				{
+                    ScoponeCard card = new ScoponeCard();
+					card.Deserialize(mCard.Value);
+					scope.Add(card);
 				}
 			}
 		}		
