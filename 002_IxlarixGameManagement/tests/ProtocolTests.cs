@@ -1,0 +1,158 @@
+using System;
+using System.Collections.Generic;
+using Ixlarix.CommunicationLayer;
+using Ixlarix.CommunicationLayer.Client;
+using Ixlarix.GameManagement.Client;
+using Ixlarix.GameManagement.Scopone.Types;
+using Ixlarix.GameManagement.Tressette.Types;
+using Ixlarix.GameManagement.Types;
+using Xunit;
+
+namespace Ixlarix.GameManagement.Tests
+{
+    /// <summary>
+    /// Messages built by the factory as one side sends them, read as the other side reads them:
+    /// the server's command names and the interpreter, or a client match on its own session.
+    /// </summary>
+    public class ProtocolTests
+    {
+        private readonly GameProtocolMessageFactory factory = new GameProtocolMessageFactory();
+
+        private static TressetteClientMatch NewTressetteClient(out ClientSession session)
+        {
+            session = new ClientSession(Guid.NewGuid(), "tavolo");
+            TressetteClientMatch match = new TressetteClientMatch(session);
+            match.Initialize();
+            return match;
+        }
+
+        [Fact]
+        public void ACardDiscardedCrossesToTheServerAndToEachGamesClient()
+        {
+            Guid playerId = Guid.NewGuid();
+            TressetteCard tre = new TressetteCard((int)Tressette.Types.Suit.Coppe, (int)Tressette.Types.CardValue.Tre);
+
+            IMessage command = factory.CreateCommandMessageTressetteDiscardCard(playerId, tre, DeclarationType.Nessuna);
+            Guid readId;
+            TressetteCard readCard;
+            DeclarationType declaration;
+            Assert.Equal(CommandMessageCodes.TRESSETTE_DISCARD_CARD, command.Code);
+            Assert.True(GameProtocolMessageInterpreter.ParseCommandMessageTressetteDiscardCard(command, out readId, out readCard, out declaration));
+            Assert.Equal(playerId, readId);
+            Assert.Equal(tre.ObjectKey, readCard.ObjectKey);
+
+            // An empty player id puts the card on the table charged to nobody.
+            ClientSession session;
+            TressetteClientMatch tressette = NewTressetteClient(out session);
+            CardEventArgs discarded = null;
+            tressette.CardDiscarded += (s, e) => discarded = e;
+            session.EnqueueMessage(factory.CreateEventMessageTressetteCardDiscarded(Guid.Empty, tre, DeclarationType.Nessuna));
+            Assert.Equal(tre.ObjectKey, discarded.TressetteCard.ObjectKey);
+            Assert.True(tressette.DiscardCardSet.ContainsCard(tre));
+
+            ClientSession burracoSession = new ClientSession(Guid.NewGuid(), "burraco");
+            ClientMatch burraco = new ClientMatch(burracoSession);
+            burraco.Initialize();
+            Card jack = new Card((int)Types.Suit.Fiori, (int)Types.CardValue.Jack, CardColor.Red);
+            burraco.CardDiscarded += (s, e) => discarded = e;
+            burracoSession.EnqueueMessage(factory.CreateEventMessageCardDiscarded(Guid.Empty, jack, 10));
+            Assert.Equal(jack.ObjectKey, discarded.Card.ObjectKey);
+
+            ClientSession scoponeSession = new ClientSession(Guid.NewGuid(), "scopone");
+            ScoponeClientMatch scopone = new ScoponeClientMatch(scoponeSession);
+            scopone.Initialize();
+            ScoponeCard settebello = new ScoponeCard((int)Scopone.Types.Suit.Denari, (int)Scopone.Types.CardValue.Sette);
+            scopone.CardDiscarded += (s, e) => discarded = e;
+            scoponeSession.EnqueueMessage(factory.CreateEventMessageScoponeCardDiscarded(Guid.Empty, settebello));
+            Assert.Equal(settebello.ObjectKey, discarded.ScoponeCard.ObjectKey);
+        }
+
+        [Fact]
+        public void DistributedCardsAnswerTheRequestAndAreAnnounced()
+        {
+            Guid playerId = Guid.NewGuid();
+            IMessage request = factory.CreateCommandMessageDistributeCards(playerId);
+            Guid readId;
+            Assert.Equal(CommandMessageCodes.TRESSETTE_DISTRIBUTE_CARDS, request.Code);
+            Assert.True(GameProtocolMessageInterpreter.ParseCommandMessageDistributeCards(request, out readId));
+            Assert.Equal(playerId, readId);
+
+            TressetteCardSet hand = new TressetteCardSet(new TressetteCard[] {
+                new TressetteCard((int)Tressette.Types.Suit.Denari, (int)Tressette.Types.CardValue.Asso),
+                new TressetteCard((int)Tressette.Types.Suit.Bastoni, (int)Tressette.Types.CardValue.Quattro) });
+            IMessage reply = factory.CreateResponseMessageTressetteDistributeCards(request, playerId, hand);
+            TressetteCardSet readHand;
+            Assert.Equal(request.MessageId, reply.CorrelationId);
+            Assert.True(GameProtocolMessageInterpreter.ParseResponseMessageGetTressetteDistributedCards(reply, out readHand));
+            Assert.Equal(new[] { hand.GetCard(0).ObjectKey, hand.GetCard(1).ObjectKey },
+                         new[] { readHand.GetCard(0).ObjectKey, readHand.GetCard(1).ObjectKey });
+
+            // The client's handler asks the server for the players, so the announcement is read
+            // here as its switch and parser read it.
+            IMessage announcement = factory.CreateEventMessageCardsDistributed(playerId, 10);
+            int numberOfCards;
+            Assert.Equal(GameProtocolMessageCodes.EVENT_Cards_Distributed, announcement.Code);
+            Assert.Equal(ProtocolCodes.EVT_MSG_PLAYING_CARDS_DISTRIBUTED, announcement.Code);
+            Assert.True(GameProtocolMessageInterpreter.ParseEventMessageCardsDistributed(announcement, out readId, out numberOfCards));
+            Assert.Equal(10, numberOfCards);
+        }
+
+        [Fact]
+        public void ASetCompletedCarriesBothScoreTables()
+        {
+            TressetteScoreTable nordSud = new TressetteScoreTable();
+            nordSud.CardsOnTableScore = 7;
+            nordSud.SetClosureBonus();
+            nordSud.UpdateGrandTotal();
+            TressetteScoreTable estOvest = new TressetteScoreTable(20);
+            estOvest.CardsOnTableScore = 3;
+
+            ClientSession session;
+            TressetteClientMatch client = NewTressetteClient(out session);
+            bool completed = false;
+            client.SetCompleted += (s, e) => completed = true;
+            session.EnqueueMessage(factory.CreateEventMessageTressetteSetCompleted(nordSud, estOvest));
+
+            Assert.True(completed);
+            Assert.Equal(8, client.NordSudScoreTable.GrandTotal);
+            Assert.Equal(TressetteScoreTable.CLOSURE_BONUS, client.NordSudScoreTable.ClosureBonus);
+            Assert.Equal(3, client.EstOvestScoreTable.CardsOnTableScore);
+            Assert.Equal(20, client.EstOvestScoreTable.GrandTotal);
+        }
+
+        [Fact]
+        public void APollGoesOutIsAnsweredAndItsOutcomeComesBack()
+        {
+            SortedList<int, string> answers = new SortedList<int, string>();
+            answers.Add(PollManager.POLL_ALLOWABANDON, "Consenti abbandono");
+            answers.Add(PollManager.POLL_REFUSEABANDON, "Rifiuta abbandono");
+
+            ClientSession session;
+            TressetteClientMatch client = NewTressetteClient(out session);
+            PollEventArgs requested = null;
+            PollEventArgs completed = null;
+            client.PollRequested += (s, e) => requested = e;
+            client.PollCompleted += (s, e) => completed = e;
+            session.EnqueueMessage(factory.CreateCommandMessagePollRequest("Abbandono?", answers));
+            Assert.Equal("Abbandono?", requested.Question);
+            Assert.Equal(answers.Keys, requested.AllowedResponses.Keys);
+
+            // Two players vote, one each way: the tie goes to the poll's default, the refusal.
+            PollManager poll = new PollManager(answers, PollManager.POLL_REFUSEABANDON, 2);
+            foreach (int vote in new[] { PollManager.POLL_ALLOWABANDON, PollManager.POLL_REFUSEABANDON })
+            {
+                IMessage answer = factory.CreateDocumentMessageResponseToPoll(vote);
+                int readVote;
+                Assert.Equal(MessageTypes.Document, answer.Type);
+                Assert.Equal(DocumentMessageCodes.POLL_RESPONSE, answer.Code);
+                Assert.True(GameProtocolMessageInterpreter.ParseDocumentMessageResponseToPoll(answer, out readVote));
+                poll.AddResponse(readVote);
+            }
+            Assert.True(poll.IsCompleted());
+
+            session.EnqueueMessage(factory.CreateEventMessagePollCompleted(poll.GetWinnerResponseCode()));
+            Assert.Equal(PollManager.POLL_REFUSEABANDON, completed.WinnerResponseCode);
+            Assert.Equal("Si è deciso di rifiutare l'abbandono anticipato.", completed.ResponseMessage);
+        }
+    }
+}
