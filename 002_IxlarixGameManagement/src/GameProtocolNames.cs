@@ -256,9 +256,9 @@ namespace Ixlarix.GameManagement
     }
 
     /// <summary>
-    /// The codes as Client/TressetteClientMatch and Server/ServerMatch read them in their switches,
-    /// so they are int constants; it stands before the enum of the same name in Types for the code
-    /// of this namespace.
+    /// The codes as Client/TressetteClientMatch and Server/ServerMatch read them as case labels, so
+    /// they are int constants. Inside Ixlarix.GameManagement this class hides the enum of the same
+    /// name in Types, which the files here use only through these constants.
     /// </summary>
     public static class GameProtocolMessageCodes
     {
