@@ -117,6 +117,11 @@ namespace Ixlarix.GameManagement.Tests
             Assert.Equal(nordSud, Names(table.Match.NSCardSetOnTable.ListOfPlayingCards));
             Assert.Equal(estOvest, Names(table.Match.EOCardSetOnTable.ListOfPlayingCards));
             Assert.Equal(0, table.Match.DiscardCardSet.NumberOfCards + table.Match.NSCardSetOnTable.Scope.Count + table.Match.EOCardSetOnTable.Scope.Count);
+            // The players read the last taker's whole pile from its 3004 (one of the two piles is empty)
+            Guid taker;
+            ScoponeCardSet pile;
+            Assert.True(GameProtocolMessageInterpreter.ParseResponseMessageScoponeCardSetPulledDown(table.Last(table.Players[1], GameProtocol.ResponseClientCardSetPulledDown), out taker, out pile));
+            Assert.Equal(nordSud + estOvest, Names(pile.ListOfPlayingCards));
             ScoponeScoreTable ns, eo;
             Assert.True(GameProtocolMessageInterpreter.ParseEventMessageScoponeMatchFinished(table.Last(table.Players[1], GameProtocol.EventMatchFinished), out ns, out eo));
             Assert.Equal(nordSudScore, ns.GrandTotal);
