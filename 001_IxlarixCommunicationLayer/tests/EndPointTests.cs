@@ -25,29 +25,29 @@ namespace Ixlarix.CommunicationLayer.Tests
                     alice.Expect("login 200 40");   // OK, Administrator
                     using (Host carol = new Host("client", port, "carol", "secret"))
                     {
-                    carol.Expect("login 200 40");
-                    alice.Expect("connected carol");
+                        carol.Expect("login 200 40");
+                        alice.Expect("connected carol");
 
-                    using (Host bob = new Host("client", port, "bob", "wrong"))
-                        bob.Expect("login 400 0");  // InvalidCredentials, NotSet
-                    using (Host twin = new Host("client", port, "alice", "wrong"))
-                        twin.Expect("login 401 0"); // UserAlreadyConnected
+                        using (Host bob = new Host("client", port, "bob", "wrong"))
+                            bob.Expect("login 400 0");  // InvalidCredentials, NotSet
+                        using (Host twin = new Host("client", port, "alice", "wrong"))
+                            twin.Expect("login 401 0"); // UserAlreadyConnected
 
-                    carol.Send("users");
-                    carol.Expect("users alice,carol");
+                        carol.Send("users");
+                        carol.Expect("users alice,carol");
 
-                    server.Send("channel Lobby");
-                    server.Expect("channel Lobby");
-                    alice.Send("join Lobby");
-                    alice.Expect("in Lobby True");
-                    server.Expect("joined alice");
+                        server.Send("channel Lobby");
+                        server.Expect("channel Lobby");
+                        alice.Send("join Lobby");
+                        alice.Expect("in Lobby True");
+                        server.Expect("joined alice");
 
-                    alice.Send("session Table");
-                    alice.Expect("sessions Table");
-                    server.Expect("session Table");
+                        alice.Send("session Table");
+                        alice.Expect("sessions Table");
+                        server.Expect("session Table");
 
-                    alice.Send("quit");
-                    carol.Expect("disconnected alice");
+                        alice.Send("quit");
+                        carol.Expect("disconnected alice");
                     }
                 }
             }
