@@ -80,6 +80,20 @@ namespace Ixlarix.GameManagement.Tests
             Assert.Equal(Names(new[] { card }), Names(table.Match.DiscardCardSet.ListOfPlayingCards));
         }
 
+        [Fact]
+        public void TheChannelListsAScoponeTableAndDestroysItsMatchWithItsSession()
+        {
+            Table table = new Table();
+            Message query = new Message(MessageTypes.Command, (int)CommandMessageCode.QueryMatchInfo);
+            query.SenderId = table.Players[1].PlayerId;
+            query.Body = "<mid>" + table.Match.MatchId.ToString("N") + "</mid>";
+            table.Channel.EnqueueMessage(query);
+            Assert.Contains("<mn id=\"" + table.Match.MatchId.ToString("N"), table.Last(table.Players[1], (int)CommandMessageCode.QueryMatchInfo).Body);
+
+            table.Channel.DestroySession(table.Match.MatchId);
+            Assert.Null(table.MatchChannel.GetScoponeMatchById(table.Match.MatchId));
+        }
+
         [Theory]
         [InlineData("5C 2S 3B", "5D", "5D 5C", "2S 3B", 0)]       // a card of equal value before a sum
         [InlineData("1S 2B 4C 9C", "7D", "1S 2B 4C 7D", "9C", 0)] // a sum of three
@@ -170,11 +184,13 @@ namespace Ixlarix.GameManagement.Tests
             public readonly ServerPlayer[] Players = new ServerPlayer[5];
             public readonly ServerSession Session;
             public readonly ScoponeServerMatch Match;
+            public readonly ServerChannel Channel = new ServerChannel(Guid.NewGuid(), "Scopone");
+            public readonly ServerMatchChannel MatchChannel;
 
             public Table()
             {
-                ServerChannel channel = new ServerChannel(Guid.NewGuid(), "Scopone");
-                ServerMatchChannel matchChannel = new ServerMatchChannel(channel, null);
+                ServerChannel channel = Channel;
+                ServerMatchChannel matchChannel = MatchChannel = new ServerMatchChannel(channel, null);
                 Guid matchId = channel.CreateSession("Tavolo", new GameProtocolMessageFactory().FormatMatchMetadata(MatchType.FourPlayer, MatchSetType.UnSet,
                     true, -1, 0, 0, 120, 120, 120, 120, 0, GameIdType.Scopone));
                 Match = (ScoponeServerMatch)matchChannel.GetScoponeMatchById(matchId);

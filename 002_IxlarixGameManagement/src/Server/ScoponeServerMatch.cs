@@ -428,6 +428,16 @@ namespace Ixlarix.GameManagement.Server
             this.logger = LogManager.GetLogger(this.GetType());
         }
 
+        /// <summary>Gets details of the match, as the channel lists them (2030).</summary>
+        public string GetMatchDetails()
+        {
+            return this.messageFactory.FormatMatchDetails(this.MatchId, this.MatchType, this.MatchSetType, this.MatchStatus,
+                this.AllowObservers, this.NumberOfSets, this.CurrentSet, this.NumberOfPlayers, this.NumberOfObservers,
+                this.GetSeatedPlayer(OnTablePosition.Nord), this.GetSeatedPlayer(OnTablePosition.Ovest),
+                this.GetSeatedPlayer(OnTablePosition.Sud), this.GetSeatedPlayer(OnTablePosition.Est),
+                this.torneoID, this.durataTurno, this.timeLessFourCards, this.timeLessTenCards, this.timeMoreTenCards);
+        }
+
         /// <summary>Initialize the match.</summary>
         public override void Initialize()
         {

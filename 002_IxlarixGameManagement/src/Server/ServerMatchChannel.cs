@@ -256,6 +256,14 @@ namespace Ixlarix.GameManagement.Server
           match.Destroy();
         }
       }
+      else if (this.scoponeMatches.ContainsMatch(e.MatchId))
+      {
+        ScoponeIMatch match = this.scoponeMatches.GetMatchById(e.MatchId);
+
+        this.scoponeMatches.RemoveMatch(e.MatchId);
+
+        match.Destroy();
+      }
       else
       {
         if (this.matches.ContainsMatch(e.MatchId))
@@ -361,7 +369,13 @@ namespace Ixlarix.GameManagement.Server
 
           foreach (Guid mGuid in matchList)
           {
-            if (this.matchChannelName.ToLower() != "tressette")
+            if (this.matchChannelName.ToLower() == "scopone")
+            {
+              ScoponeServerMatch scoponeMatch = (ScoponeServerMatch)this.GetScoponeMatchById(mGuid);
+              if (scoponeMatch != null)
+                matchListDoc.Append(scoponeMatch.GetMatchDetails());
+            }
+            else if (this.matchChannelName.ToLower() != "tressette")
             {
               match = (ServerMatch)this.GetMatchById(mGuid);
               if (match != null)
@@ -482,6 +496,7 @@ namespace Ixlarix.GameManagement.Server
 
       this.matches.RemoveMatch(matchId);
       this.tressetteMatches.RemoveMatch(matchId);
+      this.scoponeMatches.RemoveMatch(matchId);
 
       this.channel.DestroySession(matchId);
     }
