@@ -82,8 +82,8 @@ Public Class Log
 
         Dim fiSettings As FileInfo
         If (SettingsFile = "") Then
-            Dim Percorso As String = Replace(Replace(UCase(GetAssembly(Type.GetType(ToString())).CodeBase), UCase("File:///"), ""), "/", "\")
-            ' Removing the file name leaves the folder with its trailing backslash, so the
+            Dim Percorso As String = New Uri(GetAssembly(Type.GetType(ToString())).CodeBase).LocalPath
+            ' Removing the file name leaves the folder with its trailing separator, so the
             ' settings file name can be appended directly.
             Percorso = Replace(Percorso, Path.GetFileName(Percorso), "")
             fiSettings = New System.IO.FileInfo(Percorso & "ApplicationSettings.xml")

@@ -77,7 +77,7 @@ Public Class MySQLConnection
         Dim xdoSettingFile As XmlDocument
 
         If SettingsFile = "" Then
-            SourcePath = Replace(Replace(UCase(System.Reflection.Assembly.GetAssembly(System.Type.GetType(Me.ToString)).CodeBase), UCase("File:///"), "", , , vbBinaryCompare), "/", "\")
+            SourcePath = New Uri(System.Reflection.Assembly.GetAssembly(System.Type.GetType(Me.ToString)).CodeBase).LocalPath
             SourcePath = Replace(SourcePath, Path.GetFileName(SourcePath), "", , , vbBinaryCompare)
             fiSettingFile = New FileInfo(SourcePath & "ApplicationSettings.xml")
         Else
