@@ -447,7 +447,7 @@ Public Class Sfida
             scostamento = Coppia2Risultato - Coppia1Risultato
         ElseIf Coppia2Risultato = Coppia1Risultato Then
             Sfida_Esito.CoppiaVincenteNumero = Coppia1Numero
-            Sfida_Esito.CoppiaPerdenteNumero = Coppia1Numero
+            Sfida_Esito.CoppiaPerdenteNumero = Coppia2Numero
             scostamento = 0
         End If
 

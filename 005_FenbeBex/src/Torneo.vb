@@ -252,7 +252,7 @@ Public Class Torneo
         Dim Ds As New DataSet
         Q = "Select Nome from TblTorneoPunteggio "
         Q = Q & "where PunteggioID=" & PPunteggioID
-        Q = Q & " limit 1,1"
+        Q = Q & " limit 0,1"
         Try
             Return DBCreadential.ExecuteString(Q)
         Catch ex As Exception
@@ -264,7 +264,7 @@ Public Class Torneo
         Dim Q As String = ""
         Dim DBCreadential As New MySQLConnection("")
         Dim Ds As New DataSet
-        Q = "Select distinct nmt from TblPunteggio order by nmt asc"
+        Q = "Select distinct nmt from TblTorneoPunteggio order by nmt asc"
         Try
             Ds = DBCreadential.GetDS(Q)
         Catch ex As Exception
@@ -498,12 +498,12 @@ Public Class Torneo
         End Try
 
         'Cancella classifiche
-        Sql = "Delete from tblclassificaposizione where TorneoID=" & PID
+        Sql = "Delete from TblTorneoClassificaPosizione where TorneoID=" & PID
         Try
             Result = DBCreadential.ExecuteSQL(Sql)
         Catch ex As Exception
         End Try
-        Sql = "Delete from tblsfida where TorneoID=" & PID
+        Sql = "Delete from TblTorneoSfida where TorneoID=" & PID
         Try
             Result = DBCreadential.ExecuteSQL(Sql)
         Catch ex As Exception

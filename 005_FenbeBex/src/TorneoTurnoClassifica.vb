@@ -412,7 +412,7 @@ Public Class TorneoTurnoClassifica
         If FilterString <> "" Then
             sSql += " where " & FilterString
         End If
-        sSql += "group by T.UserID order by username "
+        sSql += " group by T.UserID order by username "
         Try
             DS1 = myConn.GetDS(sSql)
         Catch ex As Exception
