@@ -206,9 +206,10 @@ Public Class Mail
 
         Dim mailClient As New SmtpClient(EmailServer.ToString)
 
-        ' Assigning Credentials afterwards overrides this, so the explicit-credential branch must
-        ' stay after this line.
-        mailClient.UseDefaultCredentials = True
+        ' The default credentials, as UseDefaultCredentials = True sets them (Mono's SmtpClient
+        ' throws on that setter). Assigning Credentials afterwards overrides this, so the
+        ' explicit-credential branch must stay after this line.
+        mailClient.Credentials = System.Net.CredentialCache.DefaultNetworkCredentials
         mailClient.Host = m_EmailServer
 
         If UserDefaultCredentials = False Then

@@ -19,8 +19,8 @@ Module ModDeclarations
 
     ''' <summary>
     ''' Merges a child menu into an MDI menu. An item whose text matches (ignoring case) is merged
-    ''' into the existing item. Any other item is inserted at its own index in the child menu.
-    ''' Separators ("-") are skipped.
+    ''' into the existing item. Any other item is inserted at its own index in the child menu, or
+    ''' at the end of a shorter MDI menu. Separators ("-") are skipped.
     ''' </summary>
     Public Sub MergeMenuItem(ByVal MdiMenuItem As MenuItem, ByVal ChildMenuItem As MenuItem)
         For Each ChildItem As MenuItem In ChildMenuItem.MenuItems
@@ -38,7 +38,7 @@ Module ModDeclarations
                         End If
                     Next MdiItem
                     If Not bFound Then
-                        MdiMenuItem.MenuItems.Add(ChildItem.Index, ChildItem)
+                        MdiMenuItem.MenuItems.Add(Math.Min(ChildItem.Index, MdiMenuItem.MenuItems.Count), ChildItem)
                     End If
                 End If
             End If

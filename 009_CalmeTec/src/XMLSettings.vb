@@ -22,7 +22,7 @@ Public Class XMLSettings
         If SettingsFile = "" Then
             ' The string must be this class's full type name. If it does not resolve, GetType
             ' returns Nothing and GetAssembly throws.
-            Dim Percorso As String = Replace(Replace(UCase(GetAssembly(Type.GetType("CalmeTec.XMLSettings")).CodeBase), UCase("File:///"), ""), "/", "\")
+            Dim Percorso As String = New Uri(GetAssembly(Type.GetType("CalmeTec.XMLSettings")).CodeBase).LocalPath
             Percorso = Replace(Percorso, Path.GetFileName(Percorso), "")
             fiSettings = New System.IO.FileInfo(Percorso & "ApplicationSettings.xml")
         Else
@@ -54,7 +54,7 @@ Public Class XMLSettings
 
         Dim fiSettings As FileInfo
         If SettingsFile = "" Then
-            Dim Percorso As String = Replace(Replace(UCase(GetAssembly(Type.GetType("CalmeTec.XMLSettings")).CodeBase), UCase("File:///"), ""), "/", "\")
+            Dim Percorso As String = New Uri(GetAssembly(Type.GetType("CalmeTec.XMLSettings")).CodeBase).LocalPath
             Percorso = Replace(Percorso, Path.GetFileName(Percorso), "")
             fiSettings = New System.IO.FileInfo(Percorso & "ApplicationSettings.xml")
         Else

@@ -331,7 +331,7 @@ Public Class cEventObject
 		BufferString.Append("   ")
 		BufferString.Append(Entry.UserName)
 		BufferString.Append("   ")
-		BufferString.Append(Entry.UserName)
+		BufferString.Append(Entry.MachineName)
 		BufferString.Append("   ")
 		BufferString.Append(Entry.Message)
 		BufferString.Append("   ")

@@ -101,7 +101,9 @@ Public Class FrmDef
         clEvent.SourceName = CStr(lstSource.SelectedItem)
         Select Case IdOp
             Case 0
+                ' Opening keeps the chosen log and source, as a double click on the list does.
                 Me.Close()
+                Exit Sub
             Case 2
                 If lstSource.SelectedItem Is Nothing Then
                     Exit Sub
