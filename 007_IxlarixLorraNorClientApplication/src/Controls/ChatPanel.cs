@@ -4,7 +4,6 @@ using System.Windows.Forms;
 using System.Xml;
 using System.Xml.Xsl;
 using System.Xml.XPath;
-using Ixlarix.LorraNor.Utilities;
 using System.Text;
 using System.Text.RegularExpressions;
 using log4net;
@@ -58,7 +57,7 @@ namespace Ixlarix.LorraNor.ClientApplication.Controls
 
     private String regexEmoticonString = "";
 
-    private static string[,] EmoticonsConversionTable =
+    internal static string[,] EmoticonsConversionTable =
         new string[,]  {     {"(dog)", "(dog)"},
                              {"(&amp;)", "(dog)"},
                              {"<:o)", "(prt)"},
@@ -226,10 +225,10 @@ namespace Ixlarix.LorraNor.ClientApplication.Controls
       set { antiFloodEnabled = value; }
     }
 
-    public int AntiFloodTiming
+    public long AntiFloodTiming
     {
       get { return antiFloodTiming; }
-      set { antiFloodTiming = value; }
+      set { antiFloodTiming = (int)value; }
     }
 
     #region EmoticonsEnabled

@@ -17,6 +17,21 @@ namespace Ixlarix.LorraNor.ClientApplication.Controls
 	/// </remarks>
 	public delegate void TorneoListEventHandler(object sender, TorneoListEventArgs e);
 
+	/// <remarks>
+	/// Delegate of event ChannelsListEventHandler.
+	/// </remarks>
+	public delegate void ChannelsListEventHandler(object sender, ChannelsListEventArgs e);
+
+	/// <remarks>
+	/// Delegate of event ChatPanelEventHandler.
+	/// </remarks>
+	public delegate void ChatPanelEventHandler(object sender, ChatPanelEventArgs e);
+
+	/// <remarks>
+	/// Delegate of event EmoticonSelectedEventHandler.
+	/// </remarks>
+	public delegate void EmoticonSelectedEventHandler(object sender, EmoticonSelectedEventArgs e);
+
 	///<summary>
 	/// Enum UserSex
 	///</summary>

@@ -1154,7 +1154,7 @@ namespace Ixlarix.LorraNor.ClientApplication.Controls
                     tblModelUsers.Rows[ index ].Cells[ CELL_IMAGE_STATUS ].ToolTipText = sTooltipStatus;
                     tblModelUsers.Rows[ index ].Cells[ CELL_SCORE ].Data = score;
                     tblModelUsers.Rows[ index ].Cells[ CELL_PLAYEDMATCHES ].Data = playedMatches;
-                    tblModelUsers.Rows[ index ].Cells[ CELL_ROLE ].Data = role;
+                    tblModelUsers.Rows[ index ].Cells[ CELL_ROLE ].Text = Convert.ToString( role );
 
                     if (role == 50)
                     {

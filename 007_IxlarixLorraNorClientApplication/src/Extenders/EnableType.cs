@@ -21,7 +21,17 @@ namespace Ixlarix.LorraNor.ClientApplication.Extenders
 		///<summary>True if User has selected a completed match from the list in WinForm</summary>
 		MatchCompleted = 6,
 		///<summary>True if At least 1 Users is Selected from the list</summary>
-		UserSelected = 7
+		UserSelected = 7,
+
+		// The main window tags its items with these names: each is the state above that it means.
+		///<summary>Is always Enabled (as Always)</summary>
+		NotRequired = Always,
+		///<summary>Is Enabled if user is connected (as Online)</summary>
+		Connected = Online,
+		///<summary>Is Enabled if user is in a channel (as InChannel)</summary>
+		GeneralChannelOnly = InChannel,
+		///<summary>Is Enabled only while the user may log on, that is offline (as Offline)</summary>
+		LogOnly = Offline
 	}
 
 
