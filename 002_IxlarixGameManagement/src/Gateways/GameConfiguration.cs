@@ -78,6 +78,17 @@ namespace Ixlarix.GameManagement.Gateways
             get { return attributes; }
         }
 
+        /// <summary>
+        /// A copy of an element (Mono's System.Web configuration copies those it reads) keeps the
+        /// attributes too.
+        /// </summary>
+        protected override void Reset(ConfigurationElement parentElement)
+        {
+            base.Reset(parentElement);
+            if (parentElement != null)
+                attributes = new NameValueCollection(((Provider)parentElement).attributes);
+        }
+
         protected override bool OnDeserializeUnrecognizedAttribute(string name, string value)
         {
             attributes[name] = value;

@@ -197,6 +197,8 @@ namespace Ixlarix.GameManagement.Server
 							else
 								e.Reason = CommProtocolStatusCodes.ServerNotAvailable;
 						}
+						// a free user gets in only where a window gives him the free rooms: an expired or banned trial is refused
+						connected = e.Reason == CommProtocolStatusCodes.ServiceTemporarilyUnavailable;
 
 					}
 

@@ -259,7 +259,7 @@ namespace Ixlarix.GameManagement.Server
             base.PlayerId = user.UserId;
             base.Username = user.Username;
 
-            if (role == UserRole.FreeUserPlayer)
+            if (role == UserRole.FreeUserPlayer || role == UserRole.TresettePlayer)
             {
                 // The free-user path reads from DataGateway, not Membership. It throws if the
                 // username is not found and the lookup returns null.
