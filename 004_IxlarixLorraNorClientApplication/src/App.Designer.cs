@@ -11,5 +11,77 @@ namespace Ixlarix.LorraNor.ClientApplication {
                 return defaultInstance;
             }
         }
+        
+        /// <summary>
+        /// Address of the game server.
+        /// </summary>
+        [global::System.Configuration.ApplicationScopedSettingAttribute()]
+        [global::System.Diagnostics.DebuggerNonUserCodeAttribute()]
+        [global::System.Configuration.DefaultSettingValueAttribute("127.0.0.1")]
+        public string ServerAddress {
+            get {
+                return ((string)(this["ServerAddress"]));
+            }
+        }
+        
+        /// <summary>
+        /// Port of the game server.
+        /// </summary>
+        [global::System.Configuration.ApplicationScopedSettingAttribute()]
+        [global::System.Diagnostics.DebuggerNonUserCodeAttribute()]
+        [global::System.Configuration.DefaultSettingValueAttribute("4530")]
+        public int ServerPort {
+            get {
+                return ((int)(this["ServerPort"]));
+            }
+        }
+        
+        /// <summary>
+        /// Keep-alive port of the game server.
+        /// </summary>
+        [global::System.Configuration.ApplicationScopedSettingAttribute()]
+        [global::System.Diagnostics.DebuggerNonUserCodeAttribute()]
+        [global::System.Configuration.DefaultSettingValueAttribute("4531")]
+        public int KeepAliveServerPort {
+            get {
+                return ((int)(this["KeepAliveServerPort"]));
+            }
+        }
+        
+        /// <summary>
+        /// Keep-alive period, in milliseconds.
+        /// </summary>
+        [global::System.Configuration.ApplicationScopedSettingAttribute()]
+        [global::System.Diagnostics.DebuggerNonUserCodeAttribute()]
+        [global::System.Configuration.DefaultSettingValueAttribute("30000")]
+        public int KeepAlivePeriod {
+            get {
+                return ((int)(this["KeepAlivePeriod"]));
+            }
+        }
+        
+        /// <summary>
+        /// Version of the client, sent to the server in the handshake.
+        /// </summary>
+        [global::System.Configuration.ApplicationScopedSettingAttribute()]
+        [global::System.Diagnostics.DebuggerNonUserCodeAttribute()]
+        [global::System.Configuration.DefaultSettingValueAttribute("1.0.0")]
+        public string ClientVersion {
+            get {
+                return ((string)(this["ClientVersion"]));
+            }
+        }
+        
+        /// <summary>
+        /// Milliseconds the login waits for the server's handshake.
+        /// </summary>
+        [global::System.Configuration.ApplicationScopedSettingAttribute()]
+        [global::System.Diagnostics.DebuggerNonUserCodeAttribute()]
+        [global::System.Configuration.DefaultSettingValueAttribute("30000")]
+        public int ConnectTimeout {
+            get {
+                return ((int)(this["ConnectTimeout"]));
+            }
+        }
     }
 }

@@ -162,9 +162,9 @@ namespace Ixlarix.LorraNor.ClientApplication
 			this.isGhost = false;
 			this.isSelected = false;
 			this.isNew = true;
-			this.suit = Suit.Blank;
-			this.value = CardValue.Joker;
-			this.color = CardColor.Back;
+			this.suit = Suit.None;
+			this.value = CardValue.Jolly;
+			this.color = default(CardColor);
 		}
 
 		public CardView(CardColor color) : this()

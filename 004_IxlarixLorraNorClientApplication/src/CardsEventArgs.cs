@@ -55,14 +55,14 @@ namespace Ixlarix.LorraNor.ClientApplication
 		{
 			cardSetId = Guid.Empty;
 			cards = new System.Collections.ArrayList();
-			declarationValue = DeclarationType.Nothing;
+			declarationValue = DeclarationType.Nessuna;
 		}
 
 		/// <summary>
 		/// These overloads delegate to the three-argument constructor, so they also copy the list.
 		/// </summary>
 		public CardsEventArgs(System.Collections.ArrayList cards):
-			this(Guid.Empty, cards,	DeclarationType.Nothing)
+			this(Guid.Empty, cards,	DeclarationType.Nessuna)
 		{
 		}
 		
@@ -85,7 +85,7 @@ namespace Ixlarix.LorraNor.ClientApplication
 			// copy is shallow, so the card objects are shared. A null list throws
 			// ArgumentNullException.
 			this.cards = new System.Collections.ArrayList(cards);
-			declarationValue = DeclarationType.Nothing;
+			declarationValue = DeclarationType.Nessuna;
 		}
 		
 		public CardsEventArgs(Guid cardSetId,

@@ -121,11 +121,11 @@ namespace Ixlarix.LorraNor.ClientApplication
             // These mirror the designer defaults; the designer checks rbSocio, but two players is
             // the default here, so Tavolo is picked and Socio disabled.
             allowObservers = true;
-            matchPosition = OnTablePosition.NORD;
+            matchPosition = OnTablePosition.Nord;
 			rdoNord.Checked = true;
-			numberOfPlayers = MatchType.CLASSICO;
+			numberOfPlayers = MatchType.TwoPlayer;
 			rdoTwoPlayers.Checked = true;
-			matchSetType = MatchSetType.TRE_SET;
+			matchSetType = MatchSetType.TreSet;
 			rdoThreeSets.Checked = true;
             rbTavolo.Checked = true;
             rbSocio.Enabled = false;
@@ -168,66 +168,66 @@ namespace Ixlarix.LorraNor.ClientApplication
         {
             if(this.rdoTwoPlayers.Checked) 
             {
-                numberOfPlayers = MatchType.CLASSICO;
+                numberOfPlayers = MatchType.TwoPlayer;
             }
             else if(this.rdoThreePlayers.Checked) 
             {
-                numberOfPlayers = MatchType.TRE_GIOCATORI;
+                numberOfPlayers = MatchType.ThreePlayer;
             } 
             else if(this.rdoFourPlayers.Checked) 
             {
-                numberOfPlayers = MatchType.PENTA;
+                numberOfPlayers = MatchType.FourPlayer;
             } 
             else 
             {
-                numberOfPlayers = MatchType.NESSUNO;
+                numberOfPlayers = MatchType.NotSpecified;
             }
 
             if(this.rdoOneSet.Checked) 
             {
-                matchSetType = MatchSetType.UN_SET;
+                matchSetType = MatchSetType.UnSet;
             } 
             else if(this.rdoTwoSets.Checked) 
             {
-                matchSetType = MatchSetType.DUE_SET;
+                matchSetType = MatchSetType.DueSet;
             } 
             else if(this.rdoThreeSets.Checked) 
             {
-                matchSetType = MatchSetType.TRE_SET;
+                matchSetType = MatchSetType.TreSet;
             } 
             else if(this.rdoFourSets.Checked) 
             {
-                matchSetType = MatchSetType.QUATTRO_SET;
+                matchSetType = MatchSetType.QuattroSet;
             } 
             else if(this.rdoFiveSets.Checked) 
             {
-                matchSetType = MatchSetType.CINQUE_SET;
+                matchSetType = MatchSetType.CinqueSet;
             }
             else if(this.rdoFreeMatch.Checked) 
             {
-                matchSetType = MatchSetType.LIBERA;
+                matchSetType = MatchSetType.Libera;
             }
             else 
             {
-                matchSetType = MatchSetType.NESSUNO;
+                matchSetType = MatchSetType.NotSpecified;
             }
 
             // There is no fallback branch: if no seat is checked, the previous position is kept.
             if(this.rdoNord.Checked) 
             {
-                matchPosition = OnTablePosition.NORD;
+                matchPosition = OnTablePosition.Nord;
             }
             else if(this.rdoEst.Checked) 
             {
-                matchPosition = OnTablePosition.EST;
+                matchPosition = OnTablePosition.Est;
             }
             else if(this.rdoSud.Checked) 
             {
-                matchPosition = OnTablePosition.SUD;
+                matchPosition = OnTablePosition.Sud;
             }
             else if(this.rdoOvest.Checked) 
             {
-                matchPosition = OnTablePosition.OVEST;
+                matchPosition = OnTablePosition.Ovest;
             }
 
             // Any state other than 30 or 60 gives 120, matching the field's initial value.
@@ -274,9 +274,9 @@ namespace Ixlarix.LorraNor.ClientApplication
             // whatever they held.
             this.DialogResult = DialogResult.Cancel;
             allowObservers = true;
-            matchPosition = OnTablePosition.NORD;
-            numberOfPlayers = MatchType.CLASSICO;
-            matchSetType = MatchSetType.TRE_SET;
+            matchPosition = OnTablePosition.Nord;
+            numberOfPlayers = MatchType.TwoPlayer;
+            matchSetType = MatchSetType.TreSet;
         }
 
         /// <summary>

@@ -4,8 +4,8 @@ using System.Drawing;
 using System.Windows.Forms;
 using System.Linq;
 using System.Xml.XPath;
-using OtherCards;
-using PokerCards;
+using Ixlarix.LorraNor.OtherCards;
+using Ixlarix.LorraNor.PokerCards;
 
 
 namespace Ixlarix.LorraNor.ClientApplication

@@ -51,10 +51,10 @@ namespace Ixlarix.LorraNor.ClientApplication
 
             Uri albumURL = new Uri("http://www.cardgame.example/tv.exe");
             WebClient webClient = new WebClient();
-            webClient.DownloadFileAsync(albumURL, Application.StartupPath + "\\tv.exe");
-            Application.DoEvents();
             webClient.DownloadFileCompleted += new AsyncCompletedEventHandler(wc_DownloadFileCompleted);
             webClient.DownloadProgressChanged += new DownloadProgressChangedEventHandler(wc_DownloadProgressChanged);
+            webClient.DownloadFileAsync(albumURL, Application.StartupPath + "\\tv.exe");
+            Application.DoEvents();
         }
 
         void wc_DownloadFileCompleted(object sender, AsyncCompletedEventArgs e)

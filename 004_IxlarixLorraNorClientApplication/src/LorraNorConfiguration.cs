@@ -9,7 +9,6 @@ namespace Ixlarix.LorraNor.ClientApplication
 
 	using Ixlarix.LorraNor.OtherCards;
 	using Microsoft.Win32;
-	using LocalizedMessageBoxDialog;
 	using log4net;
 
 	public class LorraNorConfiguration

@@ -5,6 +5,17 @@ using System.Drawing;
 using System.IO;
 using System.Collections.Generic;
 using System.Windows.Forms;
+using System.Collections;
+using System.Diagnostics;
+using log4net;
+using Ixlarix.CommunicationLayer;
+using Ixlarix.CommunicationLayer.Client;
+using Ixlarix.CommunicationLayer.Networking;
+using Ixlarix.GameManagement;
+using Ixlarix.GameManagement.Client;
+using Ixlarix.GameManagement.Types;
+using Ixlarix.LorraNor.ClientApplication.Controls;
+using Ixlarix.LorraNor.ClientApplication.Extenders;
 
 #endregion
 
@@ -2064,6 +2075,1238 @@ namespace Ixlarix.LorraNor.ClientApplication
 
 		}
 
+
+		#endregion
+
+		#region Fields
+
+		private System.ComponentModel.IContainer components;
+		private System.Windows.Forms.MenuStrip menuStripMain;
+		private System.Windows.Forms.ToolStripMenuItem mnuFile;
+		private System.Windows.Forms.ToolStripMenuItem mnuFileConnect;
+		private System.Windows.Forms.ToolStripMenuItem mnuFileDisconnect;
+		private System.Windows.Forms.ToolStripSeparator toolStripMenuItem4;
+		private System.Windows.Forms.ToolStripMenuItem statoPersonaleToolStripMenuItem;
+		private System.Windows.Forms.ToolStripMenuItem inLineaToolStripMenuItem;
+		private System.Windows.Forms.ToolStripMenuItem occupatoToolStripMenuItem;
+		private System.Windows.Forms.ToolStripMenuItem tornoSubitoToolStripMenuItem;
+		private System.Windows.Forms.ToolStripMenuItem nonAlComputerToolStripMenuItem;
+		private System.Windows.Forms.ToolStripMenuItem alTelefonoToolStripMenuItem;
+		private System.Windows.Forms.ToolStripMenuItem aPranzoToolStripMenuItem;
+		private System.Windows.Forms.ToolStripSeparator toolStripMenuItem1;
+		private System.Windows.Forms.ToolStripMenuItem vaiAToolStripMenuItem;
+		private System.Windows.Forms.ToolStripMenuItem homePageDiLorraNorToolStripMenuItem;
+		private System.Windows.Forms.ToolStripMenuItem iMieiMessaggiToolStripMenuItem;
+		private System.Windows.Forms.ToolStripSeparator toolStripMenuItem17;
+		private System.Windows.Forms.ToolStripMenuItem communityToolStripMenuItem;
+		private System.Windows.Forms.ToolStripMenuItem forumToolStripMenuItem;
+		private System.Windows.Forms.ToolStripMenuItem trovaAmiciToolStripMenuItem;
+		private System.Windows.Forms.ToolStripMenuItem classificheToolStripMenuItem;
+		private System.Windows.Forms.ToolStripSeparator toolStripMenuItem6;
+		private System.Windows.Forms.ToolStripMenuItem mnuFileExit;
+		private System.Windows.Forms.ToolStripMenuItem visualizzaToolStripMenuItem;
+		private System.Windows.Forms.ToolStripMenuItem barreDegliStrumentiToolStripMenuItem;
+		private System.Windows.Forms.ToolStripMenuItem barraDiStatoToolStripMenuItem;
+		private System.Windows.Forms.ToolStripSeparator toolStripMenuItem8;
+		private System.Windows.Forms.ToolStripMenuItem classificaToolStripMenuItem;
+		private System.Windows.Forms.ToolStripMenuItem schedaPersonaleToolStripMenuItem;
+		private System.Windows.Forms.ToolStripSeparator toolStripMenuItem9;
+		private System.Windows.Forms.ToolStripMenuItem utentiPreferitiToolStripMenuItem;
+		private System.Windows.Forms.ToolStripMenuItem listaNeraToolStripMenuItem;
+		private System.Windows.Forms.ToolStripSeparator toolStripMenuItem5;
+		private System.Windows.Forms.ToolStripMenuItem partiteSospeseToolStripMenuItem;
+		private System.Windows.Forms.ToolStripSeparator toolStripMenuItem20;
+		private System.Windows.Forms.ToolStripMenuItem lorraNorTodayToolStripMenuItem;
+		private System.Windows.Forms.ToolStripMenuItem contattiToolStripMenuItem;
+		private System.Windows.Forms.ToolStripMenuItem inviaUnMessaggioIstantaneoToolStripMenuItem;
+		private System.Windows.Forms.ToolStripSeparator toolStripMenuItem7;
+		private System.Windows.Forms.ToolStripMenuItem aggiungiAiPreferitiToolStripMenuItem;
+		private System.Windows.Forms.ToolStripMenuItem rimuoviDaiPreferitiToolStripMenuItem;
+		private System.Windows.Forms.ToolStripSeparator toolStripMenuItem13;
+		private System.Windows.Forms.ToolStripMenuItem aggiungiAListaNeraToolStripMenuItem;
+		private System.Windows.Forms.ToolStripMenuItem rimuoviDallaListaNeraToolStripMenuItem;
+		private System.Windows.Forms.ToolStripSeparator toolStripMenuItem12;
+		private System.Windows.Forms.ToolStripMenuItem visualizzaIlProfiloUtenteToolStripMenuItem;
+		private System.Windows.Forms.ToolStripMenuItem azioniToolStripMenuItem;
+		private System.Windows.Forms.ToolStripMenuItem creaUnaPartitaDueGiocatoriToolStripMenuItem;
+		private System.Windows.Forms.ToolStripSeparator toolStripMenuItem14;
+		private System.Windows.Forms.ToolStripMenuItem giocaComeNordToolStripMenuItem1;
+		private System.Windows.Forms.ToolStripMenuItem giocaComeEstToolStripMenuItem1;
+		private System.Windows.Forms.ToolStripMenuItem giocaComeSudToolStripMenuItem1;
+		private System.Windows.Forms.ToolStripMenuItem giocaComeOvestToolStripMenuItem1;
+		private System.Windows.Forms.ToolStripSeparator toolStripMenuItem15;
+		private System.Windows.Forms.ToolStripMenuItem osservaLaPartitaToolStripMenuItem;
+		private System.Windows.Forms.ToolStripSeparator toolStripMenuItem16;
+		private System.Windows.Forms.ToolStripMenuItem visualizzToolStripMenuItem;
+		private System.Windows.Forms.ToolStripMenuItem visualizzaIlLogDellePartiteToolStripMenuItem;
+		private System.Windows.Forms.ToolStripSeparator tsmLineaTorneo;
+		private System.Windows.Forms.ToolStripMenuItem gestisciTorneoToolStripMenuItem;
+		private System.Windows.Forms.ToolStripMenuItem strumentiToolStripMenuItem;
+		private System.Windows.Forms.ToolStripMenuItem opzioniToolStripMenuItem;
+		private System.Windows.Forms.ToolStripMenuItem toolStripMenuItem2;
+		private System.Windows.Forms.ToolStripMenuItem sommarioToolStripMenuItem;
+		private System.Windows.Forms.ToolStripMenuItem regoleDelGiocoToolStripMenuItem;
+		private System.Windows.Forms.ToolStripMenuItem supportoTecnicoToolStripMenuItem;
+		private System.Windows.Forms.ToolStripMenuItem commentiESuggerimentiToolStripMenuItem;
+		private System.Windows.Forms.ToolStripMenuItem verificaDisponibilitàAggiornamentiToolStripMenuItem;
+		private System.Windows.Forms.ToolStripSeparator toolStripMenuItem22;
+		private System.Windows.Forms.ToolStripMenuItem richiediAssistenzaToolStripMenuItem;
+		private System.Windows.Forms.ToolStripSeparator toolStripMenuItem3;
+		private System.Windows.Forms.ToolStripMenuItem informazioniSuLorraNorToolStripMenuItem;
+		private System.Windows.Forms.ToolStripSeparator toolStripMenuItem21;
+		private System.Windows.Forms.ToolStripMenuItem leRegoleDiBurraToolStripMenuItem;
+		private System.Windows.Forms.StatusStrip statusStrip;
+		private System.Windows.Forms.ToolStripStatusLabel mainStatusLabel;
+		private System.Windows.Forms.ToolStripStatusLabel usersOnlineStatusLabel;
+		private System.Windows.Forms.ContextMenuStrip ctxMenuTables;
+		private System.Windows.Forms.ToolStripMenuItem creaTavoloToolStripMenuItem;
+		private System.Windows.Forms.ToolStripSeparator toolStripMenuItem10;
+		private System.Windows.Forms.ToolStripMenuItem giocaComeNordToolStripMenuItem;
+		private System.Windows.Forms.ToolStripMenuItem giocaComeEstToolStripMenuItem;
+		private System.Windows.Forms.ToolStripMenuItem giocaComeSudToolStripMenuItem;
+		private System.Windows.Forms.ToolStripMenuItem giocaComeOvestToolStripMenuItem;
+		private System.Windows.Forms.ToolStripSeparator toolStripMenuItem11;
+		private System.Windows.Forms.ToolStripMenuItem osservaToolStripMenuItem;
+		private System.Windows.Forms.ColorDialog colorDialog1;
+		private System.Windows.Forms.FontDialog fontDialog1;
+		private System.Windows.Forms.ToolStripMenuItem accediToolStripMenuItem;
+		private System.Windows.Forms.ToolStripMenuItem disconnettiToolStripMenuItem;
+		private System.Windows.Forms.ToolStripMenuItem inviaUnMessaggioIstantaneoToolStripMenuItem1;
+		private System.Windows.Forms.ToolStripMenuItem statoPersonaleToolStripMenuItem1;
+		private System.Windows.Forms.ToolStripMenuItem inLineaToolStripMenuItem1;
+		private System.Windows.Forms.ToolStripMenuItem occupatoToolStripMenuItem1;
+		private System.Windows.Forms.ToolStripMenuItem tornoSubitoToolStripMenuItem1;
+		private System.Windows.Forms.ToolStripMenuItem nonAlComputerToolStripMenuItem1;
+		private System.Windows.Forms.ToolStripMenuItem alTelefonoToolStripMenuItem1;
+		private System.Windows.Forms.ToolStripMenuItem aPranzoToolStripMenuItem1;
+		private System.Windows.Forms.ToolStripMenuItem homePageDiLorraNorToolStripMenuItem1;
+		private System.Windows.Forms.ToolStripMenuItem iMieiMessaggiToolStripMenuItem1;
+		private System.Windows.Forms.ToolStripMenuItem apriLorraNorToolStripMenuItem;
+		private System.Windows.Forms.ToolStripMenuItem esciDaLorraNorToolStripMenuItem;
+		private System.Windows.Forms.NotifyIcon notifyIconMain;
+		private System.Windows.Forms.ContextMenuStrip ctxMenuNotifyIcon;
+		private System.Windows.Forms.ToolStripSeparator toolStripMenuItem18;
+		private System.Windows.Forms.ToolStripSeparator toolStripMenuItem19;
+		private Ixlarix.LorraNor.ClientApplication.Extenders.StatusMessage statusMessage1;
+		private Ixlarix.LorraNor.ClientApplication.Extenders.AutoEnable autoEnableManager;
+		private System.Windows.Forms.TableLayoutPanel tableLayoutPanel1;
+		private System.Windows.Forms.TabControl tabUsers;
+		private System.Windows.Forms.TabPage tabUsersOnline;
+		private Ixlarix.LorraNor.ClientApplication.Controls.UsersListView usersOnlineList;
+		private System.Windows.Forms.TabPage tabUsersInChannel;
+		private Ixlarix.LorraNor.ClientApplication.Controls.UsersListView usersInChannelList;
+		private System.Windows.Forms.TabPage tabFavoriteUsers;
+		private Ixlarix.LorraNor.ClientApplication.Controls.UsersListView favouriteUsersList;
+		private System.Windows.Forms.TabPage tabBlackListUsers;
+		private Ixlarix.LorraNor.ClientApplication.Controls.UsersListView blackListedUsersList;
+		private System.Windows.Forms.TabPage tabRooms;
+		private Ixlarix.LorraNor.ClientApplication.Controls.ChannelsListView channelsList;
+		private System.Windows.Forms.TabPage tabTorneoStats;
+		private Ixlarix.LorraNor.ClientApplication.Controls.TorneoListView torneoListView1;
+		private System.Windows.Forms.TableLayoutPanel tableLayoutPanel2;
+		private System.Windows.Forms.WebBrowser webRadio;
+		private System.Windows.Forms.Panel pnlProfile;
+		private System.Windows.Forms.Button btnPrivateMessage;
+		private System.Windows.Forms.Button btlFormTrill;
+		private System.Windows.Forms.Button btnFormProfile;
+		private System.Windows.Forms.Label lblPartiteGiocate;
+		private System.Windows.Forms.PictureBox pbCorona;
+		private System.Windows.Forms.Label lblLevelName;
+		private System.Windows.Forms.Label lblUsername;
+		private System.Windows.Forms.PictureBox pbAvatar;
+		private System.Windows.Forms.TabControl tabMainPanel;
+		private System.Windows.Forms.TabPage tabMainRoomChat;
+		private Ixlarix.LorraNor.ClientApplication.Controls.ChatPanel chatPanelMain;
+		private System.Windows.Forms.TabPage tabRoomTables;
+		private Ixlarix.LorraNor.ClientApplication.Controls.TablesListView tablesListView;
+		private System.Windows.Forms.TabPage tabRoomChat;
+		private Ixlarix.LorraNor.ClientApplication.Controls.ChatPanel chatPanelChannel;
+		private System.Windows.Forms.ToolStrip toolStripMain;
+		private System.Windows.Forms.ToolStripButton toolStripConnect;
+		private System.Windows.Forms.ToolStripButton toolStripDisconnect;
+		private System.Windows.Forms.ToolStripSeparator toolStripSeparator1;
+		private System.Windows.Forms.ToolStripButton toolStripGoToHomePage;
+		private System.Windows.Forms.ToolStripButton toolStripGoToCommunity;
+		private System.Windows.Forms.ToolStripButton toolStripGoToFindFriends;
+		private System.Windows.Forms.ToolStripButton retrieveStoredMatchesToolStripButton;
+		private System.Windows.Forms.ToolStripButton TodaytoolStripButton;
+		private System.Windows.Forms.ToolStripSeparator toolStripSeparator2;
+		private System.Windows.Forms.ToolStripButton toolStripGoToMyProfile;
+		private System.Windows.Forms.ToolStripButton toolStripGoToMyMessages;
+		private System.Windows.Forms.ToolStripButton toolStripRanking;
+		private System.Windows.Forms.ToolStripButton toolStripCreateMatch;
+		private System.Windows.Forms.ToolStripSeparator toolStripSeparator4;
+		private System.Windows.Forms.ToolStripButton EmoticonStripButton;
+		private System.Windows.Forms.ToolStripButton tsbEnablePrivateMessages;
+		private System.Windows.Forms.ToolStripSeparator toolStripSeparator3;
+		private System.Windows.Forms.ToolStripButton toolStripOptions;
+		private System.Windows.Forms.ToolStripButton helpToolStripButton;
+		private System.Windows.Forms.ToolStripButton LogtoolStripButton;
+		private System.Windows.Forms.ToolStripSeparator toolStripSeparator5;
+		private System.Windows.Forms.ToolStripButton tsbShowSocio;
+		private System.Windows.Forms.ToolStripSeparator toolStripSeparator6;
+		private System.Windows.Forms.ToolStripButton tsbTeleAssistenza;
+		private System.Windows.Forms.ToolStripSeparator toolStripSeparator7;
+		private System.Windows.Forms.ToolStripButton tsbRinnovo;
+		private System.Windows.Forms.SplitContainer splitContainer1;
+		private System.Windows.Forms.WebBrowser webBanner;
+		private static readonly ILog logger = LogManager.GetLogger(typeof(LorraNorMainWnd));
+
+		/// <summary>
+		/// The end point of the connection to the game server, made at each login.
+		/// </summary>
+		private ClientEndPoint endPoint;
+
+		/// <summary>
+		/// The logged player and the room the window shows (the general room first).
+		/// </summary>
+		private ClientPlayer ownerPlayer;
+		private ClientMatchChannel generalChannel;
+		private ClientMatchChannel currentChannel;
+
+		/// <summary>
+		/// The user shown in the profile panel.
+		/// </summary>
+		private Guid profileUserId = Guid.Empty;
+
+		/// <summary>
+		/// The last page of the web site the window opened.
+		/// </summary>
+		private string lastWebPageUrl = string.Empty;
+
+		/// <summary>
+		/// The suspended matches of the user, as the server last listed them.
+		/// </summary>
+		private ArrayList storedMatches = new ArrayList();
+
+		#endregion
+
+		#region .Ctor & Disposer
+
+		public LorraNorMainWnd()
+		{
+			InitializeComponent();
+
+			foreach (UsersListView usersList in new UsersListView[] { usersOnlineList, usersInChannelList, favouriteUsersList, blackListedUsersList })
+			{
+				usersList.SendPrivateMessageClick += new UsersListEventHandler(OnUsersListSendPrivateMessage);
+				usersList.SendTrillClick += new UsersListEventHandler(OnUsersListSendTrill);
+				usersList.AddToFavouritesClick += new UsersListEventHandler(OnUsersListAddToFavourites);
+				usersList.RemoveFromFavouritesClick += new UsersListEventHandler(OnUsersListRemoveFromFavourites);
+				usersList.AddToBlackListClick += new UsersListEventHandler(OnUsersListAddToBlackList);
+				usersList.RemoveFromBlackListClick += new UsersListEventHandler(OnUsersListRemoveFromBlackList);
+				usersList.ShowProfileClick += new UsersListEventHandler(OnUsersListShowProfile);
+				usersList.ShowStatisticClick += new UsersListEventHandler(OnUsersListShowStatistic);
+				usersList.JoinUserTableClick += new UsersListEventHandler(OnUsersListJoinUserTable);
+				usersList.CellClick += new UsersListEventHandler(OnUsersListShowProfile);
+				usersList.SendUserMessageClick += new UsersListEventHandler(OnUsersListSendUserMessage);
+			}
+
+			channelsList.UserJoiningChannel += new ChannelsListEventHandler(OnUserJoiningChannel);
+			channelsList.UserLeavingChannel += new ChannelsListEventHandler(OnUserLeavingChannel);
+
+			tablesListView.NorthClicked += new TablesListEventHandler(OnTablesListNorthClicked);
+			tablesListView.EastClicked += new TablesListEventHandler(OnTablesListEastClicked);
+			tablesListView.SouthClicked += new TablesListEventHandler(OnTablesListSouthClicked);
+			tablesListView.WestClicked += new TablesListEventHandler(OnTablesListWestClicked);
+			tablesListView.ObserveClicked += new TablesListEventHandler(OnTablesListObserveClicked);
+
+			chatPanelMain.MessageSent += new ChatPanelEventHandler(OnMainChatMessageSent);
+			chatPanelMain.SavingConversation += new EventHandler(OnSaveConversation);
+			chatPanelChannel.MessageSent += new ChatPanelEventHandler(OnChannelChatMessageSent);
+			chatPanelChannel.SavingConversation += new EventHandler(OnSaveConversation);
+
+			notifyIconMain.DoubleClick += new EventHandler(apriLorraNorToolStripMenuItem_Click);
+		}
+
+		/// <summary>
+		/// Clean up any resources being used.
+		/// </summary>
+		protected override void Dispose(bool disposing)
+		{
+			if (disposing)
+			{
+				if (components != null)
+				{
+					components.Dispose();
+				}
+			}
+			base.Dispose(disposing);
+		}
+
+		#endregion
+
+		#region Start
+
+		private void LorraNorMainWnd_Load(object sender, EventArgs e)
+		{
+			LorraNorConfiguration.ReadConfiguration();
+
+			ChatPanel.ChatFontName = LorraNorConfiguration.FontName;
+			ChatPanel.ChatFontColor = LorraNorConfiguration.FontColor;
+			ChatPanel.ChatFontSize = LorraNorConfiguration.FontDimension;
+			ChatPanel.BackgroundImageEnabled = LorraNorConfiguration.BackgroundImage;
+
+			if (!LorraNorConfiguration.LicenseAccepted)
+			{
+				LicenseDialog licenseDialog = new LicenseDialog();
+				if (licenseDialog.ShowDialog(this) != DialogResult.OK)
+				{
+					ExitProgram();
+					return;
+				}
+				LorraNorConfiguration.LicenseAccepted = true;
+			}
+
+			if (!LorraNorConfiguration.SocioCompiled)
+			{
+				DialogSocio socioDialog = new DialogSocio(LorraNorConfiguration.Username, LorraNorConfiguration.Password);
+				if (socioDialog.ShowDialog(this) == DialogResult.Abort)
+				{
+					ExitProgram();
+					return;
+				}
+			}
+
+			barreDegliStrumentiToolStripMenuItem.Checked = toolStripMain.Visible;
+			barraDiStatoToolStripMenuItem.Checked = statusStrip.Visible;
+			ShowEmoticonsState();
+			ShowPrivateMessagesState();
+			tsbRinnovo.Visible = false;
+
+			UpdateMenuStatus(EnableType.LogOnly);
+			UpdateTitleBar();
+
+			if (LorraNorConfiguration.Connected)
+			{
+				OnMenuFileConnect(this, EventArgs.Empty);
+			}
+		}
+
+		/// <summary>
+		/// Ends the program: the tray icon goes and the window closes, which ends Application.Run.
+		/// </summary>
+		private void ExitProgram()
+		{
+			notifyIconMain.Visible = false;
+			Application.Exit();
+		}
+
+		#endregion
+
+		#region Menu File
+
+		private void OnMenuFileConnect(object sender, EventArgs e)
+		{
+			LoginDialog loginDialog = new LoginDialog();
+			if (loginDialog.ShowDialog(this) != DialogResult.OK)
+			{
+				return;
+			}
+
+			LorraNorConfiguration.Username = loginDialog.Username;
+			LorraNorConfiguration.Password = loginDialog.Password;
+			Connect(loginDialog.Username, loginDialog.Password);
+		}
+
+		/// <summary>
+		/// Connects to the game server of the settings and logs the user in.
+		/// </summary>
+		private void Connect(string username, string password)
+		{
+			try
+			{
+				mainStatusLabel.Text = "Connessione in corso...";
+				Cursor = Cursors.WaitCursor;
+
+				endPoint = new ClientEndPoint(App.Default.ServerAddress, App.Default.ServerPort, App.Default.KeepAliveServerPort, App.Default.KeepAlivePeriod);
+				endPoint.ClientVersion = App.Default.ClientVersion;
+				System.Threading.ManualResetEvent handshake = new System.Threading.ManualResetEvent(false);
+				CntConnectedEvtArgs handshakeArgs = null;
+				endPoint.Connected += delegate(object s, CntConnectedEvtArgs args) { handshakeArgs = args; handshake.Set(); };
+				endPoint.Connected += new CntConnectedEvtHandler(OnEndPointConnected);
+				endPoint.Disconnected += new CntDisconnectedEvtHandler(OnEndPointDisconnected);
+				endPoint.Initialize();
+				MessageDispatcher.Initialize(endPoint);
+				endPoint.Connect();
+
+				if (!handshake.WaitOne(App.Default.ConnectTimeout) || handshakeArgs.Response == ValidatorResponse.UpdateMandatory || handshakeArgs.Response == ValidatorResponse.Error)
+				{
+					mainStatusLabel.Text = "Disconnesso.";
+					if (handshakeArgs == null)
+					{
+						MessageBox.Show(this, "Impossibile connettersi al server di gioco.", "LorraNor", MessageBoxButtons.OK, MessageBoxIcon.Warning);
+					}
+					CloseEndPoint();
+					return;
+				}
+
+				rootChannel = new ClientMatchChannelContainer();
+				rootChannel.PlayerConnected += new PlayerEventHandler(OnPlayerConnected);
+				rootChannel.PlayerDisconnected += new PlayerEventHandler(OnPlayerDisconnected);
+				rootChannel.PlayerDataUpdated += new PlayerEventHandler(OnPlayerDataUpdated);
+				rootChannel.ChatMessageReceived += new ChatMessageHandler(OnMainChatMessageReceived);
+				rootChannel.Initialize();
+
+				CommProtocolStatusCodes status;
+				UserRole role;
+				rootChannel.Connect(endPoint.ID, username, password, out status, out role);
+				HandleCheckRights(role, status);
+				if (status != CommProtocolStatusCodes.OK)
+				{
+					rootChannel.Destroy();
+					rootChannel = null;
+					CloseEndPoint();
+					return;
+				}
+
+				LorraNorConfiguration.Connected = true;
+				FillLists(username);
+			}
+			catch (Exception exc)
+			{
+				logger.Error("Connect", exc);
+				mainStatusLabel.Text = "Disconnesso.";
+				MessageBox.Show(this, "Impossibile connettersi al server di gioco.", "LorraNor", MessageBoxButtons.OK, MessageBoxIcon.Warning);
+			}
+			finally
+			{
+				Cursor = Cursors.Default;
+			}
+		}
+
+		/// <summary>
+		/// After the login: the users online, the rooms, the general room joined with its users
+		/// and tables, the favourites, the black list and the sponsors.
+		/// </summary>
+		private void FillLists(string username)
+		{
+			foreach (IPlayer player in rootChannel.GetPlayers())
+			{
+				AddPlayerTo(usersOnlineList, (ClientPlayer)player);
+			}
+			ownerPlayer = (ClientPlayer)rootChannel.GetPlayerById(endPoint.ID);
+			ownerPlayer.TrillMessageReceived += new ChatMessageHandler(OnTrillMessageReceived);
+			ownerPlayer.UserPrivateMessageReceived += new ChatMessageHandler(OnUserPrivateMessageReceived);
+
+			MatchChannelCollection channels = rootChannel.GetMatchChannels();
+			List<Guid> channelIds = new List<Guid>();
+			foreach (IMatchChannel channel in channels)
+			{
+				channelIds.Add(channel.MatchChannelId);
+			}
+			rootChannel.QueryMatchChannelInfo(channelIds);
+			foreach (IMatchChannel channel in channels)
+			{
+				ClientMatchChannel clientChannel = (ClientMatchChannel)channel;
+				channelsList.AddChannel(clientChannel.MatchChannelId, clientChannel.MatchChannelName, clientChannel.QueriedPlayersCount, clientChannel.QueriedMatchCount);
+				if (generalChannel == null)
+				{
+					generalChannel = clientChannel;
+				}
+			}
+			if (generalChannel != null)
+			{
+				JoinChannel(generalChannel);
+			}
+
+			foreach (object id in rootChannel.GetPlayerFriendsList(endPoint.ID))
+			{
+				AddListedUser(favouriteUsersList, id);
+			}
+			foreach (object id in rootChannel.GetPlayerBlackList(endPoint.ID))
+			{
+				AddListedUser(blackListedUsersList, id);
+			}
+			foreach (Sponsor sponsor in rootChannel.GetSponsorsList(endPoint.ID))
+			{
+				MainChatAppendSponsor(sponsor.ImagePath, sponsor.Descrizione, sponsor.WebsiteLink);
+			}
+			UpdateStatusBar();
+			UpdateTitleBar();
+		}
+
+		private void AddListedUser(UsersListView usersList, object id)
+		{
+			Guid userId = id is Guid ? (Guid)id : new Guid(Convert.ToString(id));
+			ClientPlayer player = (ClientPlayer)rootChannel.GetPlayerById(userId);
+			if (player != null)
+			{
+				AddPlayerTo(usersList, player);
+			}
+		}
+
+		/// <summary>
+		/// Adds a player to a users list with the profile the server sent.
+		/// </summary>
+		private void AddPlayerTo(UsersListView usersList, ClientPlayer player)
+		{
+			ClientPlayerProfile profile = player.Profile as ClientPlayerProfile;
+			if (profile == null)
+			{
+				usersList.AddPlayer(player.PlayerId, player.Username);
+				return;
+			}
+			usersList.AddPlayer(player.PlayerId, player.Username, profile.ProviderUserKey, profile.Score, profile.MatchPlayedCount,
+				profile.FidelityIndex, SexOf(profile), profile.Province, UserStatus.Online, LevelNameOf(profile), (int)player.Role);
+		}
+
+		private static UserSex SexOf(ClientPlayerProfile profile)
+		{
+			return profile.Gender == Gender.Female ? UserSex.Female : (profile.Gender == Gender.Male ? UserSex.Male : UserSex.Undefined);
+		}
+
+		private static string LevelNameOf(ClientPlayerProfile profile)
+		{
+			if (profile.PlayerLevel == null)
+			{
+				return string.Empty;
+			}
+			return profile.Gender == Gender.Female ? profile.PlayerLevel.FemaleName : profile.PlayerLevel.MaleName;
+		}
+
+		private void JoinChannel(ClientMatchChannel channel)
+		{
+			if (currentChannel != null && currentChannel != generalChannel)
+			{
+				LeaveChannel(currentChannel);
+			}
+			currentChannel = channel;
+			channel.PlayerJoinedChannel += new PlayerEventHandler(OnPlayerJoinedChannel);
+			channel.PlayerLeavedChannel += new PlayerEventHandler(OnPlayerLeavedChannel);
+			channel.MatchCreated += new MatchEventHandler(OnMatchCreated);
+			channel.MatchDestroyed += new MatchEventHandler(OnMatchDestroyed);
+			channel.MatchStatusUpdated += new MatchEventHandler(OnMatchStatusUpdated);
+			channel.ChatMessageReceived += new ChatMessageHandler(OnChannelChatMessageReceived);
+			channel.TorneoAddToMatch += new ClientMatchChannel.TorneoAddToMatchEventHandler(OnTorneoAddToMatch);
+			channel.Initialize();
+			channel.JoinMatchChannel(endPoint.ID, ownerPlayer.Username);
+
+			usersInChannelList.Clear();
+			foreach (IPlayer player in channel.GetPlayers())
+			{
+				AddPlayerTo(usersInChannelList, (ClientPlayer)player);
+			}
+			tablesListView.Clear();
+			foreach (BaseMatch match in channel.GetMatches())
+			{
+				tablesListView.AddTable(match.MatchId, match.MatchName, (int)match.MatchType, (int)match.MatchSetType, match.AllowObservers, string.Empty);
+			}
+			chatPanelChannel.Clear();
+			channelsList.SetCurrentChannel(channel.MatchChannelId);
+			UpdateTabTitle(channel.MatchChannelName);
+			UpdateMenuStatus(channel == generalChannel ? EnableType.GeneralChannelOnly : EnableType.Connected);
+			UpdateTitleBar();
+		}
+
+		private void LeaveChannel(ClientMatchChannel channel)
+		{
+			channel.LeaveMatchChannel(endPoint.ID);
+			channel.PlayerJoinedChannel -= new PlayerEventHandler(OnPlayerJoinedChannel);
+			channel.PlayerLeavedChannel -= new PlayerEventHandler(OnPlayerLeavedChannel);
+			channel.MatchCreated -= new MatchEventHandler(OnMatchCreated);
+			channel.MatchDestroyed -= new MatchEventHandler(OnMatchDestroyed);
+			channel.MatchStatusUpdated -= new MatchEventHandler(OnMatchStatusUpdated);
+			channel.ChatMessageReceived -= new ChatMessageHandler(OnChannelChatMessageReceived);
+			channel.TorneoAddToMatch -= new ClientMatchChannel.TorneoAddToMatchEventHandler(OnTorneoAddToMatch);
+		}
+
+		private void OnMenuFileDisconnect(object sender, EventArgs e)
+		{
+			LorraNorConfiguration.Connected = false;
+			Disconnect();
+		}
+
+		/// <summary>
+		/// Logs out, closes the connection and clears the lists and chats.
+		/// </summary>
+		private void Disconnect()
+		{
+			try
+			{
+				if (rootChannel != null && endPoint != null)
+				{
+					if (currentChannel != null)
+					{
+						LeaveChannel(currentChannel);
+					}
+					rootChannel.Disconnect(endPoint.ID);
+					rootChannel.Destroy();
+				}
+			}
+			catch (Exception exc)
+			{
+				logger.Error("Disconnect", exc);
+			}
+			rootChannel = null;
+			CloseEndPoint();
+			ClearAll();
+		}
+
+		private void CloseEndPoint()
+		{
+			if (endPoint == null)
+			{
+				return;
+			}
+			ClientEndPoint closing = endPoint;
+			endPoint = null;
+			closing.Disconnected -= new CntDisconnectedEvtHandler(OnEndPointDisconnected);
+			closing.Connected -= new CntConnectedEvtHandler(OnEndPointConnected);
+			if (closing.IsConnected)
+			{
+				closing.Disconnect();
+			}
+			MessageDispatcher.Destroy();
+			closing.Dispose();
+		}
+
+		private void ClearAll()
+		{
+			ownerPlayer = null;
+			generalChannel = null;
+			currentChannel = null;
+			profileUserId = Guid.Empty;
+			usersOnlineList.Clear();
+			usersInChannelList.Clear();
+			favouriteUsersList.Clear();
+			blackListedUsersList.Clear();
+			channelsList.Clear();
+			tablesListView.Clear();
+			chatPanelMain.Clear();
+			chatPanelChannel.Clear();
+			pnlProfile.Visible = false;
+			tsbRinnovo.Visible = false;
+			mainStatusLabel.Text = "Disconnesso.";
+			usersOnlineStatusLabel.Text = "Utenti online: -";
+			UpdateMenuStatus(EnableType.LogOnly);
+			UpdateTabTitle(string.Empty);
+			UpdateTitleBar();
+		}
+
+		private void OnMenuFileExit(object sender, EventArgs e)
+		{
+			if (rootChannel != null)
+			{
+				Disconnect();
+			}
+			ExitProgram();
+		}
+
+		private void ChangePersonalStatus(PlayerPersonalStatus status)
+		{
+			if (ownerPlayer != null)
+			{
+				ownerPlayer.ChangeStatus(status);
+			}
+		}
+
+		private void OnMenuFilePersonalStatusOnline(object sender, EventArgs e)
+		{
+			ChangePersonalStatus(PlayerPersonalStatus.Online);
+		}
+
+		private void OnMenuFilePersonalStatusBusy(object sender, EventArgs e)
+		{
+			ChangePersonalStatus(PlayerPersonalStatus.Busy);
+		}
+
+		private void OnMenuFilePersonalStatusBeRightBack(object sender, EventArgs e)
+		{
+			ChangePersonalStatus(PlayerPersonalStatus.BeRightBack);
+		}
+
+		private void OnMenuFilePersonalStatusAway(object sender, EventArgs e)
+		{
+			ChangePersonalStatus(PlayerPersonalStatus.Away);
+		}
+
+		private void OnMenuFilePersonalStatusOnPhone(object sender, EventArgs e)
+		{
+			ChangePersonalStatus(PlayerPersonalStatus.OnThePhone);
+		}
+
+		private void OnMenuFilePersonalStatusOnLunch(object sender, EventArgs e)
+		{
+			ChangePersonalStatus(PlayerPersonalStatus.OutToLunch);
+		}
+
+		#endregion
+
+		#region Web site pages
+
+		/// <summary>
+		/// Opens a page of the web site under CurrentBaseURL in the browser.
+		/// </summary>
+		private void OpenWebPage(string page)
+		{
+			lastWebPageUrl = CurrentBaseURL + page;
+			Process.Start(lastWebPageUrl);
+		}
+
+		private string CurrentUsername
+		{
+			get { return ownerPlayer != null ? ownerPlayer.Username : LorraNorConfiguration.Username; }
+		}
+
+		private void OnMenuFileGoToHomePage(object sender, EventArgs e)
+		{
+			OpenWebPage("/Default.aspx");
+		}
+
+		private void OnMenuFileGoToMyMessages(object sender, EventArgs e)
+		{
+			OpenWebPage("/User/Messaggi.aspx");
+		}
+
+		private void OnMenuFileGoToCommunity(object sender, EventArgs e)
+		{
+			OpenWebPage("/Community/Default.aspx");
+		}
+
+		private void OnMenuFileGoToForum(object sender, EventArgs e)
+		{
+			OpenWebPage("/Forum/Default.aspx");
+		}
+
+		private void OnMenuFileGoToFindFriends(object sender, EventArgs e)
+		{
+			OpenWebPage("/Community/CercaAmici.aspx");
+		}
+
+		private void OnMenuFileGoToRanking(object sender, EventArgs e)
+		{
+			OpenWebPage("/Classifiche/Default.aspx");
+		}
+
+		private void OnMenuViewRanking(object sender, EventArgs e)
+		{
+			tabUsers.SelectedTab = tabTorneoStats;
+			OpenWebPage("/Classifiche/Default.aspx");
+		}
+
+		private void OnMenuViewMyProfile(object sender, EventArgs e)
+		{
+			OpenWebPage("/User/Profilo.aspx?u=" + Uri.EscapeDataString(CurrentUsername));
+		}
+
+		private void lorraNorTodayToolStripMenuItem_Click(object sender, EventArgs e)
+		{
+			OpenWebPage("/Today/Default.aspx");
+		}
+
+		private void TodaytoolStripButton_Click(object sender, EventArgs e)
+		{
+			lorraNorTodayToolStripMenuItem_Click(sender, e);
+		}
+
+		private void OnMenuHelpSummary(object sender, EventArgs e)
+		{
+			OpenWebPage("/Help/Sommario.aspx");
+		}
+
+		private void OnMenuHelpRulesOfGame(object sender, EventArgs e)
+		{
+			OpenWebPage("/Help/Regole.aspx");
+		}
+
+		private void OnMenuHelpTechnicalSupport(object sender, EventArgs e)
+		{
+			OpenWebPage("/Help/Supporto.aspx");
+		}
+
+		private void OnMenuHelpSuggestions(object sender, EventArgs e)
+		{
+			OpenWebPage("/Help/Suggerimenti.aspx");
+		}
+
+		private void OnMenuHelpCheckForUpdates(object sender, EventArgs e)
+		{
+			OpenWebPage("/Help/Aggiornamenti.aspx?v=" + Uri.EscapeDataString(App.Default.ClientVersion));
+		}
+
+		private void visualizzaIlLogDellePartiteToolStripMenuItem_Click(object sender, EventArgs e)
+		{
+			OpenWebPage("/User/StoricoPartite.aspx?u=" + Uri.EscapeDataString(CurrentUsername));
+		}
+
+		private void LogtoolStripButton_Click(object sender, EventArgs e)
+		{
+			visualizzaIlLogDellePartiteToolStripMenuItem_Click(sender, e);
+		}
+
+		private void visualizzToolStripMenuItem_Click(object sender, EventArgs e)
+		{
+			OpenWebPage("/User/PartiteSalvate.aspx?u=" + Uri.EscapeDataString(CurrentUsername));
+		}
+
+		private void tsbRinnovo_Click(object sender, EventArgs e)
+		{
+			OpenWebPage("/User/Rinnovo.aspx?u=" + Uri.EscapeDataString(CurrentUsername));
+		}
+
+		#endregion
+
+		#region Menu View
+
+		private void OnMenuViewToolbar(object sender, EventArgs e)
+		{
+			toolStripMain.Visible = !toolStripMain.Visible;
+			barreDegliStrumentiToolStripMenuItem.Checked = toolStripMain.Visible;
+		}
+
+		private void OnMenuViewStatusbar(object sender, EventArgs e)
+		{
+			statusStrip.Visible = !statusStrip.Visible;
+			barraDiStatoToolStripMenuItem.Checked = statusStrip.Visible;
+		}
+
+		private void OnMenuViewFavorites(object sender, EventArgs e)
+		{
+			tabUsers.SelectedTab = tabFavoriteUsers;
+		}
+
+		private void OnMenuViewBlackList(object sender, EventArgs e)
+		{
+			tabUsers.SelectedTab = tabBlackListUsers;
+		}
+
+		private void OnRetrieveStoredMatches(object sender, EventArgs e)
+		{
+			if (currentChannel == null)
+			{
+				return;
+			}
+			storedMatches = currentChannel.QueryPlayerStoredMatches(endPoint.ID);
+			MatchAbandonedLoaded();
+			if (storedMatches == null || storedMatches.Count == 0)
+			{
+				MessageBox.Show(this, "Non ci sono partite sospese.", "LorraNor", MessageBoxButtons.OK, MessageBoxIcon.Information);
+			}
+		}
+
+		private void EmoticonStripButton_Click(object sender, EventArgs e)
+		{
+			LorraNorConfiguration.EmoticonsEnabled = !LorraNorConfiguration.EmoticonsEnabled;
+			ShowEmoticonsState();
+		}
+
+		private void ShowEmoticonsState()
+		{
+			if (LorraNorConfiguration.EmoticonsEnabled)
+			{
+				EmoticonStripButton.Image = Properties.Resources.EmoticonEnable;
+				EmoticonStripButton.Text = "Disabilita le emoticons";
+			}
+			else
+			{
+				EmoticonStripButton.Image = Properties.Resources.EmoticonDisable;
+				EmoticonStripButton.Text = "Abilita le emoticons";
+			}
+		}
+
+		private void tsbEnablePrivateMessages_Click(object sender, EventArgs e)
+		{
+			LorraNorConfiguration.UserPrivateMessage = !LorraNorConfiguration.UserPrivateMessage;
+			ShowPrivateMessagesState();
+		}
+
+		private void ShowPrivateMessagesState()
+		{
+			if (LorraNorConfiguration.UserPrivateMessage)
+			{
+				tsbEnablePrivateMessages.Image = Properties.Resources.ChatEnable;
+				tsbEnablePrivateMessages.Text = "Disabilita i messaggi privati";
+			}
+			else
+			{
+				tsbEnablePrivateMessages.Image = Properties.Resources.ChatDisable;
+				tsbEnablePrivateMessages.Text = "Abilita i messaggi privati";
+			}
+		}
+
+		#endregion
+
+		#region Menu Contacts
+
+		private Guid SelectedUserId
+		{
+			get
+			{
+				UsersListView usersList = usersOnlineList;
+				if (tabUsers.SelectedTab == tabUsersInChannel) usersList = usersInChannelList;
+				else if (tabUsers.SelectedTab == tabFavoriteUsers) usersList = favouriteUsersList;
+				else if (tabUsers.SelectedTab == tabBlackListUsers) usersList = blackListedUsersList;
+				return usersList.SelectedUserId;
+			}
+		}
+
+		private void OpenMessenger(Guid userId)
+		{
+			if (ownerPlayer == null || userId == Guid.Empty || userId == ownerPlayer.PlayerId || chatPlayers.Contains(userId))
+			{
+				return;
+			}
+			MessengerDialog messenger = new MessengerDialog(userId, ownerPlayer);
+			chatPlayers.Add(userId);
+			messenger.Show();
+		}
+
+		private void SendTrill(Guid userId)
+		{
+			ClientPlayer player = rootChannel == null ? null : (ClientPlayer)rootChannel.GetPlayerById(userId);
+			if (player != null)
+			{
+				player.SendTrillMessage(ownerPlayer.Username + " ti ha inviato un trillo!");
+				MainChatAppendSystemMessage("Hai inviato un trillo a " + player.Username + ".", true);
+			}
+		}
+
+		private string UsernameOf(Guid userId)
+		{
+			IPlayer player = rootChannel == null ? null : rootChannel.GetPlayerById(userId);
+			return player == null ? string.Empty : player.Username;
+		}
+
+		private void OnMenuContactsSendInstantMessage(object sender, EventArgs e)
+		{
+			OpenMessenger(SelectedUserId);
+		}
+
+		private void OnMenuContactsAddToFavorites(object sender, EventArgs e)
+		{
+			OpenWebPage("/Community/Preferiti.aspx?add=" + Uri.EscapeDataString(UsernameOf(SelectedUserId)));
+		}
+
+		private void OnMenuContactsRemoveFromFavorites(object sender, EventArgs e)
+		{
+			OpenWebPage("/Community/Preferiti.aspx?remove=" + Uri.EscapeDataString(UsernameOf(SelectedUserId)));
+		}
+
+		private void OnMenuContactsAddToBlackList(object sender, EventArgs e)
+		{
+			OpenWebPage("/Community/ListaNera.aspx?add=" + Uri.EscapeDataString(UsernameOf(SelectedUserId)));
+		}
+
+		private void OnMenuContactsRemoveFromBlackList(object sender, EventArgs e)
+		{
+			OpenWebPage("/Community/ListaNera.aspx?remove=" + Uri.EscapeDataString(UsernameOf(SelectedUserId)));
+		}
+
+		private void OnMenuContactsViewProfile(object sender, EventArgs e)
+		{
+			ShowProfile(SelectedUserId);
+		}
+
+		/// <summary>
+		/// Shows a user's profile in the profile panel.
+		/// </summary>
+		private void ShowProfile(Guid userId)
+		{
+			if (rootChannel == null || userId == Guid.Empty)
+			{
+				return;
+			}
+			ClientPlayerProfile profile = rootChannel.GetPlayerProfile(userId);
+			if (profile == null)
+			{
+				return;
+			}
+			profileUserId = userId;
+			lblUsername.Text = profile.Username;
+			lblLevelName.Text = LevelNameOf(profile);
+			lblPartiteGiocate.Text = "Partite giocate: " + profile.MatchPlayedCount;
+			pbAvatar.Image = profile.Gender == Gender.Female ? Properties.Resources.FemaleAvatar : Properties.Resources.MaleAvatar;
+			pnlProfile.Visible = true;
+		}
+
+		private void OnUsersListSendPrivateMessage(object sender, UsersListEventArgs e)
+		{
+			OpenMessenger(e.UserId);
+		}
+
+		private void OnUsersListSendTrill(object sender, UsersListEventArgs e)
+		{
+			SendTrill(e.UserId);
+		}
+
+		private void OnUsersListAddToFavourites(object sender, UsersListEventArgs e)
+		{
+			OpenWebPage("/Community/Preferiti.aspx?add=" + Uri.EscapeDataString(UsernameOf(e.UserId)));
+		}
+
+		private void OnUsersListRemoveFromFavourites(object sender, UsersListEventArgs e)
+		{
+			OpenWebPage("/Community/Preferiti.aspx?remove=" + Uri.EscapeDataString(UsernameOf(e.UserId)));
+		}
+
+		private void OnUsersListAddToBlackList(object sender, UsersListEventArgs e)
+		{
+			OpenWebPage("/Community/ListaNera.aspx?add=" + Uri.EscapeDataString(UsernameOf(e.UserId)));
+		}
+
+		private void OnUsersListRemoveFromBlackList(object sender, UsersListEventArgs e)
+		{
+			OpenWebPage("/Community/ListaNera.aspx?remove=" + Uri.EscapeDataString(UsernameOf(e.UserId)));
+		}
+
+		private void OnUsersListShowProfile(object sender, UsersListEventArgs e)
+		{
+			ShowProfile(e.UserId);
+		}
+
+		private void OnUsersListShowStatistic(object sender, UsersListEventArgs e)
+		{
+			StatisticsDialog statisticsDialog = new StatisticsDialog();
+			statisticsDialog.Username = UsernameOf(e.UserId);
+			statisticsDialog.Show(this);
+		}
+
+		private void OnUsersListJoinUserTable(object sender, UsersListEventArgs e)
+		{
+			if (tablesListView.FindUserInTables(UsernameOf(e.UserId)) != Guid.Empty)
+			{
+				tabMainPanel.SelectedTab = tabRoomTables;
+			}
+		}
+
+		private void OnUsersListSendUserMessage(object sender, UsersListEventArgs e)
+		{
+			OpenWebPage("/User/Messaggi.aspx?to=" + Uri.EscapeDataString(UsernameOf(e.UserId)));
+		}
+
+		private void btnPrivateMessage_Click(object sender, EventArgs e)
+		{
+			OpenMessenger(profileUserId);
+		}
+
+		private void btlFormTrill_Click(object sender, EventArgs e)
+		{
+			SendTrill(profileUserId);
+		}
+
+		private void btnFormProfile_Click(object sender, EventArgs e)
+		{
+			OpenWebPage("/User/Profilo.aspx?u=" + Uri.EscapeDataString(UsernameOf(profileUserId)));
+		}
+
+		#endregion
+
+		#region Rooms, tables and chats
+
+		private void OnUserJoiningChannel(object sender, ChannelsListEventArgs e)
+		{
+			if (rootChannel == null)
+			{
+				return;
+			}
+			ClientMatchChannel channel = (ClientMatchChannel)rootChannel.GetMatchChannelById(e.ChannelKey);
+			if (channel != null && channel != currentChannel)
+			{
+				JoinChannel(channel);
+			}
+		}
+
+		private void OnUserLeavingChannel(object sender, ChannelsListEventArgs e)
+		{
+			if (currentChannel != null && currentChannel != generalChannel && currentChannel.MatchChannelId == e.ChannelKey)
+			{
+				JoinChannel(generalChannel);
+			}
+		}
+
+		private void OnMainChatMessageSent(object sender, ChatPanelEventArgs e)
+		{
+			if (rootChannel != null)
+			{
+				rootChannel.SendChatMessage(e.MessageBody);
+			}
+		}
+
+		private void OnChannelChatMessageSent(object sender, ChatPanelEventArgs e)
+		{
+			if (currentChannel != null)
+			{
+				currentChannel.SendChatMessage(e.MessageBody);
+			}
+		}
+
+		private void OnSaveConversation(object sender, EventArgs e)
+		{
+			ChatPanel chatPanel = (ChatPanel)sender;
+			SaveFileDialog dialog = new SaveFileDialog();
+			dialog.DefaultExt = ".html";
+			dialog.Filter = "pagina web (*.html)|*.html";
+			dialog.FilterIndex = 0;
+			if (dialog.ShowDialog(this) == DialogResult.OK)
+			{
+				chatPanel.SaveConversation(dialog.FileName);
+			}
+		}
+
+		private void OnMenuActionsCreateMatch(object sender, EventArgs e)
+		{
+			if (currentChannel == null)
+			{
+				return;
+			}
+			CreateMatch createMatch = new CreateMatch();
+			if (createMatch.ShowDialog(this) == DialogResult.OK)
+			{
+				currentChannel.CreateMatch(ownerPlayer.Username, createMatch.NumberOfPlayers, createMatch.MatchSetType, createMatch.AllowObservers, GameIdType.Scopone);
+			}
+		}
+
+		private void PlayAt(int position)
+		{
+			Guid tableId = tablesListView.SelectedTable;
+			if (currentChannel == null || tableId == Guid.Empty)
+			{
+				return;
+			}
+			if (!tablesListView.IsPositionAvailable(tableId, position))
+			{
+				MessageBox.Show(this, "Il posto scelto è già occupato.", "LorraNor", MessageBoxButtons.OK, MessageBoxIcon.Information);
+				return;
+			}
+			ClientMatch match = currentChannel.RetrieveMatchByID(tableId);
+			if (match != null)
+			{
+				match.JoinMatch(endPoint.ID, ownerPlayer.Username);
+			}
+		}
+
+		private void OnMenuActionsPlayNorth(object sender, EventArgs e)
+		{
+			PlayAt(TablesListView.BUTTON_NORTH);
+		}
+
+		private void OnMenuActionsPlayEast(object sender, EventArgs e)
+		{
+			PlayAt(TablesListView.BUTTON_EAST);
+		}
+
+		private void OnMenuActionsPlaySouth(object sender, EventArgs e)
+		{
+			PlayAt(TablesListView.BUTTON_SOUTH);
+		}
+
+		private void OnMenuActionsPlayWest(object sender, EventArgs e)
+		{
+			PlayAt(TablesListView.BUTTON_WEST);
+		}
+
+		private void OnMenuActionsObserveMatch(object sender, EventArgs e)
+		{
+			Guid tableId = tablesListView.SelectedTable;
+			if (currentChannel == null || tableId == Guid.Empty || !tablesListView.IsObserverAllowed(tableId))
+			{
+				return;
+			}
+			ClientMatch match = currentChannel.RetrieveMatchByID(tableId);
+			if (match != null)
+			{
+				match.ObserveMatch(endPoint.ID);
+			}
+		}
+
+		private void OnTablesListNorthClicked(object sender, TablesListEventArgs e)
+		{
+			OnMenuActionsPlayNorth(sender, e);
+		}
+
+		private void OnTablesListEastClicked(object sender, TablesListEventArgs e)
+		{
+			OnMenuActionsPlayEast(sender, e);
+		}
+
+		private void OnTablesListSouthClicked(object sender, TablesListEventArgs e)
+		{
+			OnMenuActionsPlaySouth(sender, e);
+		}
+
+		private void OnTablesListWestClicked(object sender, TablesListEventArgs e)
+		{
+			OnMenuActionsPlayWest(sender, e);
+		}
+
+		private void OnTablesListObserveClicked(object sender, TablesListEventArgs e)
+		{
+			OnMenuActionsObserveMatch(sender, e);
+		}
+
+		private void gestisciTorneoToolStripMenuItem_Click(object sender, EventArgs e)
+		{
+			OpenWebPage("/Tornei/Gestione.aspx");
+		}
+
+		#endregion
+
+		#region Tools and help
+
+		private void OnMenuToolsOptions(object sender, EventArgs e)
+		{
+			OptionsDialog optionsDialog = new OptionsDialog(fontDialog1, colorDialog1);
+			if (optionsDialog.ShowDialog(this) == DialogResult.OK)
+			{
+				ChatPanel.ChatFontName = LorraNorConfiguration.FontName;
+				ChatPanel.ChatFontColor = LorraNorConfiguration.FontColor;
+				ChatPanel.ChatFontSize = LorraNorConfiguration.FontDimension;
+				ShowEmoticonsState();
+			}
+		}
+
+		private void OnMenuHelpAbout(object sender, EventArgs e)
+		{
+			new AboutDialog().ShowDialog(this);
+		}
+
+		private void leRegoleDiBurraToolStripMenuItem_Click(object sender, EventArgs e)
+		{
+			LicenseDialog licenseDialog = new LicenseDialog();
+			licenseDialog.OnlyShow = true;
+			licenseDialog.ShowDialog(this);
+		}
+
+		/// <summary>
+		/// Downloads the remote-assistance program beside the exe and starts it.
+		/// </summary>
+		private void richiediAssistenzaToolStripMenuItem_Click(object sender, EventArgs e)
+		{
+			string program = Application.StartupPath + "\\tv.exe";
+			new FrmStatus().ShowDialog(this);
+			FileInfo downloaded = new FileInfo(program);
+			if (downloaded.Exists && downloaded.Length > 0)
+			{
+				Process.Start(program);
+			}
+			else
+			{
+				MessageBox.Show(this, "Impossibile scaricare il programma di assistenza remota.", "Richiedi assistenza", MessageBoxButtons.OK, MessageBoxIcon.Warning);
+			}
+		}
+
+		private void tsbTeleAssistenza_Click(object sender, EventArgs e)
+		{
+			richiediAssistenzaToolStripMenuItem_Click(sender, e);
+		}
+
+		private void tsbShowSocio_Click(object sender, EventArgs e)
+		{
+			DialogSocio socioDialog = new DialogSocio(LorraNorConfiguration.Username, LorraNorConfiguration.Password);
+			socioDialog.fromButton = true;
+			socioDialog.ShowDialog(this);
+		}
+
+		private void apriLorraNorToolStripMenuItem_Click(object sender, EventArgs e)
+		{
+			Show();
+			if (WindowState == FormWindowState.Minimized)
+			{
+				WindowState = FormWindowState.Normal;
+			}
+			Activate();
+		}
 
 		#endregion
 	}

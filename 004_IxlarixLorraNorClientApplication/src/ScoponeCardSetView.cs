@@ -5,6 +5,7 @@ using System.Collections.Generic;
 using System.Collections;
 using System.Drawing;
 
+using Ixlarix.GameManagement;
 using Ixlarix.GameManagement.Scopone.Types;
 
 #endregion
@@ -136,7 +137,7 @@ namespace Ixlarix.LorraNor.ClientApplication
         /// Unlike the other overloads, this one always appends and leaves ZIndex unset; it records
         /// the player position instead.
         /// </summary>
-        public void AddCard(PlayerPosition CardPosition, ScoponeCard c, int x, int y)
+        public void AddCard(OnTablePosition CardPosition, ScoponeCard c, int x, int y)
         {
             ScoponeCardView cv = new ScoponeCardView(c);
             cv.CardPosition = CardPosition;

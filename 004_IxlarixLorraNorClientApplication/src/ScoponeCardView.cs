@@ -1,4 +1,5 @@
 using System;
+using Ixlarix.GameManagement;
 using Ixlarix.GameManagement.Scopone;
 using Ixlarix.GameManagement.Scopone.Types;
 using System.Drawing;
@@ -30,12 +31,12 @@ namespace Ixlarix.LorraNor.ClientApplication
 		private bool isGhost;
 		private bool isNew;
 		private bool isSmall;
-		private PlayerPosition cardPosition;
+		private OnTablePosition cardPosition;
 
 		private bool isSelected;
 
 		#region Properties Definition
-		public PlayerPosition CardPosition
+		public OnTablePosition CardPosition
 		{
 			get
 			{
@@ -197,7 +198,7 @@ namespace Ixlarix.LorraNor.ClientApplication
 			isNew = true;
 			isSmall = false;
 			suit = Suit.Bastoni;
-			value = CardValue.Fante;
+			value = CardValue.Otto;
 		}
 	
 		public ScoponeCardView(bool isGhost):this()

@@ -256,8 +256,7 @@ namespace Ixlarix.LorraNor.ClientApplication
 			i = nsCardsArea.X + 10;
 			foreach( ScoponeCard pc in this.nsCS.ListOfPlayingCards )
 			{
-				// Cancel = Denari
-				if( pc.Suit == Suit.Cancel )
+				if( pc.Suit == Suit.Denari )
 				{
 					ScoponeCardView tcv = new ScoponeCardView( pc, true );
 					tcv.MoveCard( i, this.nsCardsArea.Y + 160 );
@@ -342,8 +341,7 @@ namespace Ixlarix.LorraNor.ClientApplication
 			i = eoCardsArea.X + 10;
 			foreach( ScoponeCard pc in this.eoCS.ListOfPlayingCards )
 			{
-				// Cancel = Denari
-				if( pc.Suit == Suit.Cancel )
+				if( pc.Suit == Suit.Denari )
 				{
 					ScoponeCardView tcv = new ScoponeCardView( pc, true );
 					tcv.MoveCard( i, this.eoCardsArea.Y + 160 );
@@ -372,17 +370,17 @@ namespace Ixlarix.LorraNor.ClientApplication
 			int x = 0;
 			switch( tcv.ToCard().CardValue )
 			{
-				case CardValue.One: x = 1;
+				case CardValue.Asso: x = 1;
 					break;
-				case CardValue.Two: x = tcv.Width+1;
+				case CardValue.Due: x = tcv.Width+1;
 					break;
-				case CardValue.Three: x = 2*tcv.Width+1;
+				case CardValue.Tre: x = 2*tcv.Width+1;
 					break;
-				case CardValue.Eight: x = 3*tcv.Width+1;
+				case CardValue.Otto: x = 3*tcv.Width+1;
 					break;
-				case CardValue.Nine: x = 4*tcv.Width+1;
+				case CardValue.Nove: x = 4*tcv.Width+1;
 					break;
-				case CardValue.Ten: x = 5*tcv.Width+1;
+				case CardValue.Dieci: x = 5*tcv.Width+1;
 					break;
 			}
 
@@ -399,7 +397,7 @@ namespace Ixlarix.LorraNor.ClientApplication
 			// According to scoponecardset order
 			switch( tcv.ToCard().Suit )
 			{
-				case Suit.Cancel: y = 0;
+				case Suit.Denari: y = 0;
 					break;
 				case Suit.Coppe: y = tcv.Height;
 					break;

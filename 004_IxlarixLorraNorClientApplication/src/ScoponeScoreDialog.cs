@@ -3,7 +3,7 @@ using System.Drawing;
 using System.Text;
 using System.Windows.Forms;
 using System.Xml.Xsl;
-using PokerCards;
+using Ixlarix.LorraNor.PokerCards;
 using Ixlarix.GameManagement.Scopone.Types;
 using System.Collections.Generic;
 using System.IO;

@@ -2,6 +2,7 @@ using System;
 using System.Collections;
 using System.Collections.Generic;
 using System.Drawing;
+using Ixlarix.GameManagement;
 using Ixlarix.GameManagement.Tressette.Types;
 
 using log4net;
@@ -87,8 +88,8 @@ namespace Ixlarix.LorraNor.ClientApplication
         public TressetteCardSetView()
         {
             this.cards = new List<TressetteCardView>();
-            // Without a type argument, the set starts as BurracoTypeEnum.None.
-            this.burracoType = BurracoTypeEnum.None;
+            // Without a type argument, the set starts as BurracoTypeEnum.none.
+            this.burracoType = BurracoTypeEnum.none;
             this.logger = LogManager.GetLogger(this.GetType());
         }
 
@@ -145,7 +146,7 @@ namespace Ixlarix.LorraNor.ClientApplication
         /// Add a card in the specified position in the set
         /// starting from the end.
         /// </summary>
-        public void AddCard(PlayerPosition CardPosition, TressetteCard c, int x, int y)
+        public void AddCard(OnTablePosition CardPosition, TressetteCard c, int x, int y)
         {
             TressetteCardView temp = new TressetteCardView(c);
             temp.CardPosition = CardPosition;

@@ -2,6 +2,7 @@ using System;
 using System.Drawing;
 using System.Drawing.Imaging;
 
+using Ixlarix.GameManagement;
 using Ixlarix.GameManagement.Tressette;
 using Ixlarix.GameManagement.Tressette.Types;
 using Ixlarix.LorraNor.OtherCards;
@@ -55,10 +56,10 @@ namespace Ixlarix.LorraNor.ClientApplication
 		bool isGhost;
 		bool isTrasparent;
 		bool isNew;
-		PlayerPosition cardPosition;
+		OnTablePosition cardPosition;
 		bool isSelected;
 
-		public PlayerPosition CardPosition
+		public OnTablePosition CardPosition
 		{
 			get{ return cardPosition; }
 			set{ cardPosition = value; }
@@ -164,8 +165,8 @@ namespace Ixlarix.LorraNor.ClientApplication
 			isSelected = false;
 			isNew = true;
 			isTrasparent = false;
-			suit = Suit.WithoutSuit;
-			value = CardValue.WithoutValue;
+			suit = Suit.None;
+			value = CardValue.Undefined;
 		}
 
 		/// <summary>

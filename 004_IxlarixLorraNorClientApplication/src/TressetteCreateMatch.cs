@@ -411,10 +411,10 @@ namespace Ixlarix.LorraNor.ClientApplication
 			
 			this.allowObservers = true;
 			
-			this.matchPosition	 = Ixlarix.GameManagement.OnTablePosition.North;
+			this.matchPosition	 = Ixlarix.GameManagement.OnTablePosition.Nord;
 			this.rdoNord.Checked = true;
 			
-			this.numberOfPlayers	 = Ixlarix.GameManagement.Types.MatchType.FourPlayers;
+			this.numberOfPlayers	 = Ixlarix.GameManagement.Types.MatchType.FourPlayer;
 			this.rdoFourPlayers.Checked = true;
 			
 			// The designer checks rdoFourPlayers before wiring its handler, so checking it again
@@ -437,37 +437,37 @@ namespace Ixlarix.LorraNor.ClientApplication
 		{
 			if(this.rdoTwoPlayers.Checked)
 			{
-				this.numberOfPlayers = Ixlarix.GameManagement.Types.MatchType.TwoPlayers;
+				this.numberOfPlayers = Ixlarix.GameManagement.Types.MatchType.TwoPlayer;
 			}
 			else if(this.rdoThreePlayers.Checked)
 			{
-				this.numberOfPlayers = Ixlarix.GameManagement.Types.MatchType.ThreePlayers;
+				this.numberOfPlayers = Ixlarix.GameManagement.Types.MatchType.ThreePlayer;
 			}
 			else if(this.rdoFourPlayers.Checked)
 			{
-				this.numberOfPlayers = Ixlarix.GameManagement.Types.MatchType.FourPlayers;
+				this.numberOfPlayers = Ixlarix.GameManagement.Types.MatchType.FourPlayer;
 			}
 			else
 			{
-				this.numberOfPlayers = Ixlarix.GameManagement.Types.MatchType.Unknown;
+				this.numberOfPlayers = Ixlarix.GameManagement.Types.MatchType.NotSpecified;
 			}
 
 			
 			if(this.rdoOneSet.Checked)
 			{
-				this.matchSetType = Ixlarix.GameManagement.Types.MatchSetType.OneSet;
+				this.matchSetType = Ixlarix.GameManagement.Types.MatchSetType.UnSet;
 			}
 			else if(this.rdoTwoSets.Checked)
 			{
-				this.matchSetType = Ixlarix.GameManagement.Types.MatchSetType.TwoSets;
+				this.matchSetType = Ixlarix.GameManagement.Types.MatchSetType.DueSet;
 			}
 			else if(this.rdoThreeSets.Checked)
 			{
-				this.matchSetType = Ixlarix.GameManagement.Types.MatchSetType.ThreeSets;
+				this.matchSetType = Ixlarix.GameManagement.Types.MatchSetType.TreSet;
 			}
 			else if(this.rdoFourSets.Checked)
 			{
-				this.matchSetType = Ixlarix.GameManagement.Types.MatchSetType.FourSets;
+				this.matchSetType = Ixlarix.GameManagement.Types.MatchSetType.QuattroSet;
 			}
 			else if(this.rdoTo31.Checked)
 			{
@@ -479,25 +479,25 @@ namespace Ixlarix.LorraNor.ClientApplication
 			}
 			else
 			{
-				this.matchSetType = Ixlarix.GameManagement.Types.MatchSetType.Unknown;
+				this.matchSetType = Ixlarix.GameManagement.Types.MatchSetType.NotSpecified;
 			}
 			
 			
 			if(this.rdoNord.Checked)
 			{
-				this.matchPosition = Ixlarix.GameManagement.OnTablePosition.North;	
+				this.matchPosition = Ixlarix.GameManagement.OnTablePosition.Nord;	
 			}
 			else if(this.rdoEst.Checked)
 			{
-				this.matchPosition = Ixlarix.GameManagement.OnTablePosition.East;	
+				this.matchPosition = Ixlarix.GameManagement.OnTablePosition.Est;	
 			}
 			else if(this.rdoSud.Checked)
 			{
-				this.matchPosition = Ixlarix.GameManagement.OnTablePosition.South;	
+				this.matchPosition = Ixlarix.GameManagement.OnTablePosition.Sud;	
 			}
 			else if(this.rdoOvest.Checked)
 			{
-				this.matchPosition = Ixlarix.GameManagement.OnTablePosition.West;	
+				this.matchPosition = Ixlarix.GameManagement.OnTablePosition.Ovest;	
 			}
 			
 			
@@ -517,9 +517,9 @@ namespace Ixlarix.LorraNor.ClientApplication
 			
 			this.allowObservers		 = true;
 			
-			this.matchPosition		 = Ixlarix.GameManagement.OnTablePosition.North;
-			this.numberOfPlayers	 = Ixlarix.GameManagement.Types.MatchType.TwoPlayers;
-			this.matchSetType		 = Ixlarix.GameManagement.Types.MatchSetType.ThreeSets;
+			this.matchPosition		 = Ixlarix.GameManagement.OnTablePosition.Nord;
+			this.numberOfPlayers	 = Ixlarix.GameManagement.Types.MatchType.TwoPlayer;
+			this.matchSetType		 = Ixlarix.GameManagement.Types.MatchSetType.TreSet;
 		}
 
 		/// <summary>

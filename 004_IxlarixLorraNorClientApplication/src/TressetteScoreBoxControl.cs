@@ -198,7 +198,7 @@ namespace Ixlarix.LorraNor.ClientApplication
 
 				// Cards below Two are removed from the set itself, not just skipped, so later
 				// paints no longer see them.
-				if (card.CardValue < CardValue.Two) 
+				if (card.CardValue < CardValue.Due) 
 				{
 					nsCardset.RemoveCard(card);
 				}
@@ -262,7 +262,7 @@ namespace Ixlarix.LorraNor.ClientApplication
 				TressetteCardView cardView = eoCardset.GetCardAt(index);
 				TressetteCard card = cardView.ToCard();
 
-				if (card.CardValue < CardValue.Two) 
+				if (card.CardValue < CardValue.Due) 
 				{
 					eoCardset.RemoveCard(card);
 				}
@@ -296,22 +296,22 @@ namespace Ixlarix.LorraNor.ClientApplication
 
 			switch (tcv.ToCard().CardValue) 
 			{
-				case CardValue.Eight:
+				case CardValue.Otto:
 					x = 1;
 					break;
-				case CardValue.Nine:
+				case CardValue.Nove:
 					x = tcv.Width + 1;
 					break;
-				case CardValue.Ten:
+				case CardValue.Dieci:
 					x = (2*tcv.Width) + 1;
 					break;
-				case CardValue.Two:
+				case CardValue.Due:
 					x = (3*tcv.Width) + 1;
 					break;
-				case CardValue.Three:
+				case CardValue.Tre:
 					x = (4*tcv.Width) + 1;
 					break;
-				case CardValue.Four:
+				case CardValue.Quattro:
 					x = (5*tcv.Width) + 1;
 					break;
 			}
@@ -328,16 +328,16 @@ namespace Ixlarix.LorraNor.ClientApplication
 
 			switch (tcv.ToCard().Suit) 
 			{
-				case Suit.SPADES:
+				case Suit.Spade:
 					y = 0;
 					break;
-				case Suit.DIAMONDS:
+				case Suit.Denari:
 					y = tcv.Height;
 					break;
-				case Suit.HEARTS:
+				case Suit.Coppe:
 					y = (2*tcv.Height);
 					break;
-				case Suit.CLUBS:
+				case Suit.Bastoni:
 					y = (3*tcv.Height);
 					break;
 			}
