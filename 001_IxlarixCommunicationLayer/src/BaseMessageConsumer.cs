@@ -8,7 +8,7 @@ namespace Ixlarix.CommunicationLayer
 {
     /// <summary>
     /// Base of every message consumer: it registers with the MessageDispatcher under its
-    /// UniqueId, hands a reply to the caller waiting for its correlation id and passes the other
+    /// UniqueId, hands a reply to one of its commands to the caller waiting for its correlation id and passes the other
     /// messages by type to the Process methods, whose base versions raise the public events.
     /// </summary>
     public abstract class BaseMessageConsumer : IMessageConsumer
@@ -21,6 +21,13 @@ namespace Ixlarix.CommunicationLayer
         /// Replies not yet taken, keyed by correlation id; its monitor wakes the waiting callers.
         /// </summary>
         private Hashtable responses;
+
+        /// <summary>
+        /// The ids of the commands this consumer sent: only their replies are kept for a caller;
+        /// a reply to another consumer's command (the cards a session's command deals to a user)
+        /// is processed as its type.
+        /// </summary>
+        private Hashtable requests = Hashtable.Synchronized(new Hashtable());
 
         private UserDirectoryAccess userDirectory;
 
@@ -71,7 +78,7 @@ namespace Ixlarix.CommunicationLayer
 
         public virtual void EnqueueMessage(IMessage message)
         {
-            if (message.CorrelationId != Guid.Empty)
+            if (message.CorrelationId != Guid.Empty && requests.ContainsKey(message.CorrelationId))
             {
                 lock (responses)
                 {
@@ -105,6 +112,8 @@ namespace Ixlarix.CommunicationLayer
         {
             if (message.ContainerId == Guid.Empty)
                 message.ContainerId = UniqueId;
+            if (message.Type == MessageTypes.Command)
+                requests[message.MessageId] = null;
 
             MessageDispatcher.SendMessage(message);
         }
@@ -123,6 +132,7 @@ namespace Ixlarix.CommunicationLayer
 
                 message = (IMessage)responses[correlationId];
                 responses.Remove(correlationId);
+                requests.Remove(correlationId);
             }
 
             return message;
@@ -131,6 +141,8 @@ namespace Ixlarix.CommunicationLayer
         protected void SendSystemMessage(IMessage message)
         {
             message.ContainerId = UniqueId;
+            if (message.Type == MessageTypes.Command)
+                requests[message.MessageId] = null;
             MessageDispatcher.SendMessage(message);
         }
 

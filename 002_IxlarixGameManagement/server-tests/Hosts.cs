@@ -13,7 +13,7 @@ namespace Ixlarix.LorraNor.Server.Tests
 {
     /// <summary>
     /// A process whose output lines are collected as they come; Expect waits a bounded time for a
-    /// line that starts with the given text.
+    /// line that starts with one of the given texts.
     /// </summary>
     class Host : IDisposable
     {
@@ -41,21 +41,21 @@ namespace Ixlarix.LorraNor.Server.Tests
             process.StandardInput.Flush();
         }
 
-        public string Expect(string start)
+        public string Expect(params string[] starts)
         {
             DateTime end = DateTime.Now.AddSeconds(30);
             lock (lines)
             {
                 while (true)
                 {
-                    string line = lines.Find(l => l.StartsWith(start, StringComparison.Ordinal));
+                    string line = lines.Find(l => Array.Exists(starts, start => l.StartsWith(start, StringComparison.Ordinal)));
                     if (line != null)
                     {
                         lines.Remove(line);
                         return line;
                     }
                     TimeSpan left = end - DateTime.Now;
-                    Assert.True(left > TimeSpan.Zero, "no \"" + start + "\" in: " + string.Join(" | ", lines.ToArray()));
+                    Assert.True(left > TimeSpan.Zero, "no \"" + string.Join("\" or \"", starts) + "\" in: " + string.Join(" | ", lines.ToArray()));
                     Monitor.Wait(lines, left);
                 }
             }

@@ -118,7 +118,7 @@ namespace Ixlarix.LorraNor.Server.Tests
                     anna.Send("users");
                     anna.Expect("users H1bAnna:" + annaId + ":0,H1bFree:" + freeId + ":0");
                     anna.Send("rooms");
-                    anna.Expect("rooms Azzurra:0,Gialla:0,Rosa:0,Rossa:0,Torneo:0,Tressette:0,Verde:0");
+                    anna.Expect("rooms Azzurra:0,Gialla:0,Rosa:0,Rossa:0,Scopone:0,Torneo:0,Tressette:0,Verde:0");
 
                     anna.Send("join Azzurra");
                     anna.Expect("in Azzurra H1bAnna");

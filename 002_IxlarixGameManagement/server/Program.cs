@@ -43,6 +43,7 @@ namespace Ixlarix.LorraNor.Server
             container.CreateDefaultChannels();
             container.CreateMatchChannel("Torneo");
             container.CreateMatchChannel("Tressette");
+            container.CreateMatchChannel("Scopone");
 
             // 5. start; a client that drops is logged out
             endPoint.ClientAbnormallyDisconnected += (s, e) => container.Disconnect(e.UserId);

@@ -26,11 +26,13 @@ namespace Ixlarix.CommunicationLayer.Server
         }
 
         /// <summary>
-        /// Messages sent through the user go to the user's client.
+        /// Messages sent through the user go to the user's client, to its user, also a reply to a
+        /// command that came in on a session.
         /// </summary>
         public override void SendMessage(IMessage message)
         {
             message.DestinationId = this.UserId;
+            message.ContainerId = this.UniqueId;
             base.SendMessage(message);
         }
     }

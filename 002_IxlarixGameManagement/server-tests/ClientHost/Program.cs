@@ -6,6 +6,11 @@ using Ixlarix.CommunicationLayer;
 using Ixlarix.CommunicationLayer.Client;
 using Ixlarix.GameManagement;
 using Ixlarix.GameManagement.Client;
+using Ixlarix.GameManagement.RuleEngine;
+using Ixlarix.GameManagement.Scopone.RuleEngine;
+using Ixlarix.GameManagement.Scopone.Types;
+using Ixlarix.GameManagement.Tressette.RuleEngine;
+using Ixlarix.GameManagement.Tressette.Types;
 using Ixlarix.GameManagement.Types;
 
 /// <summary>
@@ -13,6 +18,8 @@ using Ixlarix.GameManagement.Types;
 /// process-wide), joined as the client program joins it; prints what it sees one line at a time
 /// and takes commands from its standard input.
 ///   ClientHost PORT VERSION USERNAME PASSWORD   (USERNAME "-": the handshake only)
+/// At a table it plays as the client window does: each command is one call of the game's client
+/// match, and each event the match raises is one line (the rules stay 002's).
 /// </summary>
 static class Program
 {
@@ -23,8 +30,8 @@ static class Program
 
     static int Main(string[] args)
     {
-        // never outlive the test that started it
-        new Thread(() => { Thread.Sleep(120000); Environment.Exit(3); }) { IsBackground = true }.Start();
+        // never outlive the test that started it (ten minutes leave time for a hand by hand)
+        new Thread(() => { Thread.Sleep(600000); Environment.Exit(3); }) { IsBackground = true }.Start();
         try
         {
             Run(int.Parse(args[0]), args[1], args[2], args[3]);
@@ -50,7 +57,8 @@ static class Program
         ManualResetEvent connected = new ManualResetEvent(false);
         endPoint.Connected += (s, e) => { Say("handshake " + e.Response); connected.Set(); };
         endPoint.Error += (s, e) => { Say("error " + e.ErrMsg); connected.Set(); };
-        MessageDispatcher.Initialize(endPoint, 4);
+        // one dispatch thread: the events of a table are handled in the order the server sent them
+        MessageDispatcher.Initialize(endPoint, 1);
         endPoint.Initialize();
         endPoint.Connect();
         if (!connected.WaitOne(30000) || username == "-")
@@ -74,8 +82,13 @@ static class Program
             Console.ReadLine();
             return;
         }
+        // a user who logged in while this one did is in the list, and is not announced again
         foreach (IPlayer player in container.GetPlayers())
+        {
             Hook(player.PlayerId);
+            if (player.PlayerId != endPoint.ID)
+                Say("connected " + player.Username);
+        }
         rooms = container.GetMatchChannels();
         Say("ready");
 
@@ -115,8 +128,32 @@ static class Program
                 case "table":
                     Room(command[1]).CreateMatch(command[2], MatchType.FourPlayer, MatchSetType.DueSet, true, GameIdType.Burraco);
                     break;
+                case "create":
+                    // create ROOM NAME GAME TYPE SETTYPE OBSERVERS, as the create dialogs give them
+                    string[] create = command[2].Split(' ');
+                    Room(command[1]).CreateMatch(create[0], (MatchType)Enum.Parse(typeof(MatchType), create[2]),
+                        (MatchSetType)Enum.Parse(typeof(MatchSetType), create[3]), bool.Parse(create[4]), (GameIdType)Enum.Parse(typeof(GameIdType), create[1]));
+                    break;
                 case "sit":
-                    Table(command[1], command[2]).JoinMatch(endPoint.ID, username);
+                    // sit ROOM NAME [POSITION]: joins the table, then asks for the seat
+                    string[] sit = command[2].Split(' ');
+                    Sit(command[1], sit[0], sit.Length > 1 ? sit[1] : null);
+                    break;
+                case "observe":
+                    Sit(command[1], command[2], "observe");
+                    break;
+                case "ready":
+                case "start":
+                case "draw":
+                case "takediscards":
+                case "pozzetto":
+                case "putdown":
+                case "discard":
+                case "play":
+                case "hand":
+                case "legal":
+                case "score":
+                    Play(command[0], command.Length > 1 ? command[1] + (command.Length > 2 ? " " + command[2] : "") : "");
                     break;
                 case "status":
                     string[] tableStatus = command[2].Split(' ');
@@ -127,6 +164,9 @@ static class Program
                     ClientMatch table = Table(command[1], command[2]);
                     room.QueryMatchInfo(new List<Guid> { table.MatchId });
                     Say("tableinfo " + table.MatchName + " " + table.MatchType + " " + table.MatchSetType + " " + table.AllowObservers);
+                    break;
+                case "tables":
+                    Tables(Room(command[1]));
                     break;
                 case "profile":
                     ClientPlayerProfile own = (ClientPlayerProfile)container.GetPlayerById(endPoint.ID).GetProfile();
@@ -175,19 +215,195 @@ static class Program
             room.ChatMessageReceived += (s, e) => Say("roomchat " + name + " " + e.Username + " " + e.Message);
             room.MatchCreated += (s, e) =>
             {
-                Say("table " + name + " " + e.MatchName);
-                ((ClientMatch)room.GetMatchById(e.MatchId)).PlayerChangedStatus += (s2, e2) =>
-                    Say("status " + e2.Username + " " + ((ClientPlayer)room.GetMatchById(e.MatchId).GetPlayerById(e2.UserId)).PlayerStatus);
+                games[e.MatchName] = e.GameId;
+                ids[e.MatchName] = e.MatchId;
+                Say("table " + name + " " + e.MatchName + " " + e.GameId + " " + e.MatchType + " " + e.MatchSetType + " " + e.AllowObservers);
+                if (e.GameId == GameIdType.Burraco)
+                    ((ClientMatch)room.GetMatchById(e.MatchId)).PlayerChangedStatus += (s2, e2) =>
+                        Say("status " + e2.Username + " " + ((ClientPlayer)room.GetMatchById(e.MatchId).GetPlayerById(e2.UserId)).PlayerStatus);
             };
+            // a seat taken at any table of the room, as the tables list shows it
+            room.MatchStatusUpdated += (s, e) => Say("seat " + name + " " + e.Username + " " + e.Position);
         }
         return room;
     }
     static List<string> hooked = new List<string>();
+    static Dictionary<string, GameIdType> games = new Dictionary<string, GameIdType>();
+    static Dictionary<string, Guid> ids = new Dictionary<string, Guid>();
 
     static ClientMatch Table(string room, string name)
     {
         ClientMatchChannel channel = Room(room);
         return (ClientMatch)channel.GetMatchById(channel.GetMatchId(name));
+    }
+
+    // the table this client sits at or observes: a ClientMatch, TressetteClientMatch or
+    // ScoponeClientMatch, whose commands and events have the same names
+    static dynamic table;
+    static GameIdType game;
+    // the discards the player took this turn, which 002's rule reads
+    static CardSet lastTaken = new CardSet();
+
+    /// <summary>
+    /// Joins a table of the room and takes the seat (Nord, Est, Sud, Ovest) or observes, hooking
+    /// the match's events first.
+    /// </summary>
+    static void Sit(string roomName, string name, string position)
+    {
+        ClientMatchChannel room = Room(roomName);
+        ClientPlayer own = (ClientPlayer)container.GetPlayerById(endPoint.ID);
+        own.CardsReceived += (s, e) => Say("cards " + Cards(Hand()));
+        own.CardReceivedFromStack += (s, e) => Say("drawn " + e.Card);
+        own.PozzettoReceived += (s, e) => Say("pozzettocards " + Cards(Hand()));
+        own.DiscardSetReceived += (s, e) => { lastTaken = e.CardSet; Say("discards " + Cards(e.CardSet.ListOfPlayingCards)); };
+        game = games[name];
+        dynamic m = game == GameIdType.Tressette ? room.GetTressetteMatchById(ids[name]) : game == GameIdType.Scopone ? (object)room.GetScoponeMatchById(ids[name]) : room.GetMatchById(ids[name]);
+        table = m;
+        m.PlayerSetPosition += new PlayerEventHandler((s, e) => Say("seated " + e.Username + " " + ((ClientPlayer)container.GetPlayerById(e.UserId)).TablePosition));
+        m.PlayerObservingMatch += new PlayerEventHandler((s, e) => Say("observer " + e.Username));
+        m.PlayerReadyToPlay += new PlayerEventHandler((s, e) => Say("isready " + e.Username));
+        m.MatchStarted += new MatchEventHandler((s, e) => Say("started"));
+        m.SetStarted += new SetEventHandler((s, e) => Say("set " + e.CurrentSet));
+        m.PlayerTurnedFor += new PlayerEventHandler((s, e) => Say("turn " + e.Username));
+        m.CardTakenFromStack += new CardStackEventHandler((s, e) => Say("drew " + e.Username));
+        m.DiscardSetTaken += new CardSetEventHandler((s, e) => Say("tookdiscards " + e.Username));
+        m.PozzettoTaken += new CardSetEventHandler((s, e) => Say("pozzetto " + e.Username));
+        m.CardDiscarded += new CardEventHandler((s, e) => Say("discarded " + e.Username + " " + (e.Card ?? e.TressetteCard ?? (object)e.ScoponeCard).ToString().Trim()
+            + (game == GameIdType.Tressette ? " " + e.DeclarationValue : "")));
+        // Burraco: a set put down; Tressette: the trick's pile; Scopone: the taker's pile and its score
+        m.CardSetPulledDown += new CardSetEventHandler((s, e) => Say("putdown " + e.Username + " " + (game == GameIdType.Scopone ? e.ScoponeCardSet.NumberOfCards + " " + e.ScoponeCardSet.Score
+            : game == GameIdType.Tressette ? e.TressetteCardSet.NumberOfCards.ToString() : e.CardSet.NumberOfCards.ToString())));
+        m.SetCompleted += new SetEventHandler((s, e) => Say("handscore " + table.NordSudScoreTable.TotalScore + " " + table.EstOvestScoreTable.TotalScore + " " + table.NordSudScore + " " + table.EstOvestScore));
+        m.MatchCompleted += new MatchEventHandler((s, e) => Say("matchscore " + table.NordSudScore + " " + table.EstOvestScore));
+        if (game == GameIdType.Burraco)
+            m.PlayerWhoStartTurn += new PlayerEventHandler((s, e) => Say("dealer " + e.Username));
+        m.JoinMatch(endPoint.ID, username);
+        if (position == "observe")
+        {
+            m.ObserveMatch(endPoint.ID);
+            Say("observing " + name);
+        }
+        else if (position != null)
+        {
+            MatchSetPositionResult result;
+            m.SetPlayerPosition(endPoint.ID, (OnTablePosition)Enum.Parse(typeof(OnTablePosition), position), out result);
+            Say("seatresult " + result);
+        }
+    }
+
+    /// <summary>
+    /// A move at the table, sent through the game's client match as the window sends it; cards
+    /// are named by their place in the hand that "hand" prints.
+    /// </summary>
+    static void Play(string move, string args)
+    {
+        ArrayList hand = Hand();
+        string[] a = args.Split(new char[] { ' ' }, StringSplitOptions.RemoveEmptyEntries);
+        switch (move)
+        {
+            case "ready":
+                table.ReadyToPlay(endPoint.ID);
+                break;
+            case "start":
+                table.StartToPlay(endPoint.ID);
+                break;
+            case "draw":
+                table.TakeACardFromStack(endPoint.ID);
+                break;
+            case "takediscards":
+                table.TakeDiscardCardSet(endPoint.ID);
+                break;
+            case "pozzetto":
+                table.TakePozzetto(endPoint.ID);
+                break;
+            case "putdown":
+                // putdown I J K: a new set of those cards of the hand, as 002's rule makes it
+                List<Card> set = new List<Card>();
+                foreach (string i in a)
+                    set.Add((Card)hand[int.Parse(i)]);
+                ClientPlayer own = (ClientPlayer)container.GetPlayerById(endPoint.ID);
+                bool nordSud = own.TablePosition == OnTablePosition.Nord || own.TablePosition == OnTablePosition.Sud;
+                ApplicatedRule rule = new ApplicatedRule(nordSud ? table.NSCardSetOnTable : table.EOCardSetOnTable, new CardSet(set.ToArray()),
+                    own.PlayingCardSet, nordSud ? table.NordSudPozzettoTaken : table.EstOvestPozzettoTaken, lastTaken);
+                if (rule.IsCorrect())
+                    table.PullDownCardSet(endPoint.ID, rule.GetNewCardSet());
+                else
+                    Say("refused " + rule.GetErrorMessage());
+                break;
+            case "discard":
+                lastTaken = new CardSet();
+                table.DiscardCard(endPoint.ID, (Card)hand[int.Parse(a[0])]);
+                break;
+            case "play":
+                // play I [DECLARATION]: Tressette (its declaration, Nessuna if none) and Scopone
+                if (game == GameIdType.Tressette)
+                    table.DiscardCard(endPoint.ID, (TressetteCard)hand[int.Parse(a[0])],
+                        a.Length > 1 ? (DeclarationType)Enum.Parse(typeof(DeclarationType), a[1]) : DeclarationType.Nessuna);
+                else
+                    table.DiscardCard(endPoint.ID, (ScoponeCard)hand[int.Parse(a[0])]);
+                break;
+            case "hand":
+                Say("hand " + Cards(hand));
+                break;
+            case "legal":
+                // the places of the cards that 002's discard rule lets the player play now; for
+                // Scopone each with the takes the engine offers on the table
+                List<string> legal = new List<string>();
+                for (int i = 0; i < hand.Count; i++)
+                {
+                    if (game == GameIdType.Tressette && !TressetteDiscardRule.CheckDiscard((TressetteCard)hand[i], table.DiscardCardSet, ((ClientPlayer)container.GetPlayerById(endPoint.ID)).TressettePlayingCardSet))
+                        continue;
+                    string takes = "";
+                    if (game == GameIdType.Scopone)
+                        foreach (ScoponeCardSet take in ScoponeDiscardRule.CheckDiscard((ScoponeCard)hand[i], table.DiscardCardSet.Clone()))
+                            takes += "+" + Cards(take.ListOfPlayingCards).Replace(' ', '&');
+                    legal.Add(i + takes);
+                }
+                Say("legal " + string.Join(" ", legal.ToArray()));
+                break;
+            case "score":
+                // the score as the server keeps it, asked as an observer's window asks it
+                table.UpdateMatchForObserver();
+                Say("serverscore " + table.NordSudScore + " " + table.EstOvestScore);
+                break;
+        }
+    }
+
+    static ArrayList Hand()
+    {
+        ClientPlayer own = (ClientPlayer)container.GetPlayerById(endPoint.ID);
+        if (game == GameIdType.Tressette)
+            return own.TressettePlayingCardSet.ListOfPlayingCards;
+        if (game == GameIdType.Scopone)
+            return own.ScoponePlayingCardSet.ListOfPlayingCards;
+        return own.PlayingCardSet.ListOfPlayingCards;
+    }
+
+    static string Cards(ArrayList cards)
+    {
+        List<string> names = new List<string>();
+        foreach (object card in cards)
+            names.Add(card.ToString().Trim());
+        return string.Join(" ", names.ToArray());
+    }
+
+    /// <summary>
+    /// The room's tables as a client entering it lists them: the room's game's matches, then their
+    /// details and seats from the server.
+    /// </summary>
+    static void Tables(ClientMatchChannel room)
+    {
+        string kind = room.MatchChannelName.ToLower();
+        IEnumerable tables = kind == "tressette" ? (IEnumerable)room.GetTressetteMatches() : kind == "scopone" ? (IEnumerable)room.GetScoponeMatches() : room.GetMatches();
+        List<Guid> tableIds = new List<Guid>();
+        foreach (dynamic table in tables)
+            tableIds.Add(table.MatchId);
+        room.QueryMatchInfo(tableIds);
+        List<string> list = new List<string>();
+        foreach (dynamic table in tables)
+            list.Add(table.MatchName + ":" + table.MatchType + ":" + (table.NordPlayer == null ? "" : table.NordPlayer.Username) + ":" + (table.EstPlayer == null ? "" : table.EstPlayer.Username)
+                + ":" + (table.SudPlayer == null ? "" : table.SudPlayer.Username) + ":" + (table.OvestPlayer == null ? "" : table.OvestPlayer.Username));
+        Say("tables " + string.Join(",", list.ToArray()));
     }
 
     static void Users()
