@@ -83,5 +83,17 @@ namespace Ixlarix.LorraNor.ClientApplication {
                 return ((int)(this["ConnectTimeout"]));
             }
         }
+        
+        /// <summary>
+        /// Threads of the message dispatcher (Mono adds pool threads slowly: few start at once).
+        /// </summary>
+        [global::System.Configuration.ApplicationScopedSettingAttribute()]
+        [global::System.Diagnostics.DebuggerNonUserCodeAttribute()]
+        [global::System.Configuration.DefaultSettingValueAttribute("4")]
+        public int DispatchThreads {
+            get {
+                return ((int)(this["DispatchThreads"]));
+            }
+        }
     }
 }

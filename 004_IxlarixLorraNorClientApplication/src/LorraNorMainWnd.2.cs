@@ -131,14 +131,14 @@ namespace Ixlarix.LorraNor.ClientApplication
         /// </summary>
         public static List<Guid> chatPlayers = new List<Guid>();
 
+        /// <summary>
+        /// The users online, as the server listed them at the login and announced them since.
+        /// </summary>
+        private List<Guid> usersOnline = new List<Guid>();
+
         #endregion
 
         #region Network events
-
-        private void OnEndPointConnected(object sender, CntConnectedEvtArgs e)
-        {
-            HandleEndPointConnected(e);
-        }
 
         private void OnEndPointDisconnected(object sender, CntDisconnectedEvtArgs e)
         {
@@ -356,7 +356,6 @@ namespace Ixlarix.LorraNor.ClientApplication
                 return;
             }
             tablesListView.AddTable(e.MatchId, e.MatchName, (int)e.MatchType, (int)e.MatchSetType, e.AllowObservers, string.Empty, e.TimeMoreTenCards);
-            UpdateChannelCounts();
         }
 
         private void HandleMatchDestroyed(MatchEventArgs e)
@@ -367,7 +366,6 @@ namespace Ixlarix.LorraNor.ClientApplication
                 return;
             }
             tablesListView.RemoveTable(e.MatchId);
-            UpdateChannelCounts();
         }
 
         private void HandleMatchStatusUpdated(MatchEventArgs e)
@@ -400,6 +398,8 @@ namespace Ixlarix.LorraNor.ClientApplication
                 AddPlayerTo(usersOnlineList, player);
             else
                 usersOnlineList.AddPlayer(e.UserId, e.Username);
+            if (!usersOnline.Contains(e.UserId))
+                usersOnline.Add(e.UserId);
             UpdateStatusBar();
         }
 
@@ -435,6 +435,7 @@ namespace Ixlarix.LorraNor.ClientApplication
             }
             usersOnlineList.RemovePlayer(e.UserId);
             usersInChannelList.RemovePlayer(e.UserId);
+            usersOnline.Remove(e.UserId);
             UpdateStatusBar();
         }
 
@@ -450,7 +451,6 @@ namespace Ixlarix.LorraNor.ClientApplication
                 AddPlayerTo(usersInChannelList, player);
             else
                 usersInChannelList.AddPlayer(e.UserId, e.Username);
-            UpdateChannelCounts();
         }
 
         private void HandlePlayerLeavedChannel(PlayerEventArgs e)
@@ -461,7 +461,6 @@ namespace Ixlarix.LorraNor.ClientApplication
                 return;
             }
             usersInChannelList.RemovePlayer(e.UserId);
-            UpdateChannelCounts();
         }
 
         private void HandleTrillMessageReceived(ChatMessageEventArgs e)
@@ -483,7 +482,7 @@ namespace Ixlarix.LorraNor.ClientApplication
                 Invoke(new HandleUserPrivateMessageReceivedCallback(HandleUserPrivateMessageReceived), new object[] { e });
                 return;
             }
-            if (!LorraNorConfiguration.UserPrivateMessage || blackListedUsersList.SelectedUserId == e.UserId || IsBlackListed(e.UserId))
+            if (!LorraNorConfiguration.UserPrivateMessage || IsBlackListed(e.UserId))
             {
                 return;
             }
@@ -569,7 +568,7 @@ namespace Ixlarix.LorraNor.ClientApplication
                 return;
             }
             mainStatusLabel.Text = "Connesso come " + ownerPlayer.Username + (currentChannel != null ? " nella stanza " + currentChannel.MatchChannelName : "") + ".";
-            usersOnlineStatusLabel.Text = "Utenti online: " + rootChannel.GetPlayers().Count;
+            usersOnlineStatusLabel.Text = "Utenti online: " + usersOnline.Count;
         }
 
         private void UpdateTabTitle(string channelName)
@@ -602,10 +601,5 @@ namespace Ixlarix.LorraNor.ClientApplication
             return rootChannel != null && ownerPlayer != null && rootChannel.GetPlayerBlackList(ownerPlayer.PlayerId).Contains(userId);
         }
 
-        private void UpdateChannelCounts()
-        {
-            if (currentChannel != null)
-                channelsList.UpdateChannel(currentChannel.MatchChannelId, currentChannel.GetPlayers().Count, currentChannel.GetMatches().Count);
-        }
     }
 }

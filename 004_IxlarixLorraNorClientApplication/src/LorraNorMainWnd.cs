@@ -2424,20 +2424,24 @@ namespace Ixlarix.LorraNor.ClientApplication
 				System.Threading.ManualResetEvent handshake = new System.Threading.ManualResetEvent(false);
 				CntConnectedEvtArgs handshakeArgs = null;
 				endPoint.Connected += delegate(object s, CntConnectedEvtArgs args) { handshakeArgs = args; handshake.Set(); };
-				endPoint.Connected += new CntConnectedEvtHandler(OnEndPointConnected);
+				endPoint.Error += delegate(object s, ErrorEvtArgs args) { handshake.Set(); };
 				endPoint.Disconnected += new CntDisconnectedEvtHandler(OnEndPointDisconnected);
 				endPoint.Initialize();
-				MessageDispatcher.Initialize(endPoint);
+				MessageDispatcher.Initialize(endPoint, App.Default.DispatchThreads);
 				endPoint.Connect();
 
-				if (!handshake.WaitOne(App.Default.ConnectTimeout) || handshakeArgs.Response == ValidatorResponse.UpdateMandatory || handshakeArgs.Response == ValidatorResponse.Error)
+				if (!handshake.WaitOne(App.Default.ConnectTimeout) || handshakeArgs == null)
 				{
-					mainStatusLabel.Text = "Disconnesso.";
-					if (handshakeArgs == null)
-					{
-						MessageBox.Show(this, "Impossibile connettersi al server di gioco.", "LorraNor", MessageBoxButtons.OK, MessageBoxIcon.Warning);
-					}
 					CloseEndPoint();
+					mainStatusLabel.Text = "Disconnesso.";
+					MessageBox.Show(this, "Impossibile connettersi al server di gioco.", "LorraNor", MessageBoxButtons.OK, MessageBoxIcon.Warning);
+					return;
+				}
+				HandleEndPointConnected(handshakeArgs);
+				if (handshakeArgs.Response != ValidatorResponse.OK && handshakeArgs.Response != ValidatorResponse.UpdateRecommended)
+				{
+					CloseEndPoint();
+					mainStatusLabel.Text = "Disconnesso.";
 					return;
 				}
 
@@ -2452,7 +2456,8 @@ namespace Ixlarix.LorraNor.ClientApplication
 				UserRole role;
 				rootChannel.Connect(endPoint.ID, username, password, out status, out role);
 				HandleCheckRights(role, status);
-				if (status != CommProtocolStatusCodes.OK)
+				// 408: logged in, with access to the free rooms only
+				if (status != CommProtocolStatusCodes.OK && status != CommProtocolStatusCodes.FreeRoomAccess)
 				{
 					rootChannel.Destroy();
 					rootChannel = null;
@@ -2484,6 +2489,10 @@ namespace Ixlarix.LorraNor.ClientApplication
 			foreach (IPlayer player in rootChannel.GetPlayers())
 			{
 				AddPlayerTo(usersOnlineList, (ClientPlayer)player);
+				if (!usersOnline.Contains(player.PlayerId))
+				{
+					usersOnline.Add(player.PlayerId);
+				}
 			}
 			ownerPlayer = (ClientPlayer)rootChannel.GetPlayerById(endPoint.ID);
 			ownerPlayer.TrillMessageReceived += new ChatMessageHandler(OnTrillMessageReceived);
@@ -2500,7 +2509,8 @@ namespace Ixlarix.LorraNor.ClientApplication
 			{
 				ClientMatchChannel clientChannel = (ClientMatchChannel)channel;
 				channelsList.AddChannel(clientChannel.MatchChannelId, clientChannel.MatchChannelName, clientChannel.QueriedPlayersCount, clientChannel.QueriedMatchCount);
-				if (generalChannel == null)
+				// The rooms come in no order: the first by name is the general one.
+				if (generalChannel == null || string.CompareOrdinal(clientChannel.MatchChannelName, generalChannel.MatchChannelName) < 0)
 				{
 					generalChannel = clientChannel;
 				}
@@ -2595,7 +2605,7 @@ namespace Ixlarix.LorraNor.ClientApplication
 			chatPanelChannel.Clear();
 			channelsList.SetCurrentChannel(channel.MatchChannelId);
 			UpdateTabTitle(channel.MatchChannelName);
-			UpdateMenuStatus(channel == generalChannel ? EnableType.GeneralChannelOnly : EnableType.Connected);
+			UpdateMenuStatus(EnableType.GeneralChannelOnly);
 			UpdateTitleBar();
 		}
 
@@ -2652,7 +2662,6 @@ namespace Ixlarix.LorraNor.ClientApplication
 			ClientEndPoint closing = endPoint;
 			endPoint = null;
 			closing.Disconnected -= new CntDisconnectedEvtHandler(OnEndPointDisconnected);
-			closing.Connected -= new CntConnectedEvtHandler(OnEndPointConnected);
 			if (closing.IsConnected)
 			{
 				closing.Disconnect();
@@ -2667,6 +2676,7 @@ namespace Ixlarix.LorraNor.ClientApplication
 			generalChannel = null;
 			currentChannel = null;
 			profileUserId = Guid.Empty;
+			usersOnline.Clear();
 			usersOnlineList.Clear();
 			usersInChannelList.Clear();
 			favouriteUsersList.Clear();
