@@ -6,8 +6,11 @@ export MONO_IOMAP=all
 dotnet build LorraNor.slnx -v q -nologo || exit 1
 runner=${NUGET_PACKAGES:-$HOME/.nuget/packages}/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe
 out=$(mktemp)
-# Each test assembly runs in its own AppDomain, so it reads its own App.config (connection strings).
-LANG=it_IT.UTF-8 xvfb-run -a mono "$runner" bin/*.Tests/*.Tests.dll 2>&1 | tee "$out"
+# Each test assembly runs in a process of its own, so it reads its own App.config (connection
+# strings) and the client's window tests own the process's first WinForms thread.
+for dll in bin/*.Tests/*.Tests.dll; do
+  LANG=it_IT.UTF-8 xvfb-run -a mono "$runner" "$dll" 2>&1 | tee -a "$out"
+done
 read -r t e f s < <(grep -o 'Total: *[0-9]*, Errors: *[0-9]*, Failed: *[0-9]*, Skipped: *[0-9]*' "$out" |
   tr -dc '0-9,\n' | awk -F, '{t+=$1; e+=$2; f+=$3; s+=$4} END {print t+0, (NR ? e : 1), f+0, s+0}')
 echo "$((t - f - s)) passed, $((f + e)) failed"
