@@ -184,6 +184,19 @@ static class Program
                         sponsors.Add(sponsor.Nome);
                     Say("sponsors " + string.Join(",", sponsors.ToArray()));
                     break;
+                // the tournament's commands, as the client's "Gestisci torneo" sends them
+                case "torneo":
+                    // torneo ID: the tournament's status, and its round started when it can start
+                    int turnoID;
+                    string metadata;
+                    int stato = container.ChannelContainer.GetStatusTorneoAndStart(username, true, int.Parse(command[1]), out turnoID, out metadata);
+                    Say("torneo " + stato + " " + turnoID + " " + metadata);
+                    break;
+                case "assenti":
+                    // assenti ID TRILLONLY: the absent players removed (False), or only called by a trill (True)
+                    stato = container.ChannelContainer.TorneoEliminaAssenti(username, int.Parse(command[1]), bool.Parse(command[2]), out metadata);
+                    Say("assenti " + stato + " " + metadata);
+                    break;
                 case "quit":
                     container.Disconnect(endPoint.ID);
                     Say("bye");
@@ -224,10 +237,28 @@ static class Program
             };
             // a seat taken at any table of the room, as the tables list shows it
             room.MatchStatusUpdated += (s, e) => Say("seat " + name + " " + e.Username + " " + e.Position);
+            Torneo(room, name);
         }
         return room;
     }
     static List<string> hooked = new List<string>();
+
+    /// <summary>
+    /// A room's tournament events: the call to a table's seat (1029), taken as the client takes
+    /// it, and the standings (1030) as they come.
+    /// </summary>
+    static void Torneo(ClientMatchChannel room, string name)
+    {
+        room.TorneoAddToMatch += (s, e) =>
+        {
+            string table = room.GetMatchById(e.MatchGuid).MatchName;
+            string position = ((OnTablePosition)e.Position).ToString();
+            Say("called " + table + " " + position);
+            // off the network thread, which the seat's answer must reach
+            new Thread(() => Sit(name, table, position)).Start();
+        };
+        room.UpdateTorneoStats += (s, text) => Say("standings " + text);
+    }
     static Dictionary<string, GameIdType> games = new Dictionary<string, GameIdType>();
     static Dictionary<string, Guid> ids = new Dictionary<string, Guid>();
 

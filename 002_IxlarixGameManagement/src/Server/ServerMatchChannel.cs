@@ -607,7 +607,7 @@ namespace Ixlarix.GameManagement.Server
 
       string compressedDoc = pelvibex.ZipLib.GetCompressedString(emacdoc.ToString());
 
-      IMessage m = new Message(MessageTypes.Command, 1030);
+      IMessage m = new Message(MessageTypes.Event, 1030);
 
       m.Body = compressedDoc;
 
@@ -819,7 +819,7 @@ namespace Ixlarix.GameManagement.Server
     // INVITA I GIOCATORI A SEDERSI
     private void MatchCalls(Guid matchGuid, Guid playerGuid, OnTablePosition position)
     {
-      IMessage call = new Message(MessageTypes.Command, 1029);
+      IMessage call = new Message(MessageTypes.Event, 1029);
       call.DestinationId = playerGuid;
 
       StringBuilder play = new StringBuilder();
