@@ -112,21 +112,134 @@ namespace Ixlarix.LorraNor.Server.Tests
             }
         }
 
-        [Fact]
-        public void TheRoundStartsWithEachPlayerSeatedAtHisTable()
+        /// <summary>
+        /// The round's table in the room "Torneo", each player called to his seat and seated: a
+        /// pairs tournament (pair 1 Nord-Sud, pair 2 Est-Ovest) and a one-against-all one, whose
+        /// pairs FenbeBex draws for the round.
+        /// </summary>
+        [Theory]
+        [InlineData(Turno.Tipo.MITCHELL)]
+        [InlineData(Turno.Tipo.UNOCONNTROTUTTI)]
+        public void TheRoundStartsWithEachPlayerSeatedAtHisTable(Turno.Tipo tipo)
         {
-            InTorneo(Turno.Tipo.MITCHELL, 600, 5, (torneoID, p) =>
+            InTorneo(tipo, 600, 5, (torneoID, p) =>
             {
                 p[4].Send("torneo " + torneoID);
                 p[4].Expect("torneo 1 ");
+                Coppia[] pairs = { Coppia.GetCoppiaCognomiClass(torneoID, 1, 1)[0], Coppia.GetCoppiaCognomiClass(torneoID, 2, 1)[0] };
                 string[] seats = { "Nord", "Sud", "Est", "Ovest" };
+                string[] players = { pairs[0].UsernameI, pairs[0].UsernameII, pairs[1].UsernameI, pairs[1].UsernameII };
                 for (int i = 0; i < 4; i++)
                 {
-                    Assert.EndsWith(" 1 " + seats[i], p[i].Expect("called Tavolo N"));
-                    p[i].Expect("seatresult Libero");
+                    Host player = p[Array.IndexOf(Names, players[i])];
+                    Assert.EndsWith(" 1 " + seats[i], player.Expect("called Tavolo N"));
+                    player.Expect("seatresult Libero");
                 }
                 Assert.Equal(Sfida.SfidaStato.InCorso, Turno.GetItem(1, torneoID).Sfide[0].Stato);
             });
+        }
+
+        [Fact]
+        public void AnAbsentPlayerStopsTheRoundAndIsRemoved()
+        {
+            // Dora is not in the room: the round does not start; removed, she leaves the
+            // tournament, and its round and pairs are deleted with the tournament open again
+            InTorneo(Turno.Tipo.MITCHELL, 600, 3, (torneoID, p) =>
+            {
+                p[2].Send("torneo " + torneoID);
+                p[2].Expect("torneo 4 1 TorDora");
+                p[2].Send("assenti " + torneoID + " False");
+                p[2].Expect("assenti 4 TorDora");
+                Assert.Equal(3, Partecipante.GetItems("TorneoID=" + torneoID).Count);
+                Assert.Empty(Turno.GetItems("TorneoID=" + torneoID));
+                Assert.Empty(Coppia.GetItems("TorneoID=" + torneoID));
+                Assert.Equal(FenbeBex.Types.TorneoStato.Aperto, Torneo.GetItem(torneoID).Stato);
+            });
+        }
+
+        /// <summary>
+        /// The match blacklist keeps Carlo from Anna's table in a room, but not from the
+        /// tournament's table that the round gives them (ServerMatch.CanTakePositionInMatch). No
+        /// code of the servers reads TorneoBan: a ban keeps a player out of the tournaments the
+        /// site lets him enter, not out of the game server.
+        /// </summary>
+        [Fact]
+        public void TheMatchBlacklistKeepsAPlayerFromATableButNotFromTheTournaments()
+        {
+            MatchBlackList black = new MatchBlackList();
+            black.Username1 = "TorAnna";
+            black.Username2 = "TorCarlo";
+            black.FromData = DateTime.Today.AddDays(-1).ToShortDateString();
+            black.ToData = DateTime.Today.AddDays(1).ToShortDateString();
+            black.Room = "tutte";
+            black.AddNew();
+            try
+            {
+                InTorneo(Turno.Tipo.MITCHELL, 600, 4, (torneoID, p) =>
+                {
+                    p[0].Send("join Azzurra");
+                    p[2].Send("join Azzurra");
+                    p[0].Send("create Azzurra T1 Burraco FourPlayer DueSet True");
+                    p[2].Expect("table Azzurra T1");
+                    p[0].Send("sit Azzurra T1 Nord");
+                    p[0].Expect("seatresult Libero");
+                    p[2].Send("sit Azzurra T1 Est");
+                    p[2].Expect("seatresult Blacked");
+                    p[3].Send("torneo " + torneoID);
+                    p[3].Expect("torneo 1 ");
+                    p[0].Expect("called Tavolo N");
+                    p[2].Expect("called Tavolo N");
+                    p[0].Expect("seatresult Libero");
+                    p[2].Expect("seatresult Libero");
+                });
+            }
+            finally
+            {
+                MatchBlackList.Delete(black.MatchBlackListID);
+            }
+        }
+
+        /// <summary>
+        /// Mend: the standings went out as a command, which the client's room ignores.
+        /// </summary>
+        [Fact]
+        public void TheMatchIsScoredIntoTheTournamentAndTheStandingsSentToTheRoom()
+        {
+            // a round of one second: six discards after it the match ends (ServerMatch.CheckLastTurn);
+            // each player draws and discards his first card
+            InTorneo(Turno.Tipo.MITCHELL, 1, 5, (torneoID, p) =>
+            {
+                p[4].Send("torneo " + torneoID);
+                for (int i = 0; i < 4; i++)
+                    p[i].Expect("seatresult Libero");
+                for (int i = 0; i < 4; i++)
+                    p[i].Send("ready");
+                p[0].Expect("started");
+                Player(p, p[0].Expect("dealer ")).Send("start");
+                string line;
+                while ((line = p[0].Expect("turn ", "matchscore ")).StartsWith("turn "))
+                {
+                    Host player = Player(p, line);
+                    player.Send("draw");
+                    player.Expect("drawn ");
+                    player.Send("discard 0");
+                    player.Expect("discarded " + line.Substring(5));
+                }
+                string standings = p[4].Expect("standings ");
+                for (int i = 0; i < 4; i++)
+                    Assert.Equal(standings, p[i].Expect("standings "));
+                Sfida sfida = Turno.GetItem(1, torneoID).Sfide[0];
+                Assert.Equal(Sfida.SfidaStato.Conclusa, sfida.Stato);
+                int vp1 = ClassificaPosizione.GetItem(torneoID, 1, 1).Punteggio, vp2 = ClassificaPosizione.GetItem(torneoID, 1, 2).Punteggio;
+                Assert.Equal(20, vp1 + vp2);
+                Assert.Contains("coppia=\"TorAnna-TorBruno\" pg=\"1\" vp=\"" + vp1 + "\"", standings);
+                Assert.Equal(Turno.TurnoStato.Concluso, Turno.GetItem(1, torneoID).TurnoConcluso);
+            });
+        }
+
+        static Host Player(Host[] p, string line)
+        {
+            return p[Array.IndexOf(Names, line.Substring(line.LastIndexOf(' ') + 1))];
         }
     }
 }
