@@ -13,61 +13,6 @@ namespace Ixlarix.LorraNor.Server.Tests
     public class TorneoTests
     {
         static readonly string[] Names = { "TorAnna", "TorBruno", "TorCarlo", "TorDora", "TorEzio" };
-        const int Punteggio = 9215;
-
-        /// <summary>
-        /// A tournament under way of the first four members, two pairs (1: Anna-Bruno, 2:
-        /// Carlo-Dora), with its first round drawn as the type says: a scoring table of one hand
-        /// and a round of the given seconds.
-        /// </summary>
-        static int MakeTorneo(Turno.Tipo tipo, int durata, int[] members)
-        {
-            Db.Sql("DELETE FROM TblTorneoPunteggio WHERE PunteggioID = ?id", "?id", Punteggio);
-            foreach (int[] band in new int[][] { new int[] { 0, 0, 10, 10 }, new int[] { 1, 50, 12, 8 }, new int[] { 51, 9999, 15, 5 } })
-                Db.Sql("INSERT INTO TblTorneoPunteggio (PunteggioID, Nome, NMT, PunteggioValoreMin, PunteggioValoreMax, PunteggioVittoria, PunteggioSconfitta) " +
-                    "VALUES (?id, 'Tor', 1, ?min, ?max, ?win, ?lose)", "?id", Punteggio, "?min", band[0], "?max", band[1], "?win", band[2], "?lose", band[3]);
-            Torneo t = new Torneo();
-            t.Descrizione = "Tor " + tipo;
-            t.TorneoInizioData = DateTime.Today.ToShortDateString();
-            t.TurniNumero = 1;
-            t.NMT = Punteggio;
-            t.DurataTurno = durata;
-            t.TorneoTipologia = tipo == Turno.Tipo.UNOCONNTROTUTTI ? 1 : 0;
-            t.Stato = FenbeBex.Types.TorneoStato.Svolgimento;
-            int torneoID = t.AddNew();
-            List<int> partecipanti = new List<int>();
-            foreach (int member in members)
-            {
-                Partecipante p = new Partecipante();
-                p.TorneoID = torneoID;
-                p.AssociatoID = member;
-                partecipanti.Add(p.AddNew());
-            }
-            Turno turno = new Turno();
-            turno.TurnoID = 1;
-            turno.TorneoID = torneoID;
-            turno.TurnoTipo = tipo;
-            turno.TurnoData = DateTime.Today.ToShortDateString();
-            turno.AddNew();
-            if (tipo == Turno.Tipo.UNOCONNTROTUTTI)
-            {
-                TorneoClassifica.DefinisciTurnoUNOCONTROTUTTI(torneoID, 1);
-                return torneoID;
-            }
-            for (int n = 1; n <= 2; n++)
-            {
-                Coppia c = new Coppia();
-                c.TorneoID = torneoID;
-                c.TurnoID = 1;
-                c.CoppiaNumerazione = n;
-                c.Partecipante1ID = partecipanti[2 * n - 2];
-                c.Partecipante2ID = partecipanti[2 * n - 1];
-                c.AddNew();
-            }
-            TorneoClassifica.DefinisciPrimoTurno(torneoID);
-            return torneoID;
-        }
-
         /// <summary>
         /// Runs a test with the server, a tournament of the first four members and the first count
         /// members logged in and in the room "Torneo"; the tournament is deleted after.
@@ -81,7 +26,7 @@ namespace Ixlarix.LorraNor.Server.Tests
                 int[] members = new int[Names.Length];
                 for (int i = 0; i < Names.Length; i++)
                     members[i] = Db.AddMember(Names[i], "secret", 1);
-                torneoID = MakeTorneo(tipo, durata, new int[] { members[0], members[1], members[2], members[3] });
+                torneoID = Tournament.Make(tipo, durata, new int[] { members[0], members[1], members[2], members[3] });
                 using (Server server = new Server())
                 {
                     try
@@ -212,19 +157,7 @@ namespace Ixlarix.LorraNor.Server.Tests
                 p[4].Send("torneo " + torneoID);
                 for (int i = 0; i < 4; i++)
                     p[i].Expect("seatresult Libero");
-                for (int i = 0; i < 4; i++)
-                    p[i].Send("ready");
-                p[0].Expect("started");
-                Player(p, p[0].Expect("dealer ")).Send("start");
-                string line;
-                while ((line = p[0].Expect("turn ", "matchscore ")).StartsWith("turn "))
-                {
-                    Host player = Player(p, line);
-                    player.Send("draw");
-                    player.Expect("drawn ");
-                    player.Send("discard 0");
-                    player.Expect("discarded " + line.Substring(5));
-                }
+                Tournament.Play(p, Names);
                 string standings = p[4].Expect("standings ");
                 for (int i = 0; i < 4; i++)
                     Assert.Equal(standings, p[i].Expect("standings "));
@@ -235,11 +168,6 @@ namespace Ixlarix.LorraNor.Server.Tests
                 Assert.Contains("coppia=\"TorAnna-TorBruno\" pg=\"1\" vp=\"" + vp1 + "\"", standings);
                 Assert.Equal(Turno.TurnoStato.Concluso, Turno.GetItem(1, torneoID).TurnoConcluso);
             });
-        }
-
-        static Host Player(Host[] p, string line)
-        {
-            return p[Array.IndexOf(Names, line.Substring(line.LastIndexOf(' ') + 1))];
         }
     }
 }
