@@ -190,6 +190,11 @@ namespace Ixlarix.LorraNor.ClientApplication
             HandleAddToMatch(e);
         }
 
+        private void OnUpdateTorneoStats(object sender, string statsModelData)
+        {
+            torneoListView1.UpdateTorneoStats(statsModelData);
+        }
+
         private void OnMainChatMessageReceived(object sender, ChatMessageEventArgs e)
         {
             MainChatAppendUserMessage(e.Username, e.Message);
@@ -244,8 +249,16 @@ namespace Ixlarix.LorraNor.ClientApplication
                 Invoke(new HandleAddToMatchCallback(HandleAddToMatch), new object[] { e });
                 return;
             }
-            tablesListView.SetTablePosition(e.MatchGuid, e.Position, e.Username);
-            MainChatAppendSystemMessage(e.Username + " è stato assegnato a un tavolo del torneo.", false);
+            // the player is taken to the seat of the tournament's table that the server calls him to
+            ClientMatch match = currentChannel == null ? null : currentChannel.RetrieveMatchByID(e.MatchGuid);
+            if (match == null || e.Position == (int)OnTablePosition.None)
+            {
+                return;
+            }
+            MatchSetPositionResult result;
+            match.JoinMatch(endPoint.ID, ownerPlayer.Username);
+            match.SetPlayerPosition(endPoint.ID, (OnTablePosition)e.Position, out result);
+            MainChatAppendSystemMessage("Sei stato assegnato al " + match.MatchName + " del torneo.", false);
         }
 
         private void HandleCheckRights(UserRole role, CommProtocolStatusCodes response)

@@ -2497,6 +2497,7 @@ namespace Ixlarix.LorraNor.ClientApplication
 			ownerPlayer = (ClientPlayer)rootChannel.GetPlayerById(endPoint.ID);
 			ownerPlayer.TrillMessageReceived += new ChatMessageHandler(OnTrillMessageReceived);
 			ownerPlayer.UserPrivateMessageReceived += new ChatMessageHandler(OnUserPrivateMessageReceived);
+			tsmLineaTorneo.Visible = gestisciTorneoToolStripMenuItem.Visible = ownerPlayer.IsAdmin;
 
 			MatchChannelCollection channels = rootChannel.GetMatchChannels();
 			List<Guid> channelIds = new List<Guid>();
@@ -2589,6 +2590,7 @@ namespace Ixlarix.LorraNor.ClientApplication
 			channel.MatchStatusUpdated += new MatchEventHandler(OnMatchStatusUpdated);
 			channel.ChatMessageReceived += new ChatMessageHandler(OnChannelChatMessageReceived);
 			channel.TorneoAddToMatch += new ClientMatchChannel.TorneoAddToMatchEventHandler(OnTorneoAddToMatch);
+			channel.UpdateTorneoStats += new ClientMatchChannel.UpdateTorneoStatsEventHandler(OnUpdateTorneoStats);
 			channel.Initialize();
 			channel.JoinMatchChannel(endPoint.ID, ownerPlayer.Username);
 
@@ -2619,6 +2621,7 @@ namespace Ixlarix.LorraNor.ClientApplication
 			channel.MatchStatusUpdated -= new MatchEventHandler(OnMatchStatusUpdated);
 			channel.ChatMessageReceived -= new ChatMessageHandler(OnChannelChatMessageReceived);
 			channel.TorneoAddToMatch -= new ClientMatchChannel.TorneoAddToMatchEventHandler(OnTorneoAddToMatch);
+			channel.UpdateTorneoStats -= new ClientMatchChannel.UpdateTorneoStatsEventHandler(OnUpdateTorneoStats);
 		}
 
 		private void OnMenuFileDisconnect(object sender, EventArgs e)
@@ -3247,7 +3250,46 @@ namespace Ixlarix.LorraNor.ClientApplication
 
 		private void gestisciTorneoToolStripMenuItem_Click(object sender, EventArgs e)
 		{
-			OpenWebPage("/Tornei/Gestione.aspx");
+			// the administrator asks the status of a tournament, and the server starts its round
+			// when every player is in the room "Torneo"
+			int torneoID;
+			if (rootChannel == null || !int.TryParse(Microsoft.VisualBasic.Interaction.InputBox("Numero del torneo:", "Gestisci torneo", "", -1, -1), out torneoID))
+			{
+				return;
+			}
+			int turnoID;
+			string metadata;
+			string message;
+			switch (rootChannel.ChannelContainer.GetStatusTorneoAndStart(ownerPlayer.Username, true, torneoID, out turnoID, out metadata))
+			{
+				case 0:
+					message = "Il torneo è ancora aperto alle iscrizioni.";
+					break;
+				case 1:
+					message = "Il turno è iniziato.";
+					break;
+				case 2:
+					message = "Il turno " + turnoID + " è in corso (secondi trascorsi - durata: " + metadata + ").";
+					break;
+				case 3:
+					message = "Non ci sono turni da iniziare.";
+					break;
+				case 4:
+					if (MessageBox.Show(this, "Il turno non può iniziare perchè mancano " + metadata + ".\nEliminarli dal torneo?", "Gestisci torneo", MessageBoxButtons.YesNo, MessageBoxIcon.Question) != DialogResult.Yes)
+					{
+						return;
+					}
+					rootChannel.ChannelContainer.TorneoEliminaAssenti(ownerPlayer.Username, torneoID, false, out metadata);
+					message = "Utenti eliminati: " + metadata;
+					break;
+				case 5:
+					message = "Il torneo non è in svolgimento.";
+					break;
+				default:
+					message = "Il torneo non esiste.";
+					break;
+			}
+			MessageBox.Show(this, message, "Gestisci torneo", MessageBoxButtons.OK, MessageBoxIcon.Information);
 		}
 
 		#endregion

@@ -1,0 +1,175 @@
+using System;
+using System.Reflection;
+using System.Text;
+using System.Threading;
+using System.Windows.Forms;
+using FenbeBex;
+using Ixlarix.LorraNor.ClientApplication;
+using Ixlarix.LorraNor.ClientApplication.Controls;
+using Ixlarix.LorraNor.Server.Tests;
+using ServerHost = Ixlarix.LorraNor.Server.Tests.Server;
+using Xunit;
+
+namespace Ixlarix.LorraNor.ClientApplication.Tests
+{
+    /// <summary>
+    /// Issue 15 in the window: a tournament made through FenbeBex (server-tests/Tournament.cs),
+    /// its round started by the administrator from "Gestisci torneo", the players called to their
+    /// seats and the standings in the "Classifica" tab; the other players are ClientHost processes.
+    /// </summary>
+    public class TorneoWindowTests
+    {
+        static readonly string[] Names = { "TorFabio", "TorGina", "TorIvo", "TorLea", "TorMax" };
+
+        /// <summary>
+        /// The server, a tournament of the first four members (all admitted, the window's user an
+        /// administrator), the window logged in as that user and in the room "Torneo", and the
+        /// other players as ClientHost processes in the room.
+        /// </summary>
+        static void InTorneo(int durata, string windowUser, Action<Ui, LorraNorMainWnd, int, Host[]> body)
+        {
+            Ui.NewProfile();
+            Host[] hosts = new Host[Names.Length];
+            int torneoID = 0;
+            try
+            {
+                int[] members = new int[Names.Length];
+                for (int i = 0; i < Names.Length; i++)
+                    members[i] = Db.AddMember(Names[i], "secret", 1);
+                Db.Sql("UPDATE aspnet_users SET isadmin = 1 WHERE LoweredUserName = ?name", "?name", windowUser.ToLower());
+                torneoID = Tournament.Make(Turno.Tipo.MITCHELL, durata, new int[] { members[0], members[1], members[2], members[3] });
+                using (ServerHost server = new ServerHost())
+                {
+                    GameServer.SetPort(server.Port);
+                    try
+                    {
+                        for (int i = 0; i < Names.Length; i++)
+                        {
+                            if (Names[i] == windowUser)
+                                continue;
+                            hosts[i] = server.Client(Names[i], "secret");
+                            hosts[i].Expect("ready");
+                            hosts[i].Send("join Torneo");
+                            hosts[i].Expect("in Torneo");
+                        }
+                        Ui.Run(ui =>
+                        {
+                            LorraNorMainWnd window = ui.Start(true);
+                            ui.Expect(form => form is LoginDialog, form =>
+                            {
+                                ((TextBox)form.Controls.Find("txtUsername", true)[0]).Text = windowUser;
+                                ((TextBox)form.Controls.Find("txtPassword", true)[0]).Text = "secret";
+                                Ui.Press(form, "btnOK");
+                            });
+                            Ui.Field<ToolStripItem>(window, "mnuFileConnect").PerformClick();
+                            Until(() => Ui.Field<ToolStripStatusLabel>(window, "mainStatusLabel").Text.StartsWith("Connesso come " + windowUser + " nella stanza"));
+                            try
+                            {
+                                // the room chosen in the rooms list
+                                object rooms = Ui.Field<object>(window, "rootChannel");
+                                Guid torneo = (Guid)rooms.GetType().GetMethod("GetMatchChannelId").Invoke(rooms, new object[] { "Torneo" });
+                                window.GetType().GetMethod("OnUserJoiningChannel", BindingFlags.NonPublic | BindingFlags.Instance)
+                                    .Invoke(window, new object[] { null, new ChannelsListEventArgs(torneo, "Torneo") });
+                                body(ui, window, torneoID, hosts);
+                            }
+                            finally
+                            {
+                                Ui.Field<ToolStripItem>(window, "mnuFileDisconnect").PerformClick();
+                            }
+                        });
+                    }
+                    finally
+                    {
+                        foreach (Host host in hosts)
+                            if (host != null)
+                                host.Dispose();
+                    }
+                }
+            }
+            finally
+            {
+                if (torneoID > 0)
+                    Torneo.Delete(torneoID);
+                foreach (string name in Names)
+                    Db.RemoveMember(name);
+            }
+        }
+
+        /// <summary>
+        /// "Gestisci torneo", shown to an administrator: the tournament's number typed, and the
+        /// answer's message box closed.
+        /// </summary>
+        static void StartRound(Ui ui, LorraNorMainWnd window, int torneoID)
+        {
+            ToolStripItem menu = Ui.Field<ToolStripItem>(window, "gestisciTorneoToolStripMenuItem");
+            Assert.True(menu.Available);
+            ui.Expect(form => form.Text == "Gestisci torneo" && Box(form) != null, form =>
+            {
+                Box(form).Text = torneoID.ToString();
+                Ui.PressText(form, "OK");
+            });
+            ui.ExpectMessageBox("Gestisci torneo");
+            menu.PerformClick();
+            ui.Wait();
+        }
+
+        static TextBox Box(Form form)
+        {
+            foreach (Control control in form.Controls)
+                if (control is TextBox)
+                    return (TextBox)control;
+            return null;
+        }
+
+        static void Until(Func<bool> condition)
+        {
+            DateTime end = DateTime.Now.AddSeconds(30);
+            while (!condition() && DateTime.Now < end)
+            {
+                Application.DoEvents();
+                Thread.Sleep(50);
+            }
+            Assert.True(condition());
+        }
+
+        static string Tables(LorraNorMainWnd window)
+        {
+            StringBuilder text = new StringBuilder();
+            foreach (Control child in Ui.Field<Control>(window, "tablesListView").Controls)
+                if (child is XPTable.Models.Table)
+                    foreach (XPTable.Models.Row row in ((XPTable.Models.Table)child).TableModel.Rows)
+                        foreach (XPTable.Models.Cell cell in row.Cells)
+                            text.Append(cell.Text).Append('|');
+            return text.ToString();
+        }
+
+        [Fact]
+        public void TheAdministratorStartsTheRoundAndIsSeatedAtHisTable()
+        {
+            InTorneo(600, "TorFabio", (ui, window, torneoID, p) =>
+            {
+                StartRound(ui, window, torneoID);
+                Until(() => Tables(window).Contains("Tavolo") && Tables(window).Contains("TorFabio"));
+                p[1].Expect("seat Torneo TorFabio Nord");
+                for (int i = 1; i < 4; i++)
+                    p[i].Expect("seatresult Libero");
+            });
+        }
+
+        [Fact]
+        public void TheStandingsAreShownInTheClassificaTab()
+        {
+            InTorneo(1, "TorMax", (ui, window, torneoID, p) =>
+            {
+                StartRound(ui, window, torneoID);
+                for (int i = 0; i < 4; i++)
+                    p[i].Expect("seatresult Libero");
+                Tournament.Play(p, Names);
+                ListView standings = Ui.Field<ListView>(Ui.Field<TorneoListView>(window, "torneoListView1"), "lvTorneo");
+                Until(() => standings.Items.Count == 2);
+                Assert.Contains("TorFabio-TorGina", standings.Items[0].SubItems[1].Text + standings.Items[1].SubItems[1].Text);
+                Assert.Equal(20, int.Parse(standings.Items[0].SubItems[4].Text) + int.Parse(standings.Items[1].SubItems[4].Text));
+            });
+        }
+    }
+}
