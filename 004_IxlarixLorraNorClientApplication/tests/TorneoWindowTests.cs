@@ -26,7 +26,7 @@ namespace Ixlarix.LorraNor.ClientApplication.Tests
         /// administrator), the window logged in as that user and in the room "Torneo", and the
         /// other players as ClientHost processes in the room.
         /// </summary>
-        static void InTorneo(int durata, string windowUser, Action<Ui, LorraNorMainWnd, int, Host[]> body)
+        static void InTorneo(int durata, string windowUser, Action<Ui, LorraNorMainWnd, int, Host[]> body, string absent = null)
         {
             Ui.NewProfile();
             Host[] hosts = new Host[Names.Length];
@@ -45,7 +45,7 @@ namespace Ixlarix.LorraNor.ClientApplication.Tests
                     {
                         for (int i = 0; i < Names.Length; i++)
                         {
-                            if (Names[i] == windowUser)
+                            if (Names[i] == windowUser || Names[i] == absent)
                                 continue;
                             hosts[i] = server.Client(Names[i], "secret");
                             hosts[i].Expect("ready");
@@ -96,10 +96,10 @@ namespace Ixlarix.LorraNor.ClientApplication.Tests
         }
 
         /// <summary>
-        /// "Gestisci torneo", shown to an administrator: the tournament's number typed, and the
-        /// answer's message box closed.
+        /// "Gestisci torneo", shown to an administrator: the tournament's number typed, then the
+        /// answers to the message boxes that follow.
         /// </summary>
-        static void StartRound(Ui ui, LorraNorMainWnd window, int torneoID)
+        static void Manage(Ui ui, LorraNorMainWnd window, int torneoID, Action answers)
         {
             ToolStripItem menu = Ui.Field<ToolStripItem>(window, "gestisciTorneoToolStripMenuItem");
             Assert.True(menu.Available);
@@ -108,7 +108,7 @@ namespace Ixlarix.LorraNor.ClientApplication.Tests
                 Box(form).Text = torneoID.ToString();
                 Ui.PressText(form, "OK");
             });
-            ui.ExpectMessageBox("Gestisci torneo");
+            answers();
             menu.PerformClick();
             ui.Wait();
         }
@@ -148,7 +148,7 @@ namespace Ixlarix.LorraNor.ClientApplication.Tests
         {
             InTorneo(600, "TorFabio", (ui, window, torneoID, p) =>
             {
-                StartRound(ui, window, torneoID);
+                Manage(ui, window, torneoID, () => ui.ExpectMessageBox("Gestisci torneo"));
                 Until(() => Tables(window).Contains("Tavolo") && Tables(window).Contains("TorFabio"));
                 p[1].Expect("seat Torneo TorFabio Nord");
                 for (int i = 1; i < 4; i++)
@@ -161,7 +161,7 @@ namespace Ixlarix.LorraNor.ClientApplication.Tests
         {
             InTorneo(1, "TorMax", (ui, window, torneoID, p) =>
             {
-                StartRound(ui, window, torneoID);
+                Manage(ui, window, torneoID, () => ui.ExpectMessageBox("Gestisci torneo"));
                 for (int i = 0; i < 4; i++)
                     p[i].Expect("seatresult Libero");
                 Tournament.Play(p, Names);
@@ -170,6 +170,22 @@ namespace Ixlarix.LorraNor.ClientApplication.Tests
                 Assert.Contains("TorFabio-TorGina", standings.Items[0].SubItems[1].Text + standings.Items[1].SubItems[1].Text);
                 Assert.Equal(20, int.Parse(standings.Items[0].SubItems[4].Text) + int.Parse(standings.Items[1].SubItems[4].Text));
             });
+        }
+
+        [Fact]
+        public void TheAdministratorRemovesTheAbsentPlayers()
+        {
+            InTorneo(600, "TorMax", (ui, window, torneoID, p) =>
+            {
+                Manage(ui, window, torneoID, () =>
+                {
+                    // "Il turno non può iniziare perchè mancano TorLea. Eliminarli dal torneo?"
+                    ui.Expect(form => form.Text == "Gestisci torneo" && Box(form) == null, form => Ui.PressText(form, "Yes"));
+                    ui.ExpectMessageBox("Gestisci torneo");
+                });
+                Assert.Equal(3, Partecipante.GetItems("TorneoID=" + torneoID).Count);
+                Assert.Empty(Turno.GetItems("TorneoID=" + torneoID));
+            }, "TorLea");
         }
     }
 }
