@@ -58,12 +58,13 @@ namespace Ixlarix.LorraNor.Server.Tests
         }
 
         /// <summary>
-        /// The round's table in the room "Torneo", each player called to his seat and seated: a
-        /// pairs tournament (pair 1 Nord-Sud, pair 2 Est-Ovest) and a one-against-all one, whose
-        /// pairs FenbeBex draws for the round.
+        /// The round's table in the room "Torneo", each player called to his seat and seated (the
+        /// match's first pair Nord-Sud, the second Est-Ovest): a pairs tournament's MITCHELL and
+        /// DANESE rounds, and a one-against-all one, whose pairs FenbeBex draws for the round.
         /// </summary>
         [Theory]
         [InlineData(Turno.Tipo.MITCHELL)]
+        [InlineData(Turno.Tipo.DANESE)]
         [InlineData(Turno.Tipo.UNOCONNTROTUTTI)]
         public void TheRoundStartsWithEachPlayerSeatedAtHisTable(Turno.Tipo tipo)
         {
@@ -71,7 +72,9 @@ namespace Ixlarix.LorraNor.Server.Tests
             {
                 p[4].Send("torneo " + torneoID);
                 p[4].Expect("torneo 1 ");
-                Coppia[] pairs = { Coppia.GetCoppiaCognomiClass(torneoID, 1, 1)[0], Coppia.GetCoppiaCognomiClass(torneoID, 2, 1)[0] };
+                int round = tipo == Turno.Tipo.DANESE ? 2 : 1, ramo = tipo == Turno.Tipo.UNOCONNTROTUTTI ? 1 : 0;
+                Sfida sfida = Turno.GetItem(round, torneoID).Sfide[0];
+                Coppia[] pairs = { Coppia.GetCoppiaCognomiClass(torneoID, sfida.Coppia1Numero, ramo)[0], Coppia.GetCoppiaCognomiClass(torneoID, sfida.Coppia2Numero, ramo)[0] };
                 string[] seats = { "Nord", "Sud", "Est", "Ovest" };
                 string[] players = { pairs[0].UsernameI, pairs[0].UsernameII, pairs[1].UsernameI, pairs[1].UsernameII };
                 for (int i = 0; i < 4; i++)
@@ -80,7 +83,7 @@ namespace Ixlarix.LorraNor.Server.Tests
                     Assert.EndsWith(" 1 " + seats[i], player.Expect("called Tavolo N"));
                     player.Expect("seatresult Libero");
                 }
-                Assert.Equal(Sfida.SfidaStato.InCorso, Turno.GetItem(1, torneoID).Sfide[0].Stato);
+                Assert.Equal(Sfida.SfidaStato.InCorso, Turno.GetItem(round, torneoID).Sfide[0].Stato);
             });
         }
 

@@ -14,8 +14,8 @@ namespace Ixlarix.LorraNor.Server.Tests
 
         /// <summary>
         /// A tournament under way of four members (by their aspnet_users ids), in two pairs (the
-        /// first two, the last two) unless one-against-all, with its first round drawn as the type
-        /// says: a scoring table of one hand and a round of the given seconds.
+        /// first two, the last two) unless one-against-all, with its round drawn as the type says (a
+        /// DANESE one after a first MITCHELL round): a scoring table of one hand and a round of the given seconds.
         /// </summary>
         public static int Make(Turno.Tipo tipo, int durata, int[] members)
         {
@@ -28,6 +28,7 @@ namespace Ixlarix.LorraNor.Server.Tests
             t.TorneoInizioData = DateTime.Today.ToShortDateString();
             t.TurniNumero = 1;
             t.NMT = Punteggio;
+            t.NCG = 2;
             t.DurataTurno = durata;
             t.TorneoTipologia = tipo == Turno.Tipo.UNOCONNTROTUTTI ? 1 : 0;
             t.Stato = FenbeBex.Types.TorneoStato.Svolgimento;
@@ -40,12 +41,7 @@ namespace Ixlarix.LorraNor.Server.Tests
                 p.AssociatoID = member;
                 partecipanti.Add(p.AddNew());
             }
-            Turno turno = new Turno();
-            turno.TurnoID = 1;
-            turno.TorneoID = torneoID;
-            turno.TurnoTipo = tipo;
-            turno.TurnoData = DateTime.Today.ToShortDateString();
-            turno.AddNew();
+            Turno turno = AddTurno(torneoID, 1, tipo == Turno.Tipo.DANESE ? Turno.Tipo.MITCHELL : tipo);
             if (tipo == Turno.Tipo.UNOCONNTROTUTTI)
             {
                 TorneoClassifica.DefinisciTurnoUNOCONTROTUTTI(torneoID, 1);
@@ -62,7 +58,27 @@ namespace Ixlarix.LorraNor.Server.Tests
                 c.AddNew();
             }
             TorneoClassifica.DefinisciPrimoTurno(torneoID);
+            if (tipo == Turno.Tipo.DANESE)
+            {
+                // a DANESE round follows the first, closed, from its standings
+                turno = Turno.GetItem(1, torneoID);
+                turno.TurnoConcluso = Turno.TurnoStato.Concluso;
+                turno.Update();
+                AddTurno(torneoID, 2, tipo);
+                TorneoClassifica.DefinisciProssimoTurno(TorneoClassifica.GetItem(torneoID));
+            }
             return torneoID;
+        }
+
+        static Turno AddTurno(int torneoID, int turnoID, Turno.Tipo tipo)
+        {
+            Turno turno = new Turno();
+            turno.TurnoID = turnoID;
+            turno.TorneoID = torneoID;
+            turno.TurnoTipo = tipo;
+            turno.TurnoData = DateTime.Today.ToShortDateString();
+            turno.AddNew();
+            return turno;
         }
 
         /// <summary>
