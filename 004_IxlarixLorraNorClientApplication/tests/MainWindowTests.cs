@@ -2,6 +2,7 @@ using System;
 using System.ComponentModel;
 using System.Drawing;
 using System.Linq;
+using System.IO;
 using System.Reflection;
 using System.Windows.Forms;
 using Ixlarix.LorraNor.ClientApplication;
@@ -273,6 +274,36 @@ namespace Ixlarix.LorraNor.ClientApplication.Tests
                     Assert.Equal("http://www.cardgames.example" + pages[i, 1], Ui.Field<string>(window, "lastWebPageUrl"));
                 }
             });
+        }
+
+        [Fact]
+        public void RemoteAssistanceDownloadFailureIsReported()
+        {
+            // tv.exe cannot be written beside the program (a folder stands there): the download
+            // fails before it reaches the network
+            string program = Path.Combine(Application.StartupPath, "tv.exe");
+            Directory.CreateDirectory(program);
+            try
+            {
+                Ui.Run(ui =>
+                {
+                    LorraNorMainWnd window = ui.Start(true);
+                    bool forced = false;
+                    // a FrmStatus still open after 15 s never saw its download end
+                    System.Windows.Forms.Timer limit = new System.Windows.Forms.Timer { Interval = 15000 };
+                    limit.Tick += delegate { limit.Stop(); forced = true; Application.OpenForms["FrmStatus"]?.Close(); };
+                    limit.Start();
+                    ui.ExpectMessageBox("Richiedi assistenza");
+                    Item(window, "richiediAssistenzaToolStripMenuItem").PerformClick();
+                    limit.Stop();
+                    Assert.False(forced);
+                    Assert.Equal(new[] { "Richiedi assistenza" }, ui.Seen.Skip(3).ToArray());
+                });
+            }
+            finally
+            {
+                Directory.Delete(program);
+            }
         }
 
         [Fact]
