@@ -2577,7 +2577,7 @@ namespace Ixlarix.LorraNor.ClientApplication
 
 		private void JoinChannel(ClientMatchChannel channel)
 		{
-			if (currentChannel != null && currentChannel != generalChannel)
+			if (currentChannel != null)
 			{
 				LeaveChannel(currentChannel);
 			}

@@ -247,19 +247,22 @@ namespace Ixlarix.LorraNor.ClientApplication.Tests
             }
         }
 
-        [Fact(Skip = "leaving the room throws the server's 403 (JoinChannel joins the general room again): not mended yet")]
+        [Fact]
         public void Job3_JoinAnotherRoomAndLeaveIt()
         {
             using (Host other = Other(game))
             {
                 other.Send("join Tressette");
                 other.Expect("in Tressette");
+                other.Send("create Tressette T3 Tressette TwoPlayer To31 True");
+                other.Expect("table Tressette T3");
                 Online(GameServer.Member, (ui, window) =>
                 {
                     object rooms = Ui.Field<object>(window, "rootChannel");
                     Guid tressette = (Guid)rooms.GetType().GetMethod("GetMatchChannelId").Invoke(rooms, new object[] { "Tressette" });
                     Call(window, "OnUserJoiningChannel", null, new ChannelsListEventArgs(tressette, "Tressette"));
                     Until(() => Rows(window, "usersInChannelList").Contains(GameServer.Other));
+                    Assert.Contains("T3", Rows(window, "tablesListView"));
                     Assert.Equal("Chat Tressette", Ui.Field<TabPage>(window, "tabRoomChat").Text);
                     other.Send("roomchat Tressette ciao stanza");
                     Until(() => Chat(window, "chatPanelChannel").Contains("ciao stanza"));
@@ -267,6 +270,9 @@ namespace Ixlarix.LorraNor.ClientApplication.Tests
                     Call(window, "OnUserLeavingChannel", null, new ChannelsListEventArgs(tressette, "Tressette"));
                     other.Expect("left Tressette " + GameServer.Member);
                     Assert.DoesNotContain(GameServer.Other, Rows(window, "usersInChannelList"));
+                    Assert.Contains(GameServer.Member, Rows(window, "usersInChannelList"));
+                    Assert.DoesNotContain("T3", Rows(window, "tablesListView"));
+                    Assert.DoesNotContain("ciao stanza", Chat(window, "chatPanelChannel"));
                     Assert.Equal("Chat Azzurra", Ui.Field<TabPage>(window, "tabRoomChat").Text);
                 });
             }
