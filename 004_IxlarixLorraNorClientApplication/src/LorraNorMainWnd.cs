@@ -2536,10 +2536,10 @@ namespace Ixlarix.LorraNor.ClientApplication
 			UpdateTitleBar();
 		}
 
-		private void AddListedUser(UsersListView usersList, object id)
+		private void AddListedUser(UsersListView usersList, object username)
 		{
-			Guid userId = id is Guid ? (Guid)id : new Guid(Convert.ToString(id));
-			ClientPlayer player = (ClientPlayer)rootChannel.GetPlayerById(userId);
+			// the server lists the users by their names
+			ClientPlayer player = (ClientPlayer)rootChannel.GetPlayerByUsername(Convert.ToString(username));
 			if (player != null)
 			{
 				AddPlayerTo(usersList, player);

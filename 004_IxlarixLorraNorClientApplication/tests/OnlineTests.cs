@@ -316,24 +316,46 @@ namespace Ixlarix.LorraNor.ClientApplication.Tests
             }
         }
 
-        [Fact(Skip = "hangs the window's thread: not diagnosed yet")]
-        public void Job7_ProfileFavouritesAndStatistics()
+        [Fact]
+        public void Job7_ProfileFavouritesBlackListAndStatistics()
         {
+            const string carlo = "LobCarlo";
+            Db.AddMember(carlo, GameServer.Password, 1);
             Db.Sql("INSERT INTO community_user_friends (UserID, FriendID) SELECT m.UserId, o.UserId FROM aspnet_users m, aspnet_users o WHERE m.LoweredUserName = ?m AND o.LoweredUserName = ?o",
-                "?m", GameServer.Member, "?o", GameServer.Other);
+                "?m", GameServer.Member.ToLower(), "?o", GameServer.Other.ToLower());
+            Db.Sql("INSERT INTO community_user_blacklist (UserID, BlackListedID) SELECT m.UserId, o.UserId FROM aspnet_users m, aspnet_users o WHERE m.LoweredUserName = ?m AND o.LoweredUserName = ?o",
+                "?m", GameServer.Member.ToLower(), "?o", carlo.ToLower());
             using (Host other = Other(game))
+            using (Host blacklisted = Other(game, carlo))
             {
                 Online(GameServer.Member, (ui, window) =>
                 {
                     Assert.Contains(GameServer.Other, Rows(window, "favouriteUsersList"));
+                    Assert.DoesNotContain(carlo, Rows(window, "favouriteUsersList"));
+                    Assert.Contains(carlo, Rows(window, "blackListedUsersList"));
                     object rooms = Ui.Field<object>(window, "rootChannel");
                     Guid anna = (Guid)rooms.GetType().GetMethod("GetPlayerId").Invoke(rooms, new object[] { GameServer.Other });
-                    Call(window, "OnUsersListShowProfile", null, new UsersListEventArgs(anna, GameServer.Other, 0, 70));
+                    UsersListEventArgs annaArgs = new UsersListEventArgs(anna, GameServer.Other, 0, 70);
+                    Call(window, "OnUsersListShowProfile", null, annaArgs);
                     Assert.Equal(GameServer.Other, Ui.Field<Label>(window, "lblUsername").Text);
                     Assert.True(Ui.Field<Panel>(window, "pnlProfile").Visible);
-                    try { Call(window, "OnUsersListRemoveFromFavourites", null, new UsersListEventArgs(anna, GameServer.Other, 0, 70)); }
-                    catch (TargetInvocationException) { }
-                    Assert.Equal("http://www.cardgames.example/Community/Preferiti.aspx?remove=" + GameServer.Other, Ui.Field<string>(window, "lastWebPageUrl"));
+                    Call(window, "btlFormTrill_Click", null, EventArgs.Empty);
+                    other.Expect("trill " + GameServer.Member);
+
+                    // Mono cannot open a web page here: Process.Start throws after the URL is built
+                    foreach (string[] page in new string[][] {
+                        new string[] { "btnFormProfile_Click", "/User/Profilo.aspx?u=" },
+                        new string[] { "OnUsersListRemoveFromFavourites", "/Community/Preferiti.aspx?remove=" },
+                        new string[] { "OnUsersListAddToBlackList", "/Community/ListaNera.aspx?add=" } })
+                    {
+                        Assert.IsType<System.ComponentModel.Win32Exception>(Record.Exception(() => Call(window, page[0], null, page[0].StartsWith("btn") ? EventArgs.Empty : annaArgs)).InnerException);
+                        Assert.Equal("http://www.cardgames.example" + page[1] + GameServer.Other, Ui.Field<string>(window, "lastWebPageUrl"));
+                    }
+
+                    Call(window, "OnUsersListShowStatistic", null, annaArgs);
+                    Form statistics = Application.OpenForms["StatisticsDialog"];
+                    Assert.Equal("Le statistiche di " + GameServer.Other, statistics.Text);
+                    statistics.Close();
                 });
             }
         }
