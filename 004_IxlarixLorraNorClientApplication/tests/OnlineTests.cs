@@ -30,10 +30,14 @@ namespace Ixlarix.LorraNor.ClientApplication.Tests
             Db.AddMember(Member, Password, 1);
             Db.AddMember(Other, Password, 1);
             Db.AddFreeUser(Free, Password);
+            // a sponsor of the lobby chat: the server reads the list once, at its first request
+            Db.Sql("DELETE FROM tblsponsor WHERE Nome = 'LobSponsor'");
+            Db.Sql("INSERT INTO tblsponsor (Nome, Descrizione, ImagePath, WebsiteLink, Ordine, Attivo) VALUES (?nome, ?descrizione, ?image, ?link, 1, 1)",
+                "?nome", "LobSponsor", "?descrizione", "Carte Lob", "?image", "lob.png", "?link", "http://lob.example");
             Server = new ServerHost();
             SetPort(Server.Port);
-            // SoundManager plays Sounds\*.wav beside the program, here the test runner
-            foreach (string folder in new string[] { "Sounds" })
+            // SoundManager plays Sounds\*.wav and ChatPanel reads Themes\chat.xsl beside the program, here the test runner
+            foreach (string folder in new string[] { "Sounds", "Themes" })
             {
                 string beside = Path.Combine(Application.StartupPath, folder);
                 if (Directory.Exists(beside))
@@ -60,6 +64,7 @@ namespace Ixlarix.LorraNor.ClientApplication.Tests
         public void Dispose()
         {
             Server.Dispose();
+            Db.Sql("DELETE FROM tblsponsor WHERE Nome = 'LobSponsor'");
             smtp.Dispose();
             foreach (string folder in made)
                 Directory.Delete(folder, true);
@@ -289,11 +294,62 @@ namespace Ixlarix.LorraNor.ClientApplication.Tests
                     Until(() => Chat(window, "chatPanelMain").Contains("ciao a tutti"));
                     Assert.Contains(GameServer.Other, Chat(window, "chatPanelMain"));
 
-                    Call(window, "OnMainChatMessageSent", Ui.Field<Control>(window, "chatPanelMain"), new ChatPanelEventArgs("buongiorno"));
-                    Assert.Equal("chat " + GameServer.Member + " buongiorno", other.Expect("chat " + GameServer.Member));
+                    // the sponsors read at the login, in the lobby chat only
+                    Assert.Contains("<sponsor filename=\"lob.png\" description=\"Carte Lob\" websiteLink=\"http://lob.example\"", Chat(window, "chatPanelMain"));
+                    Assert.DoesNotContain("<sponsor", Chat(window, "chatPanelChannel"));
 
+                    // sent through the panel: the anti-flood rule keeps three emoticons, each made an <emo> tag
+                    Control panel = Ui.Field<Control>(window, "chatPanelMain");
+                    Ui.Field<RichTextBox>(panel, "rtxtMessage").Text = "buongiorno :) :) :) :) :)";
+                    Ui.Field<Button>(panel, "btnSendMessage").PerformClick();
+                    string sent = other.Expect("chat " + GameServer.Member);
+                    Assert.StartsWith("chat " + GameServer.Member + " buongiorno", sent);
+                    Assert.Equal(3, sent.Split(new[] { "<emo id=\":)\" />" }, StringSplitOptions.None).Length - 1);
+
+                    // a received emoticon is rendered as its image, or as its text once the emoticons are off
+                    other.Send("chat sorriso <emo id=\":)\" />");
+                    Until(() => Chat(window, "chatPanelMain").Contains("sorriso <emo id=\":)\" />"));
+                    Item(window, "EmoticonStripButton").PerformClick();
+                    other.Send("chat testo <emo id=\":)\" />");
+                    Until(() => Chat(window, "chatPanelMain").Contains("testo :)"));
+
+                    // "save conversation": the HTML of the whole conversation
+                    string saved = Path.Combine(Path.GetTempPath(), "lob-chat-" + Guid.NewGuid().ToString("N") + ".html");
+                    ui.Expect(form => form.Text == "Save As", form =>
+                    {
+                        foreach (Control control in form.Controls)
+                        {
+                            if (control is ComboBox && ((ComboBox)control).DropDownStyle == ComboBoxStyle.DropDown)
+                                control.Text = saved;
+                        }
+                        foreach (Control control in form.Controls)
+                        {
+                            if (control is Button && control.Text.Replace("&", "") == "Save")
+                                ((Button)control).PerformClick();
+                        }
+                    });
+                    Call(window, "OnSaveConversation", panel, EventArgs.Empty);
+                    string html = File.ReadAllText(saved);
+                    File.Delete(saved);
+                    Assert.Contains("ciao a tutti", html);
+                    Assert.Contains("<img src=\"http://www.cardgame-portal.example/images/emoticons/:).gif\"", html);
+                    Assert.Contains("<a href=\"http://lob.example\" target=\"_blank\"><img src=\"lob.png\" alt=\"Carte Lob\"", html);
                 });
             }
+        }
+
+        [Fact]
+        public void Job6_PersonalStatusFromTheFileMenuAndTheTray()
+        {
+            // 002 carries no personal status to the lobby (ClientPlayer.ChangeStatus sets it here only)
+            Online(GameServer.Member, (ui, window) =>
+            {
+                Ixlarix.GameManagement.Client.ClientPlayer own = Ui.Field<Ixlarix.GameManagement.Client.ClientPlayer>(window, "ownerPlayer");
+                Item(window, "occupatoToolStripMenuItem").PerformClick();
+                Assert.Equal(Ixlarix.GameManagement.Types.PlayerPersonalStatus.Busy, own.PlayerStatus);
+                Item(window, "nonAlComputerToolStripMenuItem1").PerformClick();
+                Assert.Equal(Ixlarix.GameManagement.Types.PlayerPersonalStatus.Away, own.PlayerStatus);
+            });
         }
 
         [Fact]
