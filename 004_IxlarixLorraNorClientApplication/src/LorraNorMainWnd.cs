@@ -2454,7 +2454,7 @@ namespace Ixlarix.LorraNor.ClientApplication
 
 				CommProtocolStatusCodes status;
 				UserRole role;
-				rootChannel.Connect(endPoint.ID, username, password, out status, out role);
+				rootChannel.Connect(endPoint.ID, username, password + MachineSerial(), out status, out role);
 				HandleCheckRights(role, status);
 				// 408: logged in, with access to the free rooms only
 				if (status != CommProtocolStatusCodes.OK && status != CommProtocolStatusCodes.FreeRoomAccess)
@@ -2478,6 +2478,24 @@ namespace Ixlarix.LorraNor.ClientApplication
 			{
 				Cursor = Cursors.Default;
 			}
+		}
+
+		/// <summary>
+		/// The serial of this machine, by which the server keeps a free user's trial, sent after the
+		/// password as the server reads it: &lt;HDSerial&gt;disk**|**cpu&lt;\HDSerial&gt;. WMI, through
+		/// which CalmeTec.Devices.Serial reads the disk's and the CPU's serials, is not implemented
+		/// under Mono: the first network card's address stands for the disk's serial.
+		/// </summary>
+		private static string MachineSerial()
+		{
+			foreach (System.Net.NetworkInformation.NetworkInterface card in System.Net.NetworkInformation.NetworkInterface.GetAllNetworkInterfaces())
+			{
+				if (card.NetworkInterfaceType != System.Net.NetworkInformation.NetworkInterfaceType.Loopback && card.GetPhysicalAddress().GetAddressBytes().Length > 0)
+				{
+					return "<HDSerial>" + card.GetPhysicalAddress() + "<\\HDSerial>";
+				}
+			}
+			return string.Empty;
 		}
 
 		/// <summary>

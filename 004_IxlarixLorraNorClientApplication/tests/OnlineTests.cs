@@ -217,6 +217,13 @@ namespace Ixlarix.LorraNor.ClientApplication.Tests
         [Fact]
         public void Job1_FreeUserGetsInToTheFreeRooms()
         {
+            // the trial is kept by this machine's serial, which the client sends after the password
+            // (its first network card's address, the server's "disk-cpu" with no cpu part)
+            string serial = null;
+            foreach (System.Net.NetworkInformation.NetworkInterface card in System.Net.NetworkInformation.NetworkInterface.GetAllNetworkInterfaces())
+                if (serial == null && card.NetworkInterfaceType != System.Net.NetworkInformation.NetworkInterfaceType.Loopback && card.GetPhysicalAddress().GetAddressBytes().Length > 0)
+                    serial = card.GetPhysicalAddress() + "-";
+            Db.Sql("DELETE FROM aspnet_serials WHERE SerialNumber = ?serial", "?serial", serial);
             Ui.Run(ui =>
             {
                 LorraNorMainWnd window = ui.Start(true);
@@ -228,6 +235,7 @@ namespace Ixlarix.LorraNor.ClientApplication.Tests
                 Assert.Equal(UserRole.TresettePlayer, Ui.Field<UserRole>(window, "currentRole"));
                 Item(window, "mnuFileDisconnect").PerformClick();
             });
+            Assert.Equal(GameServer.Free, Db.Sql("SELECT Username FROM aspnet_serials WHERE SerialNumber = ?serial", "?serial", serial));
         }
 
         [Fact]
