@@ -8,9 +8,22 @@ using Microsoft.Win32;
 using Ixlarix.LorraNor.ClientApplication;
 
 [assembly: Xunit.CollectionBehavior(DisableTestParallelization = true)]
+[assembly: Ixlarix.LorraNor.ClientApplication.Tests.UiThreadFirst]
 
 namespace Ixlarix.LorraNor.ClientApplication.Tests
 {
+    /// <summary>
+    /// Before any test, the window's thread is the first that uses WinForms (see Ui.Run).
+    /// </summary>
+    [AttributeUsage(AttributeTargets.Assembly)]
+    public class UiThreadFirst : Xunit.Sdk.BeforeAfterTestAttribute
+    {
+        public override void Before(MethodInfo methodUnderTest)
+        {
+            Ui.Run(ui => { });
+        }
+    }
+
     /// <summary>
     /// Runs the main window on a thread of its own, on a new registry profile, and answers its
     /// modal dialogs from a timer as a user would.
