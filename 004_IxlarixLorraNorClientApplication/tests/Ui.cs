@@ -13,14 +13,15 @@ using Ixlarix.LorraNor.ClientApplication;
 namespace Ixlarix.LorraNor.ClientApplication.Tests
 {
     /// <summary>
-    /// Before any test, the window's thread is the first that uses WinForms (see Ui.Run).
+    /// Before any test, the window's thread makes the first control, so WinForms posts its
+    /// asynchronous work there (see Ui.Run).
     /// </summary>
     [AttributeUsage(AttributeTargets.Assembly)]
     public class UiThreadFirst : Xunit.Sdk.BeforeAfterTestAttribute
     {
         public override void Before(MethodInfo methodUnderTest)
         {
-            Ui.Run(ui => { });
+            Ui.Run(ui => new Control().Dispose());
         }
     }
 
