@@ -30,10 +30,14 @@ namespace Ixlarix.LorraNor.ClientApplication.Tests
             Db.AddMember(Member, Password, 1);
             Db.AddMember(Other, Password, 1);
             Db.AddFreeUser(Free, Password);
+            // a sponsor of the lobby chat: the server reads the list once, at its first request
+            Db.Sql("DELETE FROM tblsponsor WHERE Nome = 'LobSponsor'");
+            Db.Sql("INSERT INTO tblsponsor (Nome, Descrizione, ImagePath, WebsiteLink, Ordine, Attivo) VALUES (?nome, ?descrizione, ?image, ?link, 1, 1)",
+                "?nome", "LobSponsor", "?descrizione", "Carte Lob", "?image", "lob.png", "?link", "http://lob.example");
             Server = new ServerHost();
             SetPort(Server.Port);
-            // SoundManager plays Sounds\*.wav beside the program, here the test runner
-            foreach (string folder in new string[] { "Sounds" })
+            // SoundManager plays Sounds\*.wav and ChatPanel reads Themes\chat.xsl beside the program, here the test runner
+            foreach (string folder in new string[] { "Sounds", "Themes" })
             {
                 string beside = Path.Combine(Application.StartupPath, folder);
                 if (Directory.Exists(beside))
@@ -60,6 +64,7 @@ namespace Ixlarix.LorraNor.ClientApplication.Tests
         public void Dispose()
         {
             Server.Dispose();
+            Db.Sql("DELETE FROM tblsponsor WHERE Nome = 'LobSponsor'");
             smtp.Dispose();
             foreach (string folder in made)
                 Directory.Delete(folder, true);
@@ -212,6 +217,13 @@ namespace Ixlarix.LorraNor.ClientApplication.Tests
         [Fact]
         public void Job1_FreeUserGetsInToTheFreeRooms()
         {
+            // the trial is kept by this machine's serial, which the client sends after the password
+            // (its first network card's address, the server's "disk-cpu" with no cpu part)
+            string serial = null;
+            foreach (System.Net.NetworkInformation.NetworkInterface card in System.Net.NetworkInformation.NetworkInterface.GetAllNetworkInterfaces())
+                if (serial == null && card.NetworkInterfaceType != System.Net.NetworkInformation.NetworkInterfaceType.Loopback && card.GetPhysicalAddress().GetAddressBytes().Length > 0)
+                    serial = card.GetPhysicalAddress() + "-";
+            Db.Sql("DELETE FROM aspnet_serials WHERE SerialNumber = ?serial", "?serial", serial);
             Ui.Run(ui =>
             {
                 LorraNorMainWnd window = ui.Start(true);
@@ -223,6 +235,7 @@ namespace Ixlarix.LorraNor.ClientApplication.Tests
                 Assert.Equal(UserRole.TresettePlayer, Ui.Field<UserRole>(window, "currentRole"));
                 Item(window, "mnuFileDisconnect").PerformClick();
             });
+            Assert.Equal(GameServer.Free, Db.Sql("SELECT Username FROM aspnet_serials WHERE SerialNumber = ?serial", "?serial", serial));
         }
 
         [Fact]
@@ -247,19 +260,22 @@ namespace Ixlarix.LorraNor.ClientApplication.Tests
             }
         }
 
-        [Fact(Skip = "leaving the room throws the server's 403 (JoinChannel joins the general room again): not mended yet")]
+        [Fact]
         public void Job3_JoinAnotherRoomAndLeaveIt()
         {
             using (Host other = Other(game))
             {
                 other.Send("join Tressette");
                 other.Expect("in Tressette");
+                other.Send("create Tressette T3 Tressette TwoPlayer To31 True");
+                other.Expect("table Tressette T3");
                 Online(GameServer.Member, (ui, window) =>
                 {
                     object rooms = Ui.Field<object>(window, "rootChannel");
                     Guid tressette = (Guid)rooms.GetType().GetMethod("GetMatchChannelId").Invoke(rooms, new object[] { "Tressette" });
                     Call(window, "OnUserJoiningChannel", null, new ChannelsListEventArgs(tressette, "Tressette"));
                     Until(() => Rows(window, "usersInChannelList").Contains(GameServer.Other));
+                    Assert.Contains("T3", Rows(window, "tablesListView"));
                     Assert.Equal("Chat Tressette", Ui.Field<TabPage>(window, "tabRoomChat").Text);
                     other.Send("roomchat Tressette ciao stanza");
                     Until(() => Chat(window, "chatPanelChannel").Contains("ciao stanza"));
@@ -267,6 +283,9 @@ namespace Ixlarix.LorraNor.ClientApplication.Tests
                     Call(window, "OnUserLeavingChannel", null, new ChannelsListEventArgs(tressette, "Tressette"));
                     other.Expect("left Tressette " + GameServer.Member);
                     Assert.DoesNotContain(GameServer.Other, Rows(window, "usersInChannelList"));
+                    Assert.Contains(GameServer.Member, Rows(window, "usersInChannelList"));
+                    Assert.DoesNotContain("T3", Rows(window, "tablesListView"));
+                    Assert.DoesNotContain("ciao stanza", Chat(window, "chatPanelChannel"));
                     Assert.Equal("Chat Azzurra", Ui.Field<TabPage>(window, "tabRoomChat").Text);
                 });
             }
@@ -283,11 +302,62 @@ namespace Ixlarix.LorraNor.ClientApplication.Tests
                     Until(() => Chat(window, "chatPanelMain").Contains("ciao a tutti"));
                     Assert.Contains(GameServer.Other, Chat(window, "chatPanelMain"));
 
-                    Call(window, "OnMainChatMessageSent", Ui.Field<Control>(window, "chatPanelMain"), new ChatPanelEventArgs("buongiorno"));
-                    Assert.Equal("chat " + GameServer.Member + " buongiorno", other.Expect("chat " + GameServer.Member));
+                    // the sponsors read at the login, in the lobby chat only
+                    Assert.Contains("<sponsor filename=\"lob.png\" description=\"Carte Lob\" websiteLink=\"http://lob.example\"", Chat(window, "chatPanelMain"));
+                    Assert.DoesNotContain("<sponsor", Chat(window, "chatPanelChannel"));
 
+                    // sent through the panel: the anti-flood rule keeps three emoticons, each made an <emo> tag
+                    Control panel = Ui.Field<Control>(window, "chatPanelMain");
+                    Ui.Field<RichTextBox>(panel, "rtxtMessage").Text = "buongiorno :) :) :) :) :)";
+                    Ui.Field<Button>(panel, "btnSendMessage").PerformClick();
+                    string sent = other.Expect("chat " + GameServer.Member);
+                    Assert.StartsWith("chat " + GameServer.Member + " buongiorno", sent);
+                    Assert.Equal(3, sent.Split(new[] { "<emo id=\":)\" />" }, StringSplitOptions.None).Length - 1);
+
+                    // a received emoticon is rendered as its image, or as its text once the emoticons are off
+                    other.Send("chat sorriso <emo id=\":)\" />");
+                    Until(() => Chat(window, "chatPanelMain").Contains("sorriso <emo id=\":)\" />"));
+                    Item(window, "EmoticonStripButton").PerformClick();
+                    other.Send("chat testo <emo id=\":)\" />");
+                    Until(() => Chat(window, "chatPanelMain").Contains("testo :)"));
+
+                    // "save conversation": the HTML of the whole conversation
+                    string saved = Path.Combine(Path.GetTempPath(), "lob-chat-" + Guid.NewGuid().ToString("N") + ".html");
+                    ui.Expect(form => form.Text == "Save As", form =>
+                    {
+                        foreach (Control control in form.Controls)
+                        {
+                            if (control is ComboBox && ((ComboBox)control).DropDownStyle == ComboBoxStyle.DropDown)
+                                control.Text = saved;
+                        }
+                        foreach (Control control in form.Controls)
+                        {
+                            if (control is Button && control.Text.Replace("&", "") == "Save")
+                                ((Button)control).PerformClick();
+                        }
+                    });
+                    Call(window, "OnSaveConversation", panel, EventArgs.Empty);
+                    string html = File.ReadAllText(saved);
+                    File.Delete(saved);
+                    Assert.Contains("ciao a tutti", html);
+                    Assert.Contains("<img src=\"http://www.cardgame-portal.example/images/emoticons/:).gif\"", html);
+                    Assert.Contains("<a href=\"http://lob.example\" target=\"_blank\"><img src=\"lob.png\" alt=\"Carte Lob\"", html);
                 });
             }
+        }
+
+        [Fact]
+        public void Job6_PersonalStatusFromTheFileMenuAndTheTray()
+        {
+            // 002 carries no personal status to the lobby (ClientPlayer.ChangeStatus sets it here only)
+            Online(GameServer.Member, (ui, window) =>
+            {
+                Ixlarix.GameManagement.Client.ClientPlayer own = Ui.Field<Ixlarix.GameManagement.Client.ClientPlayer>(window, "ownerPlayer");
+                Item(window, "occupatoToolStripMenuItem").PerformClick();
+                Assert.Equal(Ixlarix.GameManagement.Types.PlayerPersonalStatus.Busy, own.PlayerStatus);
+                Item(window, "nonAlComputerToolStripMenuItem1").PerformClick();
+                Assert.Equal(Ixlarix.GameManagement.Types.PlayerPersonalStatus.Away, own.PlayerStatus);
+            });
         }
 
         [Fact]
@@ -310,24 +380,46 @@ namespace Ixlarix.LorraNor.ClientApplication.Tests
             }
         }
 
-        [Fact(Skip = "hangs the window's thread: not diagnosed yet")]
-        public void Job7_ProfileFavouritesAndStatistics()
+        [Fact]
+        public void Job7_ProfileFavouritesBlackListAndStatistics()
         {
+            const string carlo = "LobCarlo";
+            Db.AddMember(carlo, GameServer.Password, 1);
             Db.Sql("INSERT INTO community_user_friends (UserID, FriendID) SELECT m.UserId, o.UserId FROM aspnet_users m, aspnet_users o WHERE m.LoweredUserName = ?m AND o.LoweredUserName = ?o",
-                "?m", GameServer.Member, "?o", GameServer.Other);
+                "?m", GameServer.Member.ToLower(), "?o", GameServer.Other.ToLower());
+            Db.Sql("INSERT INTO community_user_blacklist (UserID, BlackListedID) SELECT m.UserId, o.UserId FROM aspnet_users m, aspnet_users o WHERE m.LoweredUserName = ?m AND o.LoweredUserName = ?o",
+                "?m", GameServer.Member.ToLower(), "?o", carlo.ToLower());
             using (Host other = Other(game))
+            using (Host blacklisted = Other(game, carlo))
             {
                 Online(GameServer.Member, (ui, window) =>
                 {
                     Assert.Contains(GameServer.Other, Rows(window, "favouriteUsersList"));
+                    Assert.DoesNotContain(carlo, Rows(window, "favouriteUsersList"));
+                    Assert.Contains(carlo, Rows(window, "blackListedUsersList"));
                     object rooms = Ui.Field<object>(window, "rootChannel");
                     Guid anna = (Guid)rooms.GetType().GetMethod("GetPlayerId").Invoke(rooms, new object[] { GameServer.Other });
-                    Call(window, "OnUsersListShowProfile", null, new UsersListEventArgs(anna, GameServer.Other, 0, 70));
+                    UsersListEventArgs annaArgs = new UsersListEventArgs(anna, GameServer.Other, 0, 70);
+                    Call(window, "OnUsersListShowProfile", null, annaArgs);
                     Assert.Equal(GameServer.Other, Ui.Field<Label>(window, "lblUsername").Text);
                     Assert.True(Ui.Field<Panel>(window, "pnlProfile").Visible);
-                    try { Call(window, "OnUsersListRemoveFromFavourites", null, new UsersListEventArgs(anna, GameServer.Other, 0, 70)); }
-                    catch (TargetInvocationException) { }
-                    Assert.Equal("http://www.cardgames.example/Community/Preferiti.aspx?remove=" + GameServer.Other, Ui.Field<string>(window, "lastWebPageUrl"));
+                    Call(window, "btlFormTrill_Click", null, EventArgs.Empty);
+                    other.Expect("trill " + GameServer.Member);
+
+                    // Mono cannot open a web page here: Process.Start throws after the URL is built
+                    foreach (string[] page in new string[][] {
+                        new string[] { "btnFormProfile_Click", "/User/Profilo.aspx?u=" },
+                        new string[] { "OnUsersListRemoveFromFavourites", "/Community/Preferiti.aspx?remove=" },
+                        new string[] { "OnUsersListAddToBlackList", "/Community/ListaNera.aspx?add=" } })
+                    {
+                        Assert.IsType<System.ComponentModel.Win32Exception>(Record.Exception(() => Call(window, page[0], null, page[0].StartsWith("btn") ? EventArgs.Empty : annaArgs)).InnerException);
+                        Assert.Equal("http://www.cardgames.example" + page[1] + GameServer.Other, Ui.Field<string>(window, "lastWebPageUrl"));
+                    }
+
+                    Call(window, "OnUsersListShowStatistic", null, annaArgs);
+                    Form statistics = Application.OpenForms["StatisticsDialog"];
+                    Assert.Equal("Le statistiche di " + GameServer.Other, statistics.Text);
+                    statistics.Close();
                 });
             }
         }
