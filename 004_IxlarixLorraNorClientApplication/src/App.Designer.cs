@@ -95,5 +95,17 @@ namespace Ixlarix.LorraNor.ClientApplication {
                 return ((int)(this["DispatchThreads"]));
             }
         }
+        
+        /// <summary>
+        /// Page of a user's statistics, the user name appended (the statistics dialog).
+        /// </summary>
+        [global::System.Configuration.ApplicationScopedSettingAttribute()]
+        [global::System.Diagnostics.DebuggerNonUserCodeAttribute()]
+        [global::System.Configuration.DefaultSettingValueAttribute("http://127.0.0.1/BW/Stats/Medie.aspx?U=")]
+        public string StatisticsUrl {
+            get {
+                return ((string)(this["StatisticsUrl"]));
+            }
+        }
     }
 }

@@ -96,7 +96,7 @@ namespace Ixlarix.LorraNor.ClientApplication
 				}
 				
 				// Navigation starts as soon as the name is set, even before the dialog is shown.
-				this.wbStastistics.Navigate("http://203.0.113.10/BW/Stats/Medie.aspx?U="+this.username);
+				this.wbStastistics.Navigate(App.Default.StatisticsUrl + this.username);
 				
 				
 				this.Text = "Le statistiche di " + this.username;
