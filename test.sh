@@ -4,7 +4,11 @@ set -u
 cd "$(dirname "$0")"
 export MONO_IOMAP=all
 dotnet build LorraNor.slnx -v q -nologo || exit 1
-runner=${NUGET_PACKAGES:-$HOME/.nuget/packages}/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe
+# The runner is copied into bin/: the client's window tests put the files the client reads
+# beside its program (here the runner), so each work tree keeps its own.
+mkdir -p bin/xunit.runner
+cp -u ${NUGET_PACKAGES:-$HOME/.nuget/packages}/xunit.runner.console/2.9.3/tools/net48/* bin/xunit.runner/
+runner=bin/xunit.runner/xunit.console.exe
 out=$(mktemp)
 # Each test assembly runs in a process of its own, so it reads its own App.config (connection
 # strings) and the client's window tests own the process's first WinForms thread.
