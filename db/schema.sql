@@ -248,9 +248,11 @@ CREATE TABLE IF NOT EXISTS `match` (
   Model longtext NULL,
   MatchType int NOT NULL DEFAULT 0,
   MatchSetType int NOT NULL DEFAULT 0,
-  MatchName varchar(255) NOT NULL DEFAULT '',
-  UserId int NULL
+  MatchName varchar(255) NOT NULL DEFAULT ''
 );
+-- match holds no UserId (the seats are in playersinmatch): with one, the stored matches' join
+-- named an ambiguous column. Dropped here from a database made before.
+ALTER TABLE `match` DROP COLUMN IF EXISTS UserId;
 CREATE TABLE IF NOT EXISTS playersinmatch (
   UserId int NOT NULL,
   MatchID int NULL,

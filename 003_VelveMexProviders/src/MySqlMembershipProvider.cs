@@ -15,7 +15,8 @@ namespace VelveMex.Providers
 {
     /// <summary>
     /// Members are the rows of aspnet_Users with their password in aspnet_membership; the web site
-    /// makes them. Only the login's calls are served: ValidateUser and GetUser by name.
+    /// makes them. Only the login's calls are served: ValidateUser and GetUser by name or
+    /// by key.
     /// </summary>
     public sealed class MySqlMembershipProvider : MembershipProvider
     {
@@ -149,6 +150,19 @@ namespace VelveMex.Providers
         {
             Utility.CheckUserName(username);
 
+            return GetUser("U.LoweredUserName = LOWER(?UserName)", "?UserName", username, userIsOnline);
+        }
+
+        /// <summary>
+        /// By the Int32 UserId (the stored matches list their players by it).
+        /// </summary>
+        public override MembershipUser GetUser(object providerUserKey, bool userIsOnline)
+        {
+            return GetUser("U.UserId = ?UserId", "?UserId", Convert.ToInt32(providerUserKey), userIsOnline);
+        }
+
+        private MembershipUser GetUser(string condition, string parameter, object value, bool userIsOnline)
+        {
             MembershipUser user = null;
 
             MySqlConnection conn = new MySqlConnection(_connectionString);
@@ -156,10 +170,10 @@ namespace VelveMex.Providers
 											M.CreateDate, M.LastLoginDate, U.LastActivityDate
 											FROM {0} M INNER JOIN {1} U ON U.UserId = M.UserId
 											LEFT JOIN {2} P ON P.UserID = U.UserId
-											WHERE U.LoweredUserName = LOWER(?UserName)",
+											WHERE " + condition,
                                             Membership_TableName, Users_TableName, Profiles_TableName);
             MySqlCommand cmd = new MySqlCommand(sql, conn);
-            cmd.Parameters.Add("?UserName", MySqlDbType.VarChar, 255).Value = username;
+            cmd.Parameters.AddWithValue(parameter, value);
 
             MySqlDataReader reader = null;
 
@@ -222,7 +236,6 @@ namespace VelveMex.Providers
         public override MembershipUserCollection GetAllUsers(int pageIndex, int pageSize, out int totalRecords) { throw new NotSupportedException(); }
         public override int GetNumberOfUsersOnline() { throw new NotSupportedException(); }
         public override string GetPassword(string username, string answer) { throw new NotSupportedException(); }
-        public override MembershipUser GetUser(object providerUserKey, bool userIsOnline) { throw new NotSupportedException(); }
         public override string GetUserNameByEmail(string email) { throw new NotSupportedException(); }
         public override string ResetPassword(string username, string answer) { throw new NotSupportedException(); }
         public override bool UnlockUser(string userName) { throw new NotSupportedException(); }

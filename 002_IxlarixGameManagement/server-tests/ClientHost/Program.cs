@@ -184,6 +184,19 @@ static class Program
                         sponsors.Add(sponsor.Nome);
                     Say("sponsors " + string.Join(",", sponsors.ToArray()));
                     break;
+                // suspended and stored matches, a lost connection, abandons
+                case "suspend":
+                case "abandon":
+                case "technical":
+                case "noreason":
+                case "answer":
+                case "leavetable":
+                case "stored":
+                case "resume":
+                case "leaved":
+                case "substitute":
+                    Stored(command[0], command.Length > 1 ? command[1] + (command.Length > 2 ? " " + command[2] : "") : "");
+                    break;
                 case "quit":
                     container.Disconnect(endPoint.ID);
                     Say("bye");
@@ -277,6 +290,7 @@ static class Program
         m.MatchCompleted += new MatchEventHandler((s, e) => Say("matchscore " + table.NordSudScore + " " + table.EstOvestScore));
         if (game == GameIdType.Burraco)
             m.PlayerWhoStartTurn += new PlayerEventHandler((s, e) => Say("dealer " + e.Username));
+        HookStored(m);
         m.JoinMatch(endPoint.ID, username);
         if (position == "observe")
         {
@@ -368,6 +382,93 @@ static class Program
                 break;
         }
     }
+
+    #region Suspended and stored matches, a lost connection, abandons
+
+    /// <summary>
+    /// Tells of the polls of the table, their results, the answers to this player's requests and
+    /// the report of a match interrupted meanwhile.
+    /// </summary>
+    static void HookStored(dynamic m)
+    {
+        m.PollRequested += new PollEventHandler((s, e) =>
+        {
+            List<string> answers = new List<string>();
+            foreach (KeyValuePair<int, string> answer in e.AllowedResponses)
+                answers.Add(answer.Key + "=" + answer.Value.Replace(' ', '_'));
+            Say("poll " + string.Join(" ", answers.ToArray()) + " " + e.Question);
+        });
+        m.PollCompleted += new PollEventHandler((s, e) => Say("pollresult " + e.WinnerResponseCode + " " + e.ResponseMessage));
+        m.SuspensionRequestAllowed += new EventHandler((s, e) => Say("suspension allowed"));
+        m.SuspensionRequestRefused += new EventHandler((s, e) => Say("suspension refused"));
+        m.AbandonRequestAllowed += new EventHandler((s, e) => Say("abandon allowed"));
+        m.AbandonRequestRefused += new EventHandler((s, e) => Say("abandon refused"));
+        m.TechnicalAbandonRequestAllowed += new EventHandler((s, e) => Say("technical allowed"));
+        m.TechnicalAbandonRequestRefused += new EventHandler((s, e) => Say("technical refused"));
+        m.MatchSuspended += new MatchEventHandler((s, e) => Say("suspended"));
+        if (!reportHooked)
+        {
+            reportHooked = true;
+            ((ClientPlayer)container.GetPlayerById(endPoint.ID)).LocalStatsReceived += (s, e) => Say("report " + e);
+        }
+    }
+    static bool reportHooked;
+    static ArrayList storedMatches = new ArrayList();
+
+    static void Stored(string command, string args)
+    {
+        string[] a = args.Split(new char[] { ' ' }, StringSplitOptions.RemoveEmptyEntries);
+        switch (command)
+        {
+            case "suspend":
+                table.RequestToSuspend(endPoint.ID);
+                break;
+            case "abandon":
+                table.RequestToAbandon(endPoint.ID);
+                break;
+            case "technical":
+                table.RequestTechnicalAbandon(endPoint.ID);
+                break;
+            case "noreason":
+                table.NoReasonAbandon(endPoint.ID);
+                break;
+            case "answer":
+                // answer CODE: one of the codes the poll line offers
+                table.SendResponseToPoll(int.Parse(a[0]));
+                break;
+            case "leavetable":
+                table.LeaveMatch(endPoint.ID);
+                Say("lefttable");
+                break;
+            case "stored":
+                // stored ROOM: the player's suspended matches, as "Partite sospese" lists them
+                storedMatches = Room(a[0]).QueryPlayerStoredMatches(endPoint.ID);
+                List<string> list = new List<string>();
+                foreach (MatchDetails details in storedMatches)
+                    list.Add(details.ID + ":" + details.Name + ":" + details.Type + ":" + details.SetType + ":" + details.PlayerPosition + ":" + string.Join("/", details.PlayerNames));
+                Say("stored " + string.Join(",", list.ToArray()));
+                break;
+            case "resume":
+                // resume ROOM ID: a match the last "stored" listed, created again in the room
+                foreach (MatchDetails details in storedMatches)
+                    if (details.ID == int.Parse(a[1]))
+                        Room(a[0]).ResumeStoredMatch(details.Name, details.Type, details.SetType, details.ID);
+                break;
+            case "substitute":
+                // the hand of this player's seat in a match taken again, from the server
+                table.SetAsSubstitute(((ClientPlayer)container.GetPlayerById(endPoint.ID)).TablePosition);
+                Say("hand " + Cards(Hand()));
+                break;
+            case "leaved":
+                // the match this player lost at its last connection, as the login offers it
+                int position;
+                Guid match = container.ChannelContainer.GetLeavedMatch(username, out position);
+                Say("leavedmatch " + match + " " + position);
+                break;
+        }
+    }
+
+    #endregion
 
     static ArrayList Hand()
     {
