@@ -160,7 +160,9 @@ namespace Ixlarix.LorraNor.Server.Tests
         {
             Dealt("T1 Burraco TwoPlayer DueSet True", (server, p) =>
             {
+                p[0].Expect("seat Azzurra SosBruno Est");
                 p[1].Kill();
+                // the seat left, as the tables list shows it
                 p[0].Expect("seat Azzurra SosBruno Est");
                 Db.Sql("INSERT INTO TblLocalStats (Username, LocalStats) VALUES (?name, 'SosAnna ha atteso')", "?name", Names[1]);
                 p[1] = server.Client(Names[1], "secret");
@@ -169,8 +171,10 @@ namespace Ixlarix.LorraNor.Server.Tests
                 Assert.NotEqual("leavedmatch " + Guid.Empty + " 0", p[1].Expect("leavedmatch "));
                 p[1].Expect("report SosAnna ha atteso");
                 p[1].Send("join Azzurra");
-                p[1].Send("sit Azzurra T1 Est");
+                p[1].Send("rejoin Azzurra");
                 p[1].Expect("seatresult Libero");
+                p[1].Send("substitute");
+                Assert.Equal(dealt[1].Substring(6), p[1].Expect("hand ").Substring(5));
             });
         }
 

@@ -438,6 +438,11 @@ namespace Ixlarix.CommunicationLayer.Server
                     {
                         if (channel.IsUserInChannel(userId))
                         {
+                            // a user whose line drops leaves the tables too, which then wait for it
+                            foreach (ServerSession session in channel.GetSessions())
+                            {
+                                session.LeaveSession(userId);
+                            }
                             channel.LeaveChannel(userId);
                         }
                     }

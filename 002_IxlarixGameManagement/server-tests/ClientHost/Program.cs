@@ -195,6 +195,7 @@ static class Program
                 case "resume":
                 case "leaved":
                 case "substitute":
+                case "rejoin":
                     Stored(command[0], command.Length > 1 ? command[1] + (command.Length > 2 ? " " + command[2] : "") : "");
                     break;
                 case "quit":
@@ -386,8 +387,7 @@ static class Program
     #region Suspended and stored matches, a lost connection, abandons
 
     /// <summary>
-    /// Tells of the polls of the table, their results, the answers to this player's requests and
-    /// the report of a match interrupted meanwhile.
+    /// Tells of the polls of the table, their results and the answers to this player's requests.
     /// </summary>
     static void HookStored(dynamic m)
     {
@@ -406,14 +406,10 @@ static class Program
         m.TechnicalAbandonRequestAllowed += new EventHandler((s, e) => Say("technical allowed"));
         m.TechnicalAbandonRequestRefused += new EventHandler((s, e) => Say("technical refused"));
         m.MatchSuspended += new MatchEventHandler((s, e) => Say("suspended"));
-        if (!reportHooked)
-        {
-            reportHooked = true;
-            ((ClientPlayer)container.GetPlayerById(endPoint.ID)).LocalStatsReceived += (s, e) => Say("report " + e);
-        }
     }
-    static bool reportHooked;
     static ArrayList storedMatches = new ArrayList();
+    static Guid leavedMatch;
+    static OnTablePosition leavedPosition;
 
     static void Stored(string command, string args)
     {
@@ -460,10 +456,23 @@ static class Program
                 Say("hand " + Cards(Hand()));
                 break;
             case "leaved":
-                // the match this player lost at its last connection, as the login offers it
+                // the match this player lost at its last connection, as the login offers it, and the
+                // report of what happened meanwhile
+                ((ClientPlayer)container.GetPlayerById(endPoint.ID)).LocalStatsReceived += (s, e) => Say("report " + e.Trim());
                 int position;
-                Guid match = container.ChannelContainer.GetLeavedMatch(username, out position);
-                Say("leavedmatch " + match + " " + position);
+                leavedMatch = container.ChannelContainer.GetLeavedMatch(username, out position);
+                leavedPosition = (OnTablePosition)position;
+                Say("leavedmatch " + leavedMatch + " " + position);
+                break;
+            case "rejoin":
+                // rejoin ROOM: the seat of that match taken again, the table found in the room's list
+                foreach (ClientMatch lost in Room(a[0]).GetMatches())
+                    if (lost.MatchId == leavedMatch)
+                    {
+                        games[lost.MatchName] = GameIdType.Burraco;
+                        ids[lost.MatchName] = lost.MatchId;
+                        Sit(a[0], lost.MatchName, leavedPosition.ToString());
+                    }
                 break;
         }
     }

@@ -818,6 +818,8 @@ namespace Ixlarix.GameManagement.Server
                             if (!this.abandonedPlayers.ContainsKey(playerNameLower)) {
                                 this.abandonedPlayers.Add(playerNameLower, leavingPlayer.TablePosition);
                                 this.logger.Warn("PLAYER ADDED TO ABBANDONED PALYERS :" + playerNameLower);
+                                // the match the player is offered at its next login (LeavedMatch)
+                                new MatchDataGateway().LogLastMatch(this.MatchId, leavingPlayer.Username, (int)leavingPlayer.TablePosition, this.ParentMatchChannel.MatchChannelId);
                             }
                             if (!this.substitutedPlayers.ContainsKey(playerNameLower)) {
                                 this.substitutedPlayers.Add(playerNameLower, 0);
