@@ -2310,6 +2310,10 @@ namespace Ixlarix.LorraNor.ClientApplication
 			tablesListView.SouthClicked += new TablesListEventHandler(OnTablesListSouthClicked);
 			tablesListView.WestClicked += new TablesListEventHandler(OnTablesListWestClicked);
 			tablesListView.ObserveClicked += new TablesListEventHandler(OnTablesListObserveClicked);
+			tablesListView.NorthClicked += new TablesListEventHandler(OnStoredTableClicked);
+			tablesListView.EastClicked += new TablesListEventHandler(OnStoredTableClicked);
+			tablesListView.SouthClicked += new TablesListEventHandler(OnStoredTableClicked);
+			tablesListView.WestClicked += new TablesListEventHandler(OnStoredTableClicked);
 
 			chatPanelMain.MessageSent += new ChatPanelEventHandler(OnMainChatMessageSent);
 			chatPanelMain.SavingConversation += new EventHandler(OnSaveConversation);
@@ -2534,6 +2538,7 @@ namespace Ixlarix.LorraNor.ClientApplication
 			}
 			UpdateStatusBar();
 			UpdateTitleBar();
+			OfferLeavedMatch();
 		}
 
 		private void AddListedUser(UsersListView usersList, object id)
@@ -3316,6 +3321,146 @@ namespace Ixlarix.LorraNor.ClientApplication
 				WindowState = FormWindowState.Normal;
 			}
 			Activate();
+		}
+
+		#endregion
+
+		#region Stored and abandoned matches
+
+		/// <summary>
+		/// The player's own seat clicked on a stored row of the tables list ("Partite sospese"):
+		/// the suspended match is created again in the room, where its players take their seats.
+		/// </summary>
+		private void OnStoredTableClicked(object sender, TablesListEventArgs e)
+		{
+			if (e.TableKey == -1 || currentChannel == null)
+			{
+				return;
+			}
+			foreach (MatchDetails details in storedMatches)
+			{
+				if (details.ID == e.TableKey)
+				{
+					currentChannel.ResumeStoredMatch(details.Name, details.Type, details.SetType, details.ID);
+					return;
+				}
+			}
+		}
+
+		/// <summary>
+		/// At the login: the match the user lost with its connection, if its table is still in the
+		/// room, is offered; the report of what happened meanwhile comes to the main chat.
+		/// </summary>
+		private void OfferLeavedMatch()
+		{
+			ownerPlayer.LocalStatsReceived += new ClientPlayer.LocalStatsEventHandler(OnLocalStatsReceived);
+			int position;
+			Guid matchId = rootChannel.ChannelContainer.GetLeavedMatch(ownerPlayer.Username, out position);
+			if (matchId == Guid.Empty || currentChannel == null || tablesListView.GetIndexOf(matchId) == -1)
+			{
+				return;
+			}
+			if (MessageBox.Show(this, "La connessione si è interrotta durante una partita che è ancora in corso: vuoi riprendere il tuo posto?",
+				"Partita interrotta", MessageBoxButtons.YesNo, MessageBoxIcon.Question) == DialogResult.Yes)
+			{
+				TakeLeavedSeat(currentChannel.RetrieveMatchByID(matchId), (OnTablePosition)position);
+			}
+		}
+
+		/// <summary>
+		/// The seat left in a match taken again, with the hand the player held there; the table
+		/// window then shows the match.
+		/// </summary>
+		private MatchSetPositionResult TakeLeavedSeat(ClientMatch match, OnTablePosition position)
+		{
+			MatchSetPositionResult result = MatchSetPositionResult.Occupato;
+			if (match == null)
+			{
+				return result;
+			}
+			match.JoinMatch(endPoint.ID, ownerPlayer.Username);
+			match.SetPlayerPosition(endPoint.ID, position, out result);
+			if (result == MatchSetPositionResult.Libero)
+			{
+				match.SetAsSubstitute(position);
+			}
+			return result;
+		}
+
+		/// <summary>
+		/// The report comes while the login still waits for the answer about the lost match: it is
+		/// posted to the window, not waited for.
+		/// </summary>
+		private void OnLocalStatsReceived(object sender, string e)
+		{
+			BeginInvoke(new MainChatAppendSystemMessageCallback(MainChatAppendSystemMessage), new object[] { "Resoconto della partita interrotta: " + e.Trim(), false });
+		}
+
+		/// <summary>
+		/// A poll of the table (a suspension, an abandon, a player who left): the table window of
+		/// the game calls it on the match's PollRequested, and the answer chosen goes to the server.
+		/// </summary>
+		public void AnswerPoll(ClientMatch match, PollEventArgs e)
+		{
+			AnswerPoll(e, match.SendResponseToPoll);
+		}
+
+		public void AnswerPoll(TressetteClientMatch match, PollEventArgs e)
+		{
+			AnswerPoll(e, match.SendResponseToPoll);
+		}
+
+		public void AnswerPoll(ScoponeClientMatch match, PollEventArgs e)
+		{
+			AnswerPoll(e, match.SendResponseToPoll);
+		}
+
+		/// <summary>
+		/// The question with one button per answer the server allows; closing it answers nothing,
+		/// and the server counts the answers missing as its default.
+		/// </summary>
+		private void AnswerPoll(PollEventArgs e, Action<int> send)
+		{
+			if (InvokeRequired)
+			{
+				BeginInvoke(new MethodInvoker(delegate { AnswerPoll(e, send); }));
+				return;
+			}
+			using (Form poll = new Form())
+			{
+				poll.Text = "Sondaggio";
+				poll.FormBorderStyle = FormBorderStyle.FixedDialog;
+				poll.StartPosition = FormStartPosition.CenterParent;
+				poll.AutoSize = true;
+				FlowLayoutPanel panel = new FlowLayoutPanel();
+				panel.FlowDirection = FlowDirection.TopDown;
+				panel.AutoSize = true;
+				panel.Controls.Add(new Label { Text = e.Question, AutoSize = true, MaximumSize = new Size(400, 0) });
+				int answer = -1;
+				foreach (KeyValuePair<int, string> response in e.AllowedResponses)
+				{
+					int code = response.Key;
+					Button button = new Button { Name = "btnPoll" + code, Text = response.Value, AutoSize = true, DialogResult = DialogResult.OK };
+					button.Click += delegate { answer = code; };
+					panel.Controls.Add(button);
+				}
+				poll.Controls.Add(panel);
+				if (poll.ShowDialog(this) == DialogResult.OK && answer != -1)
+				{
+					send(answer);
+				}
+			}
+		}
+
+		/// <summary>
+		/// What the table decided (PollCompleted of the match), in the room's chat.
+		/// </summary>
+		public void ShowPollResult(PollEventArgs e)
+		{
+			if (!string.IsNullOrEmpty(e.ResponseMessage))
+			{
+				ChannelChatAppendSystemMessage(e.ResponseMessage, false);
+			}
 		}
 
 		#endregion

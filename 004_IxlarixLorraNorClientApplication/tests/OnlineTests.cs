@@ -80,17 +80,17 @@ namespace Ixlarix.LorraNor.ClientApplication.Tests
             GameServer.SetPort(game.Server.Port);
         }
 
-        static ToolStripItem Item(LorraNorMainWnd window, string name)
+        internal static ToolStripItem Item(LorraNorMainWnd window, string name)
         {
             return Ui.Field<ToolStripItem>(window, name);
         }
 
-        static string Status(LorraNorMainWnd window)
+        internal static string Status(LorraNorMainWnd window)
         {
             return Ui.Field<ToolStripStatusLabel>(window, "mainStatusLabel").Text;
         }
 
-        static object Call(object owner, string method, params object[] args)
+        internal static object Call(object owner, string method, params object[] args)
         {
             return owner.GetType().GetMethod(method, BindingFlags.NonPublic | BindingFlags.Instance).Invoke(owner, args);
         }
@@ -117,7 +117,7 @@ namespace Ixlarix.LorraNor.ClientApplication.Tests
         /// "Accedi...": the login dialog answered as the user types, then the window handles what
         /// the network threads handed it until it shows the user in a room.
         /// </summary>
-        static LorraNorMainWnd LogIn(Ui ui, string username, string password = GameServer.Password)
+        internal static LorraNorMainWnd LogIn(Ui ui, string username, string password = GameServer.Password)
         {
             LorraNorMainWnd window = ui.Start(true);
             ExpectLogin(ui, username, password);
@@ -126,7 +126,7 @@ namespace Ixlarix.LorraNor.ClientApplication.Tests
             return window;
         }
 
-        static void ExpectLogin(Ui ui, string username, string password)
+        internal static void ExpectLogin(Ui ui, string username, string password)
         {
             ui.Expect(form => form is LoginDialog, form =>
             {
@@ -136,7 +136,7 @@ namespace Ixlarix.LorraNor.ClientApplication.Tests
             });
         }
 
-        static void Until(Func<bool> condition)
+        internal static void Until(Func<bool> condition)
         {
             DateTime end = DateTime.Now.AddSeconds(30);
             while (!condition() && DateTime.Now < end)
@@ -150,7 +150,7 @@ namespace Ixlarix.LorraNor.ClientApplication.Tests
         /// <summary>
         /// The rows of a list view (its XPTable grid), one line per row with its cells' texts.
         /// </summary>
-        static string Rows(Control list)
+        internal static string Rows(Control list)
         {
             StringBuilder text = new StringBuilder();
             foreach (Control child in list.Controls)
@@ -168,12 +168,12 @@ namespace Ixlarix.LorraNor.ClientApplication.Tests
             return text.ToString();
         }
 
-        static string Rows(LorraNorMainWnd window, string list)
+        internal static string Rows(LorraNorMainWnd window, string list)
         {
             return Rows(Ui.Field<Control>(window, list));
         }
 
-        static string Chat(Control owner, string panel)
+        internal static string Chat(Control owner, string panel)
         {
             // the chat tab's XML and the complete one's (a trill reaches the complete one first)
             Control chatPanel = Ui.Field<Control>(owner, panel);

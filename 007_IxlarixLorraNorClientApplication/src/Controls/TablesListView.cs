@@ -309,6 +309,7 @@ namespace Ixlarix.LorraNor.ClientApplication.Controls
                 Cell cellTable = new Cell(tableNameAndSetName);
                 cellTable.Tag = tableKey;
                 newRow.Cells.Add(cellTable);
+                newRow.Cells.Add(new Cell(" "));
 
                 Cell cellNorth = new Cell();
                 Cell cellEast = new Cell();
@@ -341,9 +342,7 @@ namespace Ixlarix.LorraNor.ClientApplication.Controls
                 newRow.Cells.Add(cellSouth);
                 newRow.Cells.Add(cellWest);
 
-                // Only the caller's own seat becomes clickable. playerPosition indexes the cells
-                // added above, in which this row has no lock cell, so 0 is the name cell and 5 is
-                // Observe.
+                // Only the caller's own seat becomes clickable: playerPosition is its BUTTON_ index.
                 newRow.Cells[playerPosition].Enabled = true;
 
                 Cell cellObserve = new Cell("Osserva");
