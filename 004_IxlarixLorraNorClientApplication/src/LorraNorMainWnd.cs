@@ -3387,13 +3387,9 @@ namespace Ixlarix.LorraNor.ClientApplication
 			return result;
 		}
 
-		/// <summary>
-		/// The report comes while the login still waits for the answer about the lost match: it is
-		/// posted to the window, not waited for.
-		/// </summary>
 		private void OnLocalStatsReceived(object sender, string e)
 		{
-			BeginInvoke(new MainChatAppendSystemMessageCallback(MainChatAppendSystemMessage), new object[] { "Resoconto della partita interrotta: " + e.Trim(), false });
+			MainChatAppendSystemMessage("Resoconto della partita interrotta: " + e.Trim(), false);
 		}
 
 		/// <summary>

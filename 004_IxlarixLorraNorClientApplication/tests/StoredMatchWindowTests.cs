@@ -157,7 +157,9 @@ namespace Ixlarix.LorraNor.ClientApplication.Tests
                         OnlineTests.Item(window, "mnuFileConnect").PerformClick();
                         ui.Wait();
                         anna.Expect("seated " + Bruno + " Est");
-                        OnlineTests.Until(() => OnlineTests.Chat(window, "chatPanelMain").Contains("il tavolo ha atteso"));
+                        // the main chat's system messages (its events document)
+                        Control chat = Ui.Field<Control>(window, "chatPanelMain");
+                        OnlineTests.Until(() => Ui.Field<System.Xml.XmlDocument>(chat, "documentEvent").OuterXml.Contains("il tavolo ha atteso"));
                     }
                     finally
                     {
