@@ -197,6 +197,20 @@ static class Program
                     stato = container.ChannelContainer.TorneoEliminaAssenti(username, int.Parse(command[1]), bool.Parse(command[2]), out metadata);
                     Say("assenti " + stato + " " + metadata);
                     break;
+                // suspended and stored matches, a lost connection, abandons
+                case "suspend":
+                case "abandon":
+                case "technical":
+                case "noreason":
+                case "answer":
+                case "leavetable":
+                case "stored":
+                case "resume":
+                case "leaved":
+                case "substitute":
+                case "rejoin":
+                    Stored(command[0], command.Length > 1 ? command[1] + (command.Length > 2 ? " " + command[2] : "") : "");
+                    break;
                 case "quit":
                     container.Disconnect(endPoint.ID);
                     Say("bye");
@@ -308,6 +322,7 @@ static class Program
         m.MatchCompleted += new MatchEventHandler((s, e) => Say("matchscore " + table.NordSudScore + " " + table.EstOvestScore));
         if (game == GameIdType.Burraco)
             m.PlayerWhoStartTurn += new PlayerEventHandler((s, e) => Say("dealer " + e.Username));
+        HookStored(m);
         m.JoinMatch(endPoint.ID, username);
         if (position == "observe")
         {
@@ -399,6 +414,101 @@ static class Program
                 break;
         }
     }
+
+    #region Suspended and stored matches, a lost connection, abandons
+
+    /// <summary>
+    /// Tells of the polls of the table, their results and the answers to this player's requests.
+    /// </summary>
+    static void HookStored(dynamic m)
+    {
+        m.PollRequested += new PollEventHandler((s, e) =>
+        {
+            List<string> answers = new List<string>();
+            foreach (KeyValuePair<int, string> answer in e.AllowedResponses)
+                answers.Add(answer.Key + "=" + answer.Value.Replace(' ', '_'));
+            Say("poll " + string.Join(" ", answers.ToArray()) + " " + e.Question);
+        });
+        m.PollCompleted += new PollEventHandler((s, e) => Say("pollresult " + e.WinnerResponseCode + " " + e.ResponseMessage));
+        m.SuspensionRequestAllowed += new EventHandler((s, e) => Say("suspension allowed"));
+        m.SuspensionRequestRefused += new EventHandler((s, e) => Say("suspension refused"));
+        m.AbandonRequestAllowed += new EventHandler((s, e) => Say("abandon allowed"));
+        m.AbandonRequestRefused += new EventHandler((s, e) => Say("abandon refused"));
+        m.TechnicalAbandonRequestAllowed += new EventHandler((s, e) => Say("technical allowed"));
+        m.TechnicalAbandonRequestRefused += new EventHandler((s, e) => Say("technical refused"));
+        m.MatchSuspended += new MatchEventHandler((s, e) => Say("suspended"));
+    }
+    static ArrayList storedMatches = new ArrayList();
+    static Guid leavedMatch;
+    static OnTablePosition leavedPosition;
+
+    static void Stored(string command, string args)
+    {
+        string[] a = args.Split(new char[] { ' ' }, StringSplitOptions.RemoveEmptyEntries);
+        switch (command)
+        {
+            case "suspend":
+                table.RequestToSuspend(endPoint.ID);
+                break;
+            case "abandon":
+                table.RequestToAbandon(endPoint.ID);
+                break;
+            case "technical":
+                table.RequestTechnicalAbandon(endPoint.ID);
+                break;
+            case "noreason":
+                table.NoReasonAbandon(endPoint.ID);
+                break;
+            case "answer":
+                // answer CODE: one of the codes the poll line offers
+                table.SendResponseToPoll(int.Parse(a[0]));
+                break;
+            case "leavetable":
+                table.LeaveMatch(endPoint.ID);
+                Say("lefttable");
+                break;
+            case "stored":
+                // stored ROOM: the player's suspended matches, as "Partite sospese" lists them
+                storedMatches = Room(a[0]).QueryPlayerStoredMatches(endPoint.ID);
+                List<string> list = new List<string>();
+                foreach (MatchDetails details in storedMatches)
+                    list.Add(details.ID + ":" + details.Name + ":" + details.Type + ":" + details.SetType + ":" + details.PlayerPosition + ":" + string.Join("/", details.PlayerNames));
+                Say("stored " + string.Join(",", list.ToArray()));
+                break;
+            case "resume":
+                // resume ROOM ID: a match the last "stored" listed, created again in the room
+                foreach (MatchDetails details in storedMatches)
+                    if (details.ID == int.Parse(a[1]))
+                        Room(a[0]).ResumeStoredMatch(details.Name, details.Type, details.SetType, details.ID);
+                break;
+            case "substitute":
+                // the hand of this player's seat in a match taken again, from the server
+                table.SetAsSubstitute(((ClientPlayer)container.GetPlayerById(endPoint.ID)).TablePosition);
+                Say("hand " + Cards(Hand()));
+                break;
+            case "leaved":
+                // the match this player lost at its last connection, as the login offers it, and the
+                // report of what happened meanwhile
+                ((ClientPlayer)container.GetPlayerById(endPoint.ID)).LocalStatsReceived += (s, e) => Say("report " + e.Trim());
+                int position;
+                leavedMatch = container.ChannelContainer.GetLeavedMatch(username, out position);
+                leavedPosition = (OnTablePosition)position;
+                Say("leavedmatch " + leavedMatch + " " + position);
+                break;
+            case "rejoin":
+                // rejoin ROOM: the seat of that match taken again, the table found in the room's list
+                foreach (ClientMatch lost in Room(a[0]).GetMatches())
+                    if (lost.MatchId == leavedMatch)
+                    {
+                        games[lost.MatchName] = GameIdType.Burraco;
+                        ids[lost.MatchName] = lost.MatchId;
+                        Sit(a[0], lost.MatchName, leavedPosition.ToString());
+                    }
+                break;
+        }
+    }
+
+    #endregion
 
     static ArrayList Hand()
     {
