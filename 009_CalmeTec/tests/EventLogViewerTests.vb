@@ -3,6 +3,9 @@ Imports System.IO
 Imports System.Windows.Forms
 Imports CalmeTec.NetEventRaiser
 
+' Mono's WinForms and libgdiplus are not safe on several threads at once: one test at a time.
+<Assembly: Xunit.CollectionBehavior(DisableTestParallelization:=True)>
+
 ' The event-log viewer's jobs on Mono's file-backed EventLog, in a folder of each test's own.
 Public Class EventLogViewerTests
 
