@@ -1227,6 +1227,11 @@ namespace Ixlarix.GameManagement
             {
                 sb.AppendFormat("<{0}{1}>", Convert.ToInt32(card.Suit), Convert.ToInt32(card.CardValue));
             }
+            // the scope the pile holds, which its score counts
+            foreach (Ixlarix.GameManagement.Scopone.Types.ScoponeCard card in cardSet.Scope)
+            {
+                sb.Append(card.Serialize());
+            }
 
             return sb.ToString();
         }

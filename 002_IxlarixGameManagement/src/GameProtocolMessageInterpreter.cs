@@ -2038,6 +2038,12 @@ namespace Ixlarix.GameManagement
             cardSet.IsOnPlayingTable = isOnPlayingTable;
             cardSet.IsTris = isTris;
             cardSet.Score = score;
+            foreach (Match m in ScoponeCard.RegularExpression.Matches(body))
+            {
+                ScoponeCard scopa = new ScoponeCard();
+                scopa.Deserialize(m.Value);
+                cardSet.Scope.Add(scopa);
+            }
             // Scopone sets always get BurracoType none, whatever the bt attribute says.
             cardSet.BurracoType = Scopone.Types.BurracoTypeEnum.none;
 

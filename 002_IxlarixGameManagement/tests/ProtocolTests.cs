@@ -154,5 +154,23 @@ namespace Ixlarix.GameManagement.Tests
             Assert.Equal(PollManager.POLL_REFUSEABANDON, completed.WinnerResponseCode);
             Assert.Equal("Si è deciso di rifiutare l'abbandono anticipato.", completed.ResponseMessage);
         }
+
+        /// <summary>
+        /// Mend: a Scopone pile reaches the clients with its scope; without them a client scored
+        /// the pile (ScoponeScoreBoxControl through GetScore) a point less for each scopa.
+        /// </summary>
+        [Fact]
+        public void AScoponePileCrossesWithItsScope()
+        {
+            ScoponeCard settebello = new ScoponeCard((int)Scopone.Types.Suit.Denari, (int)Scopone.Types.CardValue.Sette);
+            ScoponeCardSet pile = new ScoponeCardSet(new ScoponeCard[] { settebello, new ScoponeCard((int)Scopone.Types.Suit.Spade, (int)Scopone.Types.CardValue.Sette) });
+            pile.Scope.Add(settebello);
+
+            Guid readId;
+            ScoponeCardSet read;
+            Assert.True(GameProtocolMessageInterpreter.ParseResponseMessageScoponeCardSetPulledDown(factory.CreateEventMessageCardSetPulledDown(Guid.NewGuid(), pile), out readId, out read));
+            Assert.Equal(2, read.NumberOfCards);
+            Assert.Equal(pile.GetScore(), read.GetScore());
+        }
     }
 }
