@@ -2597,11 +2597,7 @@ namespace Ixlarix.LorraNor.ClientApplication
 			{
 				AddPlayerTo(usersInChannelList, (ClientPlayer)player);
 			}
-			tablesListView.Clear();
-			foreach (BaseMatch match in channel.GetMatches())
-			{
-				tablesListView.AddTable(match.MatchId, match.MatchName, (int)match.MatchType, (int)match.MatchSetType, match.AllowObservers, string.Empty);
-			}
+			ListTables(channel);
 			chatPanelChannel.Clear();
 			channelsList.SetCurrentChannel(channel.MatchChannelId);
 			UpdateTabTitle(channel.MatchChannelName);
@@ -3154,22 +3150,168 @@ namespace Ixlarix.LorraNor.ClientApplication
 			}
 		}
 
+		/// <summary>
+		/// The game of a room: the code lists and destroys Tressette and Scopone tables by the
+		/// room's name, so those are played in the rooms "Tressette" and "Scopone" and Burraco in
+		/// the others.
+		/// </summary>
+		private static GameIdType GameOf(ClientMatchChannel channel)
+		{
+			string name = channel.MatchChannelName.ToLower();
+			if (name == "tressette")
+			{
+				return GameIdType.Tressette;
+			}
+			return name == "scopone" ? GameIdType.Scopone : GameIdType.Burraco;
+		}
+
+		/// <summary>
+		/// The client match of a table: a ClientMatch, TressetteClientMatch or ScoponeClientMatch,
+		/// whose commands and seats have the same names.
+		/// </summary>
+		private static object MatchOf(ClientMatchChannel channel, Guid matchId, GameIdType game)
+		{
+			if (game == GameIdType.Tressette)
+			{
+				return channel.GetTressetteMatchById(matchId);
+			}
+			if (game == GameIdType.Scopone)
+			{
+				return channel.GetScoponeMatchById(matchId);
+			}
+			return channel.GetMatchById(matchId);
+		}
+
+		/// <summary>
+		/// The tables of a room with their seats: the matches of the room's game, then their
+		/// details and seats as the server gives them.
+		/// </summary>
+		private void ListTables(ClientMatchChannel channel)
+		{
+			GameIdType game = GameOf(channel);
+			IEnumerable matches = game == GameIdType.Tressette ? (IEnumerable)channel.GetTressetteMatches()
+				: game == GameIdType.Scopone ? (IEnumerable)channel.GetScoponeMatches() : channel.GetMatches();
+			List<Guid> matchIds = new List<Guid>();
+			foreach (dynamic match in matches)
+			{
+				matchIds.Add(match.MatchId);
+			}
+			if (matchIds.Count > 0)
+			{
+				channel.QueryMatchInfo(matchIds);
+			}
+			tablesListView.Clear();
+			foreach (dynamic match in matches)
+			{
+				Guid matchId = match.MatchId;
+				tablesListView.AddTable(matchId, match.MatchName, (int)match.MatchType, (int)match.MatchSetType, match.AllowObservers, string.Empty, match.TimeMoreTenCards);
+				ClientPlayer[] seats = { match.NordPlayer, match.EstPlayer, match.SudPlayer, match.OvestPlayer };
+				for (int i = 0; i < seats.Length; i++)
+				{
+					if (seats[i] != null)
+					{
+						tablesListView.SetTablePosition(matchId, TablesListView.BUTTON_NORTH + i, seats[i].Username);
+					}
+				}
+			}
+		}
+
+		/// <summary>
+		/// "Crea una partita": the create dialog of the room's game (CreateMatch for Burraco,
+		/// TressetteCreateMatch for Tressette and Scopone), the table made, and the creator seated
+		/// where the dialog says. 002 carries no table password, so the dialog's stays here.
+		/// </summary>
 		private void OnMenuActionsCreateMatch(object sender, EventArgs e)
 		{
 			if (currentChannel == null)
 			{
 				return;
 			}
-			CreateMatch createMatch = new CreateMatch();
-			if (createMatch.ShowDialog(this) == DialogResult.OK)
+			GameIdType game = GameOf(currentChannel);
+			MatchType numberOfPlayers;
+			MatchSetType matchSetType;
+			bool allowObservers;
+			OnTablePosition position;
+			if (game == GameIdType.Burraco)
 			{
-				currentChannel.CreateMatch(ownerPlayer.Username, createMatch.NumberOfPlayers, createMatch.MatchSetType, createMatch.AllowObservers, GameIdType.Scopone);
+				CreateMatch createMatch = new CreateMatch();
+				if (createMatch.ShowDialog(this) != DialogResult.OK)
+				{
+					return;
+				}
+				numberOfPlayers = createMatch.NumberOfPlayers;
+				matchSetType = createMatch.MatchSetType;
+				allowObservers = createMatch.AllowObservers;
+				position = createMatch.Position;
+			}
+			else
+			{
+				TressetteCreateMatch createMatch = new TressetteCreateMatch();
+				if (createMatch.ShowDialog(this) != DialogResult.OK)
+				{
+					return;
+				}
+				numberOfPlayers = createMatch.NumberOfPlayers;
+				matchSetType = createMatch.MatchSetType;
+				allowObservers = createMatch.AllowObservers;
+				position = createMatch.Position;
+			}
+			Guid matchId = currentChannel.CreateMatch(ownerPlayer.Username, numberOfPlayers, matchSetType, allowObservers, game);
+			if (matchId != Guid.Empty)
+			{
+				JoinTable(matchId, game, position);
 			}
 		}
 
-		private void PlayAt(int position)
+		/// <summary>
+		/// Joins a table of the room with the client match of its game, takes the seat (with None,
+		/// observes the match) and opens the table.
+		/// </summary>
+		private void JoinTable(Guid matchId, GameIdType game, OnTablePosition position)
 		{
-			Guid tableId = tablesListView.SelectedTable;
+			dynamic match = MatchOf(currentChannel, matchId, game);
+			if (match == null)
+			{
+				return;
+			}
+			match.JoinMatch(endPoint.ID, ownerPlayer.Username);
+			if (position == OnTablePosition.None)
+			{
+				match.ObserveMatch(endPoint.ID);
+			}
+			else
+			{
+				MatchSetPositionResult result;
+				match.SetPlayerPosition(endPoint.ID, position, out result);
+				if (result != MatchSetPositionResult.Libero)
+				{
+					MessageBox.Show(this, result == MatchSetPositionResult.Occupato ? "Il posto scelto è già occupato." : "Non puoi sederti a questo tavolo.",
+						"LorraNor", MessageBoxButtons.OK, MessageBoxIcon.Information);
+					return;
+				}
+			}
+			OpenTable(matchId, game);
+		}
+
+		/// <summary>
+		/// Opens the table window of a match of any game.
+		/// </summary>
+		private void OpenTable(Guid matchId, GameIdType game)
+		{
+			Form table;
+			if (game == GameIdType.Burraco)
+			{
+				table = new BurracoTableWindow(currentChannel, matchId, ownerPlayer, endPoint);
+			}
+			else
+			{
+				table = new TressetteTableWindow(currentChannel, matchId, game, ownerPlayer, endPoint);
+			}
+			table.Show();
+		}
+
+		private void PlayAt(Guid tableId, int position)
+		{
 			if (currentChannel == null || tableId == Guid.Empty)
 			{
 				return;
@@ -3179,70 +3321,66 @@ namespace Ixlarix.LorraNor.ClientApplication
 				MessageBox.Show(this, "Il posto scelto è già occupato.", "LorraNor", MessageBoxButtons.OK, MessageBoxIcon.Information);
 				return;
 			}
-			ClientMatch match = currentChannel.RetrieveMatchByID(tableId);
-			if (match != null)
-			{
-				match.JoinMatch(endPoint.ID, ownerPlayer.Username);
-			}
+			JoinTable(tableId, GameOf(currentChannel), (OnTablePosition)((int)OnTablePosition.Nord + position - TablesListView.BUTTON_NORTH));
 		}
 
 		private void OnMenuActionsPlayNorth(object sender, EventArgs e)
 		{
-			PlayAt(TablesListView.BUTTON_NORTH);
+			PlayAt(tablesListView.SelectedTable, TablesListView.BUTTON_NORTH);
 		}
 
 		private void OnMenuActionsPlayEast(object sender, EventArgs e)
 		{
-			PlayAt(TablesListView.BUTTON_EAST);
+			PlayAt(tablesListView.SelectedTable, TablesListView.BUTTON_EAST);
 		}
 
 		private void OnMenuActionsPlaySouth(object sender, EventArgs e)
 		{
-			PlayAt(TablesListView.BUTTON_SOUTH);
+			PlayAt(tablesListView.SelectedTable, TablesListView.BUTTON_SOUTH);
 		}
 
 		private void OnMenuActionsPlayWest(object sender, EventArgs e)
 		{
-			PlayAt(TablesListView.BUTTON_WEST);
+			PlayAt(tablesListView.SelectedTable, TablesListView.BUTTON_WEST);
 		}
 
-		private void OnMenuActionsObserveMatch(object sender, EventArgs e)
+		private void Observe(Guid tableId)
 		{
-			Guid tableId = tablesListView.SelectedTable;
 			if (currentChannel == null || tableId == Guid.Empty || !tablesListView.IsObserverAllowed(tableId))
 			{
 				return;
 			}
-			ClientMatch match = currentChannel.RetrieveMatchByID(tableId);
-			if (match != null)
-			{
-				match.ObserveMatch(endPoint.ID);
-			}
+			JoinTable(tableId, GameOf(currentChannel), OnTablePosition.None);
+		}
+
+		private void OnMenuActionsObserveMatch(object sender, EventArgs e)
+		{
+			Observe(tablesListView.SelectedTable);
 		}
 
 		private void OnTablesListNorthClicked(object sender, TablesListEventArgs e)
 		{
-			OnMenuActionsPlayNorth(sender, e);
+			PlayAt(e.TableId, TablesListView.BUTTON_NORTH);
 		}
 
 		private void OnTablesListEastClicked(object sender, TablesListEventArgs e)
 		{
-			OnMenuActionsPlayEast(sender, e);
+			PlayAt(e.TableId, TablesListView.BUTTON_EAST);
 		}
 
 		private void OnTablesListSouthClicked(object sender, TablesListEventArgs e)
 		{
-			OnMenuActionsPlaySouth(sender, e);
+			PlayAt(e.TableId, TablesListView.BUTTON_SOUTH);
 		}
 
 		private void OnTablesListWestClicked(object sender, TablesListEventArgs e)
 		{
-			OnMenuActionsPlayWest(sender, e);
+			PlayAt(e.TableId, TablesListView.BUTTON_WEST);
 		}
 
 		private void OnTablesListObserveClicked(object sender, TablesListEventArgs e)
 		{
-			OnMenuActionsObserveMatch(sender, e);
+			Observe(e.TableId);
 		}
 
 		private void gestisciTorneoToolStripMenuItem_Click(object sender, EventArgs e)

@@ -80,7 +80,7 @@ namespace Ixlarix.LorraNor.ClientApplication.Tests
             GameServer.SetPort(game.Server.Port);
         }
 
-        static ToolStripItem Item(LorraNorMainWnd window, string name)
+        internal static ToolStripItem Item(LorraNorMainWnd window, string name)
         {
             return Ui.Field<ToolStripItem>(window, name);
         }
@@ -90,7 +90,7 @@ namespace Ixlarix.LorraNor.ClientApplication.Tests
             return Ui.Field<ToolStripStatusLabel>(window, "mainStatusLabel").Text;
         }
 
-        static object Call(object owner, string method, params object[] args)
+        internal static object Call(object owner, string method, params object[] args)
         {
             return owner.GetType().GetMethod(method, BindingFlags.NonPublic | BindingFlags.Instance).Invoke(owner, args);
         }
@@ -99,7 +99,7 @@ namespace Ixlarix.LorraNor.ClientApplication.Tests
         /// A test body on the window logged in as this user; the window logs out at the end
         /// whatever happens, so the next test finds the user free.
         /// </summary>
-        static void Online(string username, Action<Ui, LorraNorMainWnd> body)
+        internal static void Online(string username, Action<Ui, LorraNorMainWnd> body)
         {
             Ui.Run(ui =>
             {
@@ -136,7 +136,7 @@ namespace Ixlarix.LorraNor.ClientApplication.Tests
             });
         }
 
-        static void Until(Func<bool> condition)
+        internal static void Until(Func<bool> condition)
         {
             DateTime end = DateTime.Now.AddSeconds(30);
             while (!condition() && DateTime.Now < end)
@@ -168,7 +168,7 @@ namespace Ixlarix.LorraNor.ClientApplication.Tests
             return text.ToString();
         }
 
-        static string Rows(LorraNorMainWnd window, string list)
+        internal static string Rows(LorraNorMainWnd window, string list)
         {
             return Rows(Ui.Field<Control>(window, list));
         }
