@@ -81,6 +81,7 @@ namespace Ixlarix.LorraNor.ClientApplication
 		private Button btnDiscard;
 		private ChatPanel chatPanelTable;
 		private Timer turnTimer;
+		private Font boldFont;
 
 		#region .Ctor
 
@@ -188,6 +189,7 @@ namespace Ixlarix.LorraNor.ClientApplication
 			this.turnTimer.Interval = 1000;
 			this.turnTimer.Tick += new EventHandler(this.turnTimer_Tick);
 
+			this.boldFont = new Font(this.Font, FontStyle.Bold);
 			this.ClientSize = new Size(1005, 655);
 			this.Controls.Add(this.pnlTable);
 			this.Controls.AddRange(labels);
@@ -543,10 +545,10 @@ namespace Ixlarix.LorraNor.ClientApplication
 			ShowSeat(lblOvest, "Ovest", match.OvestPlayer);
 		}
 
-		private static void ShowSeat(Label label, string seat, ClientPlayer player)
+		private void ShowSeat(Label label, string seat, ClientPlayer player)
 		{
 			label.Text = seat + ": " + (player == null ? "-" : player.Username + " (" + player.NumberOfCards + " carte)");
-			label.Font = new Font(label.Font, player != null && player.IsInTurn ? FontStyle.Bold : FontStyle.Regular);
+			label.Font = player != null && player.IsInTurn ? boldFont : Font;
 		}
 
 		private void ShowButtons()

@@ -1,4 +1,5 @@
 using System;
+using System.Collections;
 using System.Collections.Generic;
 using System.IO;
 using System.Reflection;
@@ -250,6 +251,9 @@ namespace Ixlarix.LorraNor.ClientApplication.Tests
                     LorraNorConfiguration.BurracoSoundEnabled = LorraNorConfiguration.PinellaSoundEnabled = LorraNorConfiguration.PozzettoSoundEnabled = LorraNorConfiguration.WrongMoveSoundEnabled = false;
                     Click(window, "TH", TablesListView.BUTTON_NORTH);
                     BurracoTableWindow table = Open<BurracoTableWindow>();
+                    // the table chat, as its panel sends it
+                    OnlineTests.Call(table, "OnTableChatMessageSent", null, new ChatPanelEventArgs("ciao tavolo"));
+                    OnlineTests.Until(() => Ui.Field<XmlDocument>(Ui.Field<Control>(table, "chatPanelTable"), "documentChat").OuterXml.Contains("ciao tavolo"));
                     OnlineTests.Call(table, "btnReady_Click", null, EventArgs.Empty);
                     other.Send("ready");
                     if (Expect(other, "dealer ").EndsWith(TableServer.Player))
@@ -310,9 +314,37 @@ namespace Ixlarix.LorraNor.ClientApplication.Tests
                         ClickCard(table, i);
                 }
             }
+            AddToATris(table);
             ClickCard(table, 0);
             OnlineTests.Call(table, "btnDiscard_Click", null, EventArgs.Empty);
             return melds;
+        }
+
+        /// <summary>
+        /// A card of the hand added to a tris of the player's side that has its value: the set
+        /// chosen with a click on it, then the card.
+        /// </summary>
+        static void AddToATris(BurracoTableWindow table)
+        {
+            Hashtable sets = Ui.Field<ClientMatch>(table, "match").NSCardSetOnTable;
+            List<Guid> setIds = Ui.Field<List<Guid>>(table, "ownSetIds");
+            List<Card> hand = Ui.Field<List<Card>>(table, "handCards");
+            for (int column = 0; column < setIds.Count; column++)
+            {
+                CardSet set = (CardSet)sets[setIds[column]];
+                int card = hand.FindIndex(c => c.CardValue == set.GetCard(set.NumberOfCards - 1).CardValue && c.CardValue != CardValue.Jolly && c.CardValue != CardValue.Two);
+                if (!set.IsTris || card == -1 || hand.Count == 1)
+                    continue;
+                int count = set.NumberOfCards;
+                OnlineTests.Call(table, "pnlTable_MouseDown", null, new MouseEventArgs(MouseButtons.Left, 1, 7 + column * (CardView.CARD_WIDTH + 4), 297, 0));
+                ClickCard(table, card);
+                OnlineTests.Call(table, "btnAddToSet_Click", null, EventArgs.Empty);
+                // the hand shown again without the card (or with the pozzetto)
+                Card added = hand[card];
+                OnlineTests.Until(() => !Ui.Field<List<Card>>(table, "handCards").Contains(added) && Ui.Field<List<Card>>(table, "handCards").Count > 0);
+                Assert.Equal(count + 1, ((CardSet)Ui.Field<ClientMatch>(table, "match").NSCardSetOnTable[set.CardSetId]).NumberOfCards);
+                return;
+            }
         }
 
         /// <summary>
