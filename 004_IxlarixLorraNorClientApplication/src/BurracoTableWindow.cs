@@ -122,6 +122,8 @@ namespace Ixlarix.LorraNor.ClientApplication
 			chatPanelTable.MessageSent += new ChatPanelEventHandler(OnTableChatMessageSent);
 
 			btnReady.Enabled = !isObserver;
+			// the dealer is told when the match starts
+			btnStart.Enabled = false;
 			lblStatus.Text = isObserver ? "Stai osservando la partita." : "Premi Pronto per iniziare.";
 			ShowSeats();
 			ShowButtons();

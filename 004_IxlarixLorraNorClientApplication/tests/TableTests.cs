@@ -182,6 +182,8 @@ namespace Ixlarix.LorraNor.ClientApplication.Tests
                     BurracoTableWindow table = Open<BurracoTableWindow>();
                     Assert.Equal("Nord: " + TableServer.Player + " (0 carte)", Text(table, "lblNord"));
                     Assert.Equal("Est: " + TableServer.Other + " (0 carte)", Text(table, "lblEst"));
+                    Assert.True(Ui.Field<Button>(table, "btnReady").Enabled);
+                    Assert.False(Ui.Field<Button>(table, "btnStart").Enabled);
                 });
             }
         }
