@@ -104,7 +104,7 @@ namespace Ixlarix.LorraNor.ClientApplication.Tests
         /// A test body on the window logged in as this user; the window logs out at the end
         /// whatever happens, so the next test finds the user free.
         /// </summary>
-        static void Online(string username, Action<Ui, LorraNorMainWnd> body)
+        internal static void Online(string username, Action<Ui, LorraNorMainWnd> body)
         {
             Ui.Run(ui =>
             {
