@@ -170,6 +170,9 @@ namespace Ixlarix.LorraNor.Server.Tests
                     anna.Expect("table Rossa T1");
                     anna.Send("sit Rossa T1");
                     bruno.Send("sit Rossa T1");
+                    // bruno's commands run in turn: once his next answer is back, he is at the table
+                    bruno.Send("tableinfo Rossa T1");
+                    bruno.Expect("tableinfo T1");
                     anna.Send("status Rossa T1 Busy");
                     bruno.Expect("status H1bAnna Busy");
                 }

@@ -2488,7 +2488,7 @@ namespace Ixlarix.LorraNor.ClientApplication
 		/// The serial of this machine, by which the server keeps a free user's trial, sent after the
 		/// password as the server reads it: &lt;HDSerial&gt;disk**|**cpu&lt;\HDSerial&gt;. WMI, through
 		/// which CalmeTec.Devices.Serial reads the disk's and the CPU's serials, is not implemented
-		/// under Mono: the first network card's address stands for the disk's serial.
+		/// under Mono: the first network card's address (or the machine's name) stands for the disk's serial.
 		/// </summary>
 		private static string MachineSerial()
 		{
@@ -2499,7 +2499,8 @@ namespace Ixlarix.LorraNor.ClientApplication
 					return "<HDSerial>" + card.GetPhysicalAddress() + "<\\HDSerial>";
 				}
 			}
-			return string.Empty;
+			// a machine with no network card: its name
+			return "<HDSerial>" + Environment.MachineName + "<\\HDSerial>";
 		}
 
 		/// <summary>

@@ -223,6 +223,7 @@ namespace Ixlarix.LorraNor.ClientApplication.Tests
             foreach (System.Net.NetworkInformation.NetworkInterface card in System.Net.NetworkInformation.NetworkInterface.GetAllNetworkInterfaces())
                 if (serial == null && card.NetworkInterfaceType != System.Net.NetworkInformation.NetworkInterfaceType.Loopback && card.GetPhysicalAddress().GetAddressBytes().Length > 0)
                     serial = card.GetPhysicalAddress() + "-";
+            serial = serial ?? Environment.MachineName + "-";
             Db.Sql("DELETE FROM aspnet_serials WHERE SerialNumber = ?serial", "?serial", serial);
             Ui.Run(ui =>
             {
