@@ -288,14 +288,20 @@ namespace Ixlarix.CommunicationLayer.Client
             // Guards against double handling: a session this client created itself is added here
             // directly from CreateSession, and the server's SessionCreated notice for the same id
             // then finds it present and neither re-adds it nor raises the event a second time.
-            // The notice is handled on a dispatch thread while CreateSession runs: one at a time.
+            // The notice is handled on a dispatch thread while CreateSession runs: one at a time;
+            // the event is raised outside the lock, since its handlers may wait on the window's
+            // thread, which may be in CreateSession.
+            bool added = false;
             lock (sessions)
             if (! sessions.ContainsSession(e.SessionId))
             {
 				ClientSession cSession = new ClientSession(e.SessionId, e.SessionName);
                 cSession.Initialize();
 				sessions.AddSession(cSession);
-
+                added = true;
+            }
+            if (added)
+            {
                 base.OnSessionCreated(e);
             }
         }
