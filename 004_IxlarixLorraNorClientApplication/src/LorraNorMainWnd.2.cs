@@ -259,6 +259,10 @@ namespace Ixlarix.LorraNor.ClientApplication
             match.JoinMatch(endPoint.ID, ownerPlayer.Username);
             match.SetPlayerPosition(endPoint.ID, (OnTablePosition)e.Position, out result);
             MainChatAppendSystemMessage("Sei stato assegnato al " + match.MatchName + " del torneo.", false);
+            if (result == MatchSetPositionResult.Libero)
+            {
+                OpenTable(e.MatchGuid, GameIdType.Burraco);
+            }
         }
 
         private void HandleCheckRights(UserRole role, CommProtocolStatusCodes response)

@@ -153,6 +153,9 @@ namespace Ixlarix.LorraNor.ClientApplication.Tests
                 p[1].Expect("seat Torneo TorFabio Nord");
                 for (int i = 1; i < 4; i++)
                     p[i].Expect("seatresult Libero");
+                // his seat's table window
+                Until(() => Application.OpenForms["BurracoTableWindow"] != null);
+                Assert.StartsWith("Nord: TorFabio", Ui.Field<Label>(Application.OpenForms["BurracoTableWindow"], "lblNord").Text);
             });
         }
 
