@@ -32,6 +32,7 @@ namespace Ixlarix.LorraNor.ClientApplication
 		private const int SELECTED_RISE = 15;
 		private const int SET_SPACING = 10;
 
+		private LorraNorMainWnd mainWindow;
 		private ClientMatch match;
 		private ClientPlayer ownerPlayer;
 		private ClientEndPoint endPoint;
@@ -79,6 +80,9 @@ namespace Ixlarix.LorraNor.ClientApplication
 		private Button btnPutDown;
 		private Button btnAddToSet;
 		private Button btnDiscard;
+		private Button btnSuspend;
+		private Button btnAbandon;
+		private Button btnTechnicalAbandon;
 		private ChatPanel chatPanelTable;
 		private Timer turnTimer;
 		private Font boldFont;
@@ -86,11 +90,13 @@ namespace Ixlarix.LorraNor.ClientApplication
 		#region .Ctor
 
 		/// <summary>
-		/// Opened by the main window once the player's seat is taken or observation starts.
+		/// Opened by the main window once the player's seat is taken or observation starts; the
+		/// table's polls are answered there.
 		/// </summary>
-		public BurracoTableWindow(ClientMatchChannel channel, Guid matchId, ClientPlayer ownerPlayer, ClientEndPoint endPoint)
+		public BurracoTableWindow(LorraNorMainWnd mainWindow, ClientMatchChannel channel, Guid matchId, ClientPlayer ownerPlayer, ClientEndPoint endPoint)
 		{
 			InitializeComponent();
+			this.mainWindow = mainWindow;
 			this.match = (ClientMatch)channel.GetMatchById(matchId);
 			this.ownerPlayer = ownerPlayer;
 			this.endPoint = endPoint;
@@ -115,6 +121,11 @@ namespace Ixlarix.LorraNor.ClientApplication
 			match.SetCompleted += new SetEventHandler(OnSetCompleted);
 			match.MatchCompleted += new MatchEventHandler(OnMatchCompleted);
 			match.ChatMessageReceived += new ChatMessageHandler(OnTableChatMessageReceived);
+			match.PollRequested += new PollEventHandler(OnPollRequested);
+			match.PollCompleted += new PollEventHandler(OnPollCompleted);
+			match.MatchSuspended += new MatchEventHandler(OnLeaveAllowed);
+			match.AbandonRequestAllowed += new EventHandler(OnLeaveAllowed);
+			match.TechnicalAbandonRequestAllowed += new EventHandler(OnLeaveAllowed);
 			ownerPlayer.CardsReceived += new CardSetEventHandler(OnHandChanged);
 			ownerPlayer.CardReceivedFromStack += new CardEventHandler(OnCardReceivedFromStack);
 			ownerPlayer.DiscardSetReceived += new CardSetEventHandler(OnDiscardSetReceived);
@@ -124,8 +135,10 @@ namespace Ixlarix.LorraNor.ClientApplication
 			btnReady.Enabled = !isObserver;
 			// the dealer is told when the match starts
 			btnStart.Enabled = false;
+			btnSuspend.Enabled = btnAbandon.Enabled = btnTechnicalAbandon.Enabled = !isObserver;
 			lblStatus.Text = isObserver ? "Stai osservando la partita." : "Premi Pronto per iniziare.";
-			ShowSeats();
+			// a seat taken again comes with its hand
+			ShowHand();
 			ShowButtons();
 		}
 
@@ -146,6 +159,9 @@ namespace Ixlarix.LorraNor.ClientApplication
 			this.btnPutDown = new Button();
 			this.btnAddToSet = new Button();
 			this.btnDiscard = new Button();
+			this.btnSuspend = new Button();
+			this.btnAbandon = new Button();
+			this.btnTechnicalAbandon = new Button();
 			this.chatPanelTable = new ChatPanel();
 			this.turnTimer = new Timer();
 			this.SuspendLayout();
@@ -169,17 +185,20 @@ namespace Ixlarix.LorraNor.ClientApplication
 			this.lblTimer.Location = new Point(770, 159);
 			this.lblScore.Location = new Point(770, 181);
 
-			Button[] buttons = { btnReady, btnStart, btnDraw, btnTakeDiscards, btnPutDown, btnAddToSet, btnDiscard };
-			string[] buttonNames = { "btnReady", "btnStart", "btnDraw", "btnTakeDiscards", "btnPutDown", "btnAddToSet", "btnDiscard" };
-			string[] texts = { "Pronto", "Distribuisci", "Pesca", "Raccogli gli scarti", "Cala", "Aggiungi", "Scarta" };
-			EventHandler[] clicks = { btnReady_Click, btnStart_Click, btnDraw_Click, btnTakeDiscards_Click, btnPutDown_Click, btnAddToSet_Click, btnDiscard_Click };
+			Button[] buttons = { btnReady, btnStart, btnDraw, btnTakeDiscards, btnPutDown, btnAddToSet, btnDiscard, btnSuspend, btnAbandon, btnTechnicalAbandon };
+			string[] buttonNames = { "btnReady", "btnStart", "btnDraw", "btnTakeDiscards", "btnPutDown", "btnAddToSet", "btnDiscard", "btnSuspend", "btnAbandon", "btnTechnicalAbandon" };
+			string[] texts = { "Pronto", "Distribuisci", "Pesca", "Raccogli gli scarti", "Cala", "Aggiungi", "Scarta", "Sospendi", "Abbandona", "Abbandono tecnico" };
+			EventHandler[] clicks = { btnReady_Click, btnStart_Click, btnDraw_Click, btnTakeDiscards_Click, btnPutDown_Click, btnAddToSet_Click, btnDiscard_Click, btnSuspend_Click, btnAbandon_Click, btnTechnicalAbandon_Click };
 			int left = 5;
 			for (int i = 0; i < buttons.Length; i++)
 			{
+				// the requests to leave the match on a second row
+				if (i == 7)
+					left = 5;
 				buttons[i].Name = buttonNames[i];
 				buttons[i].Text = texts[i];
-				buttons[i].Location = new Point(left, 618);
-				buttons[i].Size = new Size(i == 3 ? 130 : 95, 26);
+				buttons[i].Location = new Point(left, i < 7 ? 618 : 649);
+				buttons[i].Size = new Size(i == 3 || i == 9 ? 130 : 95, 26);
 				buttons[i].Click += clicks[i];
 				left += buttons[i].Width + 5;
 			}
@@ -192,7 +211,7 @@ namespace Ixlarix.LorraNor.ClientApplication
 			this.turnTimer.Tick += new EventHandler(this.turnTimer_Tick);
 
 			this.boldFont = new Font(this.Font, FontStyle.Bold);
-			this.ClientSize = new Size(1005, 655);
+			this.ClientSize = new Size(1005, 680);
 			this.Controls.Add(this.pnlTable);
 			this.Controls.AddRange(labels);
 			this.Controls.AddRange(buttons);
@@ -206,7 +225,8 @@ namespace Ixlarix.LorraNor.ClientApplication
 		}
 
 		/// <summary>
-		/// Leaving the table: its events are let go and the player leaves the match.
+		/// Leaving the table: its events are let go and the player leaves the match; a player who
+		/// leaves a match under way without the others' consent abandons it with no reason.
 		/// </summary>
 		private void BurracoTableWindow_FormClosed(object sender, FormClosedEventArgs e)
 		{
@@ -227,12 +247,21 @@ namespace Ixlarix.LorraNor.ClientApplication
 			match.SetCompleted -= new SetEventHandler(OnSetCompleted);
 			match.MatchCompleted -= new MatchEventHandler(OnMatchCompleted);
 			match.ChatMessageReceived -= new ChatMessageHandler(OnTableChatMessageReceived);
+			match.PollRequested -= new PollEventHandler(OnPollRequested);
+			match.PollCompleted -= new PollEventHandler(OnPollCompleted);
+			match.MatchSuspended -= new MatchEventHandler(OnLeaveAllowed);
+			match.AbandonRequestAllowed -= new EventHandler(OnLeaveAllowed);
+			match.TechnicalAbandonRequestAllowed -= new EventHandler(OnLeaveAllowed);
 			ownerPlayer.CardsReceived -= new CardSetEventHandler(OnHandChanged);
 			ownerPlayer.CardReceivedFromStack -= new CardEventHandler(OnCardReceivedFromStack);
 			ownerPlayer.DiscardSetReceived -= new CardSetEventHandler(OnDiscardSetReceived);
 			ownerPlayer.PozzettoReceived -= new CardSetEventHandler(OnHandChanged);
 			try
 			{
+				if (!isObserver && match.HasStarted() && !match.IsAllowedToExit(endPoint.ID))
+				{
+					match.NoReasonAbandon(endPoint.ID);
+				}
 				match.LeaveMatch(endPoint.ID);
 			}
 			catch (Exception exc)
@@ -349,6 +378,28 @@ namespace Ixlarix.LorraNor.ClientApplication
 			lastCardsTaken = new CardSet();
 			ShowButtons();
 			match.DiscardCard(endPoint.ID, card);
+		}
+
+		/// <summary>
+		/// The requests to suspend the match, to abandon it and to abandon it for technical
+		/// reasons: the others answer the poll, and the table closes when the server allows it.
+		/// </summary>
+		private void btnSuspend_Click(object sender, EventArgs e)
+		{
+			lblStatus.Text = "Richiesta di sospensione inviata.";
+			match.RequestToSuspend(endPoint.ID);
+		}
+
+		private void btnAbandon_Click(object sender, EventArgs e)
+		{
+			lblStatus.Text = "Richiesta di abbandono inviata.";
+			match.RequestToAbandon(endPoint.ID);
+		}
+
+		private void btnTechnicalAbandon_Click(object sender, EventArgs e)
+		{
+			lblStatus.Text = "Richiesta di abbandono tecnico inviata.";
+			match.RequestTechnicalAbandon(endPoint.ID);
 		}
 
 		private void WrongMove(string message)
@@ -787,6 +838,27 @@ namespace Ixlarix.LorraNor.ClientApplication
 					SoundManager.PlaySound(SoundManager.LOOSERS);
 				ShowScoreDialog(true);
 			});
+		}
+
+		/// <summary>
+		/// The table's polls are answered in the main window, and their results shown there.
+		/// </summary>
+		private void OnPollRequested(object sender, PollEventArgs e)
+		{
+			mainWindow.AnswerPoll(match, e);
+		}
+
+		private void OnPollCompleted(object sender, PollEventArgs e)
+		{
+			mainWindow.ShowPollResult(e);
+		}
+
+		/// <summary>
+		/// The match suspended, or the player's abandon allowed: the table closes.
+		/// </summary>
+		private void OnLeaveAllowed(object sender, EventArgs e)
+		{
+			BeginInvoke(new MethodInvoker(Close));
 		}
 
 		private void OnTableChatMessageReceived(object sender, ChatMessageEventArgs e)

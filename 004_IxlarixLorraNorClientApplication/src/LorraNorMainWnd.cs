@@ -3327,7 +3327,7 @@ namespace Ixlarix.LorraNor.ClientApplication
 			Form table;
 			if (game == GameIdType.Burraco)
 			{
-				table = new BurracoTableWindow(currentChannel, matchId, ownerPlayer, endPoint);
+				table = new BurracoTableWindow(this, currentChannel, matchId, ownerPlayer, endPoint);
 			}
 			else
 			{
@@ -3527,7 +3527,8 @@ namespace Ixlarix.LorraNor.ClientApplication
 
 		/// <summary>
 		/// The player's own seat clicked on a stored row of the tables list ("Partite sospese"):
-		/// the suspended match is created again in the room, where its players take their seats.
+		/// the suspended match is created again in the room, where its players take their seats; the
+		/// user's own is taken with the hand held there.
 		/// </summary>
 		private void OnStoredTableClicked(object sender, TablesListEventArgs e)
 		{
@@ -3539,7 +3540,8 @@ namespace Ixlarix.LorraNor.ClientApplication
 			{
 				if (details.ID == e.TableKey)
 				{
-					currentChannel.ResumeStoredMatch(details.Name, details.Type, details.SetType, details.ID);
+					Guid matchId = currentChannel.ResumeStoredMatch(details.Name, details.Type, details.SetType, details.ID);
+					TakeLeavedSeat(currentChannel.RetrieveMatchByID(matchId), details.PlayerPosition);
 					return;
 				}
 			}
@@ -3581,6 +3583,7 @@ namespace Ixlarix.LorraNor.ClientApplication
 			if (result == MatchSetPositionResult.Libero)
 			{
 				match.SetAsSubstitute(position);
+				OpenTable(match.MatchId, GameIdType.Burraco);
 			}
 			return result;
 		}

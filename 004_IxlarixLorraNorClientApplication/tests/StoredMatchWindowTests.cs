@@ -124,6 +124,9 @@ namespace Ixlarix.LorraNor.ClientApplication.Tests
                         ClickStored(window, TablesListView.BUTTON_NORTH);
                         bruno.Expect("table Azzurra T1 Burraco TwoPlayer DueSet True");
                         OnlineTests.Until(() => OnlineTests.Rows(window, "tablesListView").Contains("T1 \r\n2 set"));
+                        // the user's seat taken again, the table window with the hand held there
+                        OnlineTests.Until(() => Application.OpenForms["BurracoTableWindow"] != null);
+                        Assert.Equal(11, Ui.Field<System.Collections.Generic.List<Card>>(Application.OpenForms["BurracoTableWindow"], "handCards").Count);
                     }
                     finally
                     {
@@ -157,9 +160,55 @@ namespace Ixlarix.LorraNor.ClientApplication.Tests
                         OnlineTests.Item(window, "mnuFileConnect").PerformClick();
                         ui.Wait();
                         anna.Expect("seated " + Bruno + " Est");
+                        OnlineTests.Until(() => Application.OpenForms["BurracoTableWindow"] != null);
                         // the main chat's system messages (its events document)
                         Control chat = Ui.Field<Control>(window, "chatPanelMain");
                         OnlineTests.Until(() => Ui.Field<System.Xml.XmlDocument>(chat, "documentEvent").OuterXml.Contains("il tavolo ha atteso"));
+                    }
+                    finally
+                    {
+                        OnlineTests.Item(window, "mnuFileDisconnect").PerformClick();
+                    }
+                });
+            }
+        }
+
+        /// <summary>
+        /// "Sospendi" in the table window, allowed by the other player: the match is stored with
+        /// its seats and the table window closes.
+        /// </summary>
+        [Fact]
+        public void ASuspensionAskedFromTheTableWindowStoresTheMatch()
+        {
+            using (Host bruno = Client(Bruno))
+            {
+                bruno.Send("create Azzurra T1 Burraco TwoPlayer DueSet True");
+                bruno.Send("sit Azzurra T1 Est");
+                bruno.Expect("seatresult Libero");
+                Ui.Run(ui =>
+                {
+                    LorraNorMainWnd window = OnlineTests.LogIn(ui, Anna, Password);
+                    // no sounds (no Sounds folder beside the test runner)
+                    LorraNorConfiguration.StartSetSoundEnabled = LorraNorConfiguration.YourTurnSoundEnabled = false;
+                    try
+                    {
+                        OnlineTests.Call(window, "PlayAt", Ui.Field<ClientMatchChannel>(window, "currentChannel").GetMatchId("T1"), TablesListView.BUTTON_NORTH);
+                        Form table = Application.OpenForms["BurracoTableWindow"];
+                        OnlineTests.Call(table, "btnReady_Click", null, EventArgs.Empty);
+                        bruno.Send("ready");
+                        if (TableTests.Expect(bruno, "dealer ").EndsWith(Anna))
+                        {
+                            OnlineTests.Until(() => Ui.Field<Button>(table, "btnStart").Enabled);
+                            OnlineTests.Call(table, "btnStart_Click", null, EventArgs.Empty);
+                        }
+                        else
+                            bruno.Send("start");
+                        TableTests.Expect(bruno, "cards ");
+                        OnlineTests.Call(table, "btnSuspend_Click", null, EventArgs.Empty);
+                        TableTests.Expect(bruno, "poll 6=Consenti_sospensione");
+                        bruno.Send("answer 6");
+                        OnlineTests.Until(() => Application.OpenForms["BurracoTableWindow"] == null);
+                        Assert.Equal("T1", Db.Sql("SELECT m.MatchName FROM `match` m JOIN playersinmatch p ON p.MatchID = m.MatchID JOIN aspnet_users u ON u.UserId = p.UserId WHERE u.LoweredUserName = ?name", "?name", Anna.ToLower()));
                     }
                     finally
                     {

@@ -78,7 +78,7 @@ namespace Ixlarix.LorraNor.ClientApplication.Tests
         /// <summary>
         /// A line of a ClientHost, while the window goes on handling what the network brings it.
         /// </summary>
-        static string Expect(Host host, params string[] starts)
+        internal static string Expect(Host host, params string[] starts)
         {
             string line = null;
             Exception failure = null;
