@@ -2279,6 +2279,12 @@ namespace Ixlarix.LorraNor.ClientApplication
 		/// </summary>
 		private ArrayList storedMatches = new ArrayList();
 
+		/// <summary>
+		/// The client match of the table whose window is open (a ClientMatch, TressetteClientMatch
+		/// or ScoponeClientMatch), null with none.
+		/// </summary>
+		private object tableMatch;
+
 		#endregion
 
 		#region .Ctor & Disposer
@@ -2730,6 +2736,11 @@ namespace Ixlarix.LorraNor.ClientApplication
 			if (ownerPlayer != null)
 			{
 				ownerPlayer.ChangeStatus(status);
+			}
+			// the players of the table the user is at see it
+			if (tableMatch != null)
+			{
+				((dynamic)tableMatch).ChangeStatus(endPoint.ID, status);
 			}
 		}
 
@@ -3333,6 +3344,8 @@ namespace Ixlarix.LorraNor.ClientApplication
 			{
 				table = new TressetteTableWindow(currentChannel, matchId, game, ownerPlayer, endPoint);
 			}
+			tableMatch = MatchOf(currentChannel, matchId, game);
+			table.FormClosed += delegate { tableMatch = null; };
 			table.Show();
 		}
 

@@ -349,15 +349,26 @@ namespace Ixlarix.LorraNor.ClientApplication.Tests
         [Fact]
         public void Job6_PersonalStatusFromTheFileMenuAndTheTray()
         {
-            // 002 carries no personal status to the lobby (ClientPlayer.ChangeStatus sets it here only)
-            Online(GameServer.Member, (ui, window) =>
+            // 002 carries no personal status to the lobby (ClientPlayer.ChangeStatus sets it here
+            // only), but the match of the table the user is at carries it to its players
+            using (Host other = Other(game))
             {
-                Ixlarix.GameManagement.Client.ClientPlayer own = Ui.Field<Ixlarix.GameManagement.Client.ClientPlayer>(window, "ownerPlayer");
-                Item(window, "occupatoToolStripMenuItem").PerformClick();
-                Assert.Equal(Ixlarix.GameManagement.Types.PlayerPersonalStatus.Busy, own.PlayerStatus);
-                Item(window, "nonAlComputerToolStripMenuItem1").PerformClick();
-                Assert.Equal(Ixlarix.GameManagement.Types.PlayerPersonalStatus.Away, own.PlayerStatus);
-            });
+                other.Send("join Azzurra");
+                other.Expect("in Azzurra");
+                other.Send("create Azzurra T6 Burraco TwoPlayer DueSet True");
+                other.Send("sit Azzurra T6 Est");
+                other.Expect("seatresult Libero");
+                Online(GameServer.Member, (ui, window) =>
+                {
+                    Ixlarix.GameManagement.Client.ClientPlayer own = Ui.Field<Ixlarix.GameManagement.Client.ClientPlayer>(window, "ownerPlayer");
+                    Item(window, "occupatoToolStripMenuItem").PerformClick();
+                    Assert.Equal(Ixlarix.GameManagement.Types.PlayerPersonalStatus.Busy, own.PlayerStatus);
+                    Call(window, "PlayAt", Ui.Field<Ixlarix.GameManagement.Client.ClientMatchChannel>(window, "currentChannel").GetMatchId("T6"), TablesListView.BUTTON_NORTH);
+                    Item(window, "nonAlComputerToolStripMenuItem1").PerformClick();
+                    Assert.Equal(Ixlarix.GameManagement.Types.PlayerPersonalStatus.Away, own.PlayerStatus);
+                    Assert.Equal("status " + GameServer.Member + " Away", TableTests.Expect(other, "status "));
+                });
+            }
         }
 
         [Fact]
