@@ -38,6 +38,12 @@ namespace Ixlarix.LorraNor.ClientApplication
 		private ClientEndPoint endPoint;
 		private bool isObserver;
 
+		/// <summary>
+		/// The server's answer to the player's request allowed the abandon (the match's
+		/// IsAllowedToExit reads the event to the table, which may come after the window closes).
+		/// </summary>
+		private bool leaveAllowed;
+
 		private bool isInTurn;
 		private bool hasDrawn;
 		private int turnSeconds;
@@ -258,7 +264,7 @@ namespace Ixlarix.LorraNor.ClientApplication
 			ownerPlayer.PozzettoReceived -= new CardSetEventHandler(OnHandChanged);
 			try
 			{
-				if (!isObserver && match.HasStarted() && !match.IsAllowedToExit(endPoint.ID))
+				if (!isObserver && match.HasStarted() && !leaveAllowed)
 				{
 					match.NoReasonAbandon(endPoint.ID);
 				}
@@ -858,6 +864,7 @@ namespace Ixlarix.LorraNor.ClientApplication
 		/// </summary>
 		private void OnLeaveAllowed(object sender, EventArgs e)
 		{
+			leaveAllowed = true;
 			BeginInvoke(new MethodInvoker(Close));
 		}
 
