@@ -2279,6 +2279,12 @@ namespace Ixlarix.LorraNor.ClientApplication
 		/// </summary>
 		private ArrayList storedMatches = new ArrayList();
 
+		/// <summary>
+		/// The client match of the table whose window is open (a ClientMatch, TressetteClientMatch
+		/// or ScoponeClientMatch), null with none.
+		/// </summary>
+		private object tableMatch;
+
 		#endregion
 
 		#region .Ctor & Disposer
@@ -2731,6 +2737,11 @@ namespace Ixlarix.LorraNor.ClientApplication
 			if (ownerPlayer != null)
 			{
 				ownerPlayer.ChangeStatus(status);
+			}
+			// the players of the table the user is at see it
+			if (tableMatch != null)
+			{
+				((dynamic)tableMatch).ChangeStatus(endPoint.ID, status);
 			}
 		}
 
@@ -3328,12 +3339,14 @@ namespace Ixlarix.LorraNor.ClientApplication
 			Form table;
 			if (game == GameIdType.Burraco)
 			{
-				table = new BurracoTableWindow(currentChannel, matchId, ownerPlayer, endPoint);
+				table = new BurracoTableWindow(this, currentChannel, matchId, ownerPlayer, endPoint);
 			}
 			else
 			{
 				table = new TressetteTableWindow(currentChannel, matchId, game, ownerPlayer, endPoint);
 			}
+			tableMatch = MatchOf(currentChannel, matchId, game);
+			table.FormClosed += delegate { tableMatch = null; };
 			table.Show();
 		}
 
@@ -3528,7 +3541,8 @@ namespace Ixlarix.LorraNor.ClientApplication
 
 		/// <summary>
 		/// The player's own seat clicked on a stored row of the tables list ("Partite sospese"):
-		/// the suspended match is created again in the room, where its players take their seats.
+		/// the suspended match is created again in the room, where its players take their seats; the
+		/// user's own is taken with the hand held there.
 		/// </summary>
 		private void OnStoredTableClicked(object sender, TablesListEventArgs e)
 		{
@@ -3540,7 +3554,8 @@ namespace Ixlarix.LorraNor.ClientApplication
 			{
 				if (details.ID == e.TableKey)
 				{
-					currentChannel.ResumeStoredMatch(details.Name, details.Type, details.SetType, details.ID);
+					Guid matchId = currentChannel.ResumeStoredMatch(details.Name, details.Type, details.SetType, details.ID);
+					TakeLeavedSeat(currentChannel.RetrieveMatchByID(matchId), details.PlayerPosition);
 					return;
 				}
 			}
@@ -3582,6 +3597,7 @@ namespace Ixlarix.LorraNor.ClientApplication
 			if (result == MatchSetPositionResult.Libero)
 			{
 				match.SetAsSubstitute(position);
+				OpenTable(match.MatchId, GameIdType.Burraco);
 			}
 			return result;
 		}
