@@ -85,12 +85,11 @@ namespace Ixlarix.LorraNor.ClientApplication {
         }
         
         /// <summary>
-        /// Threads of the message dispatcher: one, so a table's events are handled in the order the
-        /// server sent them.
+        /// Threads of the message dispatcher (Mono adds pool threads slowly: few start at once).
         /// </summary>
         [global::System.Configuration.ApplicationScopedSettingAttribute()]
         [global::System.Diagnostics.DebuggerNonUserCodeAttribute()]
-        [global::System.Configuration.DefaultSettingValueAttribute("1")]
+        [global::System.Configuration.DefaultSettingValueAttribute("4")]
         public int DispatchThreads {
             get {
                 return ((int)(this["DispatchThreads"]));

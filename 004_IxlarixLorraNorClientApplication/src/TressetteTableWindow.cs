@@ -52,6 +52,8 @@ namespace Ixlarix.LorraNor.ClientApplication
 		// the turn timer: who is in turn, and the seconds left of the match's turn time
 		private string turnUsername;
 		private int secondsLeft;
+		// the player in turn as the turn events tell it, none once the player has played
+		private Guid playerInTurn = Guid.Empty;
 
 		private PictureBox pbTable;
 		private Label[] lblSeats = new Label[4];
@@ -188,6 +190,7 @@ namespace Ixlarix.LorraNor.ClientApplication
 			OnUi(delegate(object args)
 			{
 				PlayerEventArgs turn = (PlayerEventArgs)args;
+				playerInTurn = turn.UserId;
 				turnUsername = turn.Username;
 				lblTurn.Text = "Turno di " + turnUsername;
 				secondsLeft = game == GameIdType.Tressette ? tressetteMatch.DurataTurno : scoponeMatch.DurataTurno;
@@ -306,7 +309,7 @@ namespace Ixlarix.LorraNor.ClientApplication
 			int index;
 			if (game == GameIdType.Tressette)
 			{
-				if (!tressetteHand.IsSelected(e.Location, out index) || !IsOwnTurn(tressetteMatch.PlayerInTurn))
+				if (!tressetteHand.IsSelected(e.Location, out index) || !IsOwnTurn())
 					return;
 				TressetteCard card = (TressetteCard)ownerPlayer.TressettePlayingCardSet.ListOfPlayingCards[index];
 				if (!TressetteDiscardRule.CheckDiscard(card, tressetteMatch.DiscardCardSet, ownerPlayer.TressettePlayingCardSet))
@@ -321,7 +324,7 @@ namespace Ixlarix.LorraNor.ClientApplication
 			}
 			else
 			{
-				if (!scoponeHand.IsSelected(e.Location, out index) || !IsOwnTurn(scoponeMatch.PlayerInTurn))
+				if (!scoponeHand.IsSelected(e.Location, out index) || !IsOwnTurn())
 					return;
 				ScoponeCard card = (ScoponeCard)ownerPlayer.ScoponePlayingCardSet.ListOfPlayingCards[index];
 				// the takes the engine offers for the card, the first of which it makes
@@ -336,6 +339,7 @@ namespace Ixlarix.LorraNor.ClientApplication
 				lblInfo.Text = takes.Count == 0 ? "Nessuna presa." : "Prese possibili: " + string.Join("; ", takes.ToArray());
 				scoponeMatch.DiscardCard(endPoint.ID, card);
 			}
+			playerInTurn = Guid.Empty;
 			turnTimer.Stop();
 		}
 
@@ -408,9 +412,9 @@ namespace Ixlarix.LorraNor.ClientApplication
 
 		#region Private methods
 
-		private bool IsOwnTurn(ClientPlayer playerInTurn)
+		private bool IsOwnTurn()
 		{
-			if (playerInTurn != null && playerInTurn.PlayerId == ownerPlayer.PlayerId)
+			if (playerInTurn == ownerPlayer.PlayerId)
 				return true;
 			WrongMove("Non è il tuo turno.");
 			return false;

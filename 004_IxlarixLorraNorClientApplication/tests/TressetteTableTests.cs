@@ -114,7 +114,7 @@ namespace Ixlarix.LorraNor.ClientApplication.Tests
 								continue;
 							}
 							// the window has shown the turn and the hand less the cards played
-							OnlineTests.Until(() => owner.IsInTurn && Ui.Field<Label>(tableWindow, "lblTurn").Text.StartsWith("Turno di " + member)
+							OnlineTests.Until(() => Ui.Field<Guid>(tableWindow, "playerInTurn") == owner.PlayerId && Ui.Field<Label>(tableWindow, "lblTurn").Text.StartsWith("Turno di " + member)
 								&& Hand(owner, kind) > 0 && (dealt == 0 || Hand(owner, kind) == dealt - played) && HandView(tableWindow, kind) == Hand(owner, kind));
 							if (dealt == 0)
 								dealt = Hand(owner, kind);
