@@ -36,6 +36,7 @@ namespace Ixlarix.LorraNor.Server.Tests
                         }
                         p[0].Send("create Azzurra " + table);
                         p[1].Expect("table Azzurra");
+                        p[0].Expect("table Azzurra");
                         p[0].Send("sit Azzurra T1 Nord");
                         p[0].Expect("seatresult Libero");
                         p[1].Send("sit Azzurra T1 Est");
