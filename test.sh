@@ -3,6 +3,8 @@
 set -u
 cd "$(dirname "$0")"
 export MONO_IOMAP=all
+# no sound card here: the sounds play to ALSA's null device (stubs/asound.conf)
+export ALSA_CONFIG_PATH=$PWD/stubs/asound.conf
 dotnet build LorraNor.slnx -v q -nologo || exit 1
 # The runner is copied into bin/: the client's window tests put the files the client reads
 # beside its program (here the runner), so each work tree keeps its own.

@@ -151,7 +151,7 @@ namespace Ixlarix.LorraNor.ClientApplication.Tests
 			return kind == GameIdType.Tressette ? Ui.Field<TressetteCardSetView>(tableWindow, "tressetteHand").Count : Ui.Field<ScoponeCardSetView>(tableWindow, "scoponeHand").Count;
 		}
 
-		[Fact(Skip = "times out on a fresh database (CI and a private one): passed on the shared development database; not diagnosed yet")]
+		[Fact]
 		public void ATressetteHandIsPlayedInTheTableWindow()
 		{
 			bool declared = false;
@@ -185,7 +185,7 @@ namespace Ixlarix.LorraNor.ClientApplication.Tests
 			});
 		}
 
-		[Fact(Skip = "times out on a fresh database (CI and a private one): passed on the shared development database; not diagnosed yet")]
+		[Fact]
 		public void AScoponeHandIsPlayedInTheTableWindow()
 		{
 			bool took = false;
