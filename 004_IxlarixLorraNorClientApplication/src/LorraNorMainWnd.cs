@@ -3343,7 +3343,7 @@ namespace Ixlarix.LorraNor.ClientApplication
 			}
 			else
 			{
-				table = new TressetteTableWindow(currentChannel, matchId, game, ownerPlayer, endPoint);
+				table = new TressetteTableWindow(this, currentChannel, matchId, game, ownerPlayer, endPoint);
 			}
 			tableMatch = MatchOf(currentChannel, matchId, game);
 			table.FormClosed += delegate { tableMatch = null; };

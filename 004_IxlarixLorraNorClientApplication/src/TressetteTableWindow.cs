@@ -7,6 +7,7 @@ using Ixlarix.CommunicationLayer.Client;
 using Ixlarix.GameManagement;
 using Ixlarix.GameManagement.Client;
 using Ixlarix.LorraNor.ClientApplication.Controls;
+using log4net;
 using GameIdType = Ixlarix.GameManagement.Types.GameIdType;
 using TressetteCard = Ixlarix.GameManagement.Tressette.Types.TressetteCard;
 using DeclarationType = Ixlarix.GameManagement.Tressette.Types.DeclarationType;
@@ -27,6 +28,8 @@ namespace Ixlarix.LorraNor.ClientApplication
 	{
 		private delegate void MatchEventCallback(object e);
 
+		private static readonly ILog logger = LogManager.GetLogger(typeof(TressetteTableWindow));
+		private LorraNorMainWnd mainWindow;
 		private GameIdType game;
 		private ClientPlayer ownerPlayer;
 		private ClientEndPoint endPoint;
@@ -61,6 +64,11 @@ namespace Ixlarix.LorraNor.ClientApplication
 		private Label lblScore;
 		private Label lblInfo;
 		private Button btnReady;
+		private Button btnSuspend;
+		private Button btnAbandon;
+		private Button btnTechnicalAbandon;
+		// the match suspended or the player's abandon allowed: closing is no abandon
+		private bool leaveAllowed;
 		private ComboBox cboDeclaration;
 		private ChatPanel chatPanelTable;
 		private Timer turnTimer;
@@ -68,8 +76,9 @@ namespace Ixlarix.LorraNor.ClientApplication
 		/// <summary>
 		/// Opened by the main window once the player's seat is taken or observation starts.
 		/// </summary>
-		public TressetteTableWindow(ClientMatchChannel channel, Guid matchId, GameIdType game, ClientPlayer ownerPlayer, ClientEndPoint endPoint)
+		public TressetteTableWindow(LorraNorMainWnd mainWindow, ClientMatchChannel channel, Guid matchId, GameIdType game, ClientPlayer ownerPlayer, ClientEndPoint endPoint)
 		{
+			this.mainWindow = mainWindow;
 			this.game = game;
 			this.ownerPlayer = ownerPlayer;
 			this.endPoint = endPoint;
@@ -104,6 +113,11 @@ namespace Ixlarix.LorraNor.ClientApplication
 				tressetteMatch.SetCompleted += new SetEventHandler(OnSetCompleted);
 				tressetteMatch.MatchCompleted += new MatchEventHandler(OnMatchCompleted);
 				tressetteMatch.ChatMessageReceived += new ChatMessageHandler(OnChatMessageReceived);
+				tressetteMatch.PollRequested += new PollEventHandler(OnPollRequested);
+				tressetteMatch.PollCompleted += new PollEventHandler(OnPollCompleted);
+				tressetteMatch.MatchSuspended += new MatchEventHandler(OnLeaveAllowed);
+				tressetteMatch.AbandonRequestAllowed += new EventHandler(OnLeaveAllowed);
+				tressetteMatch.TechnicalAbandonRequestAllowed += new EventHandler(OnLeaveAllowed);
 			}
 			else
 			{
@@ -120,6 +134,11 @@ namespace Ixlarix.LorraNor.ClientApplication
 				scoponeMatch.SetCompleted += new SetEventHandler(OnSetCompleted);
 				scoponeMatch.MatchCompleted += new MatchEventHandler(OnMatchCompleted);
 				scoponeMatch.ChatMessageReceived += new ChatMessageHandler(OnChatMessageReceived);
+				scoponeMatch.PollRequested += new PollEventHandler(OnPollRequested);
+				scoponeMatch.PollCompleted += new PollEventHandler(OnPollCompleted);
+				scoponeMatch.MatchSuspended += new MatchEventHandler(OnLeaveAllowed);
+				scoponeMatch.AbandonRequestAllowed += new EventHandler(OnLeaveAllowed);
+				scoponeMatch.TechnicalAbandonRequestAllowed += new EventHandler(OnLeaveAllowed);
 			}
 			ownerPlayer.CardsReceived += new CardSetEventHandler(OnCardsReceived);
 			// the seats taken before the player came to the table, as the server holds them
@@ -128,6 +147,7 @@ namespace Ixlarix.LorraNor.ClientApplication
 			else
 				scoponeMatch.UpdateMatch();
 			btnReady.Enabled = !ownerPlayer.IsObserver;
+			btnSuspend.Enabled = btnAbandon.Enabled = btnTechnicalAbandon.Enabled = !ownerPlayer.IsObserver;
 			UpdateSeats();
 			UpdateCards();
 		}
@@ -343,6 +363,37 @@ namespace Ixlarix.LorraNor.ClientApplication
 			turnTimer.Stop();
 		}
 
+		/// <summary>
+		/// The requests to suspend the match, to abandon it and to abandon it for technical
+		/// reasons: the others answer the poll, and the table closes when the server allows it.
+		/// </summary>
+		private void OnSuspendClick(object sender, EventArgs e)
+		{
+			lblInfo.Text = "Richiesta di sospensione inviata.";
+			if (game == GameIdType.Tressette)
+				tressetteMatch.RequestToSuspend(endPoint.ID);
+			else
+				scoponeMatch.RequestToSuspend(endPoint.ID);
+		}
+
+		private void OnAbandonClick(object sender, EventArgs e)
+		{
+			lblInfo.Text = "Richiesta di abbandono inviata.";
+			if (game == GameIdType.Tressette)
+				tressetteMatch.RequestToAbandon(endPoint.ID);
+			else
+				scoponeMatch.RequestToAbandon(endPoint.ID);
+		}
+
+		private void OnTechnicalAbandonClick(object sender, EventArgs e)
+		{
+			lblInfo.Text = "Richiesta di abbandono tecnico inviata.";
+			if (game == GameIdType.Tressette)
+				tressetteMatch.RequestTechnicalAbandon(endPoint.ID);
+			else
+				scoponeMatch.RequestTechnicalAbandon(endPoint.ID);
+		}
+
 		private void OnChatMessageSent(object sender, ChatPanelEventArgs e)
 		{
 			if (game == GameIdType.Tressette)
@@ -391,6 +442,11 @@ namespace Ixlarix.LorraNor.ClientApplication
 				tressetteMatch.SetCompleted -= new SetEventHandler(OnSetCompleted);
 				tressetteMatch.MatchCompleted -= new MatchEventHandler(OnMatchCompleted);
 				tressetteMatch.ChatMessageReceived -= new ChatMessageHandler(OnChatMessageReceived);
+				tressetteMatch.PollRequested -= new PollEventHandler(OnPollRequested);
+				tressetteMatch.PollCompleted -= new PollEventHandler(OnPollCompleted);
+				tressetteMatch.MatchSuspended -= new MatchEventHandler(OnLeaveAllowed);
+				tressetteMatch.AbandonRequestAllowed -= new EventHandler(OnLeaveAllowed);
+				tressetteMatch.TechnicalAbandonRequestAllowed -= new EventHandler(OnLeaveAllowed);
 			}
 			else
 			{
@@ -405,7 +461,57 @@ namespace Ixlarix.LorraNor.ClientApplication
 				scoponeMatch.SetCompleted -= new SetEventHandler(OnSetCompleted);
 				scoponeMatch.MatchCompleted -= new MatchEventHandler(OnMatchCompleted);
 				scoponeMatch.ChatMessageReceived -= new ChatMessageHandler(OnChatMessageReceived);
+				scoponeMatch.PollRequested -= new PollEventHandler(OnPollRequested);
+				scoponeMatch.PollCompleted -= new PollEventHandler(OnPollCompleted);
+				scoponeMatch.MatchSuspended -= new MatchEventHandler(OnLeaveAllowed);
+				scoponeMatch.AbandonRequestAllowed -= new EventHandler(OnLeaveAllowed);
+				scoponeMatch.TechnicalAbandonRequestAllowed -= new EventHandler(OnLeaveAllowed);
 			}
+			// leaving the table, as the Burraco table does: mid-match with no leave allowed, an abandon
+			try
+			{
+				if (game == GameIdType.Tressette)
+				{
+					if (!ownerPlayer.IsObserver && tressetteMatch.HasStarted() && !leaveAllowed)
+						tressetteMatch.NoReasonAbandon(endPoint.ID);
+					tressetteMatch.LeaveMatch(endPoint.ID);
+				}
+				else
+				{
+					if (!ownerPlayer.IsObserver && scoponeMatch.HasStarted() && !leaveAllowed)
+						scoponeMatch.NoReasonAbandon(endPoint.ID);
+					scoponeMatch.LeaveMatch(endPoint.ID);
+				}
+			}
+			catch (Exception exc)
+			{
+				logger.Error("LeaveMatch", exc);
+			}
+		}
+
+		/// <summary>
+		/// The table's polls are answered in the main window, and their results shown there.
+		/// </summary>
+		private void OnPollRequested(object sender, PollEventArgs e)
+		{
+			if (game == GameIdType.Tressette)
+				mainWindow.AnswerPoll(tressetteMatch, e);
+			else
+				mainWindow.AnswerPoll(scoponeMatch, e);
+		}
+
+		private void OnPollCompleted(object sender, PollEventArgs e)
+		{
+			mainWindow.ShowPollResult(e);
+		}
+
+		/// <summary>
+		/// The match suspended, or the player's abandon allowed: the table closes.
+		/// </summary>
+		private void OnLeaveAllowed(object sender, EventArgs e)
+		{
+			leaveAllowed = true;
+			BeginInvoke(new MethodInvoker(Close));
 		}
 
 		#endregion
@@ -546,6 +652,9 @@ namespace Ixlarix.LorraNor.ClientApplication
 			this.lblScore = new Label();
 			this.lblInfo = new Label();
 			this.btnReady = new Button();
+			this.btnSuspend = new Button();
+			this.btnAbandon = new Button();
+			this.btnTechnicalAbandon = new Button();
 			this.cboDeclaration = new ComboBox();
 			this.chatPanelTable = new ChatPanel();
 			this.turnTimer = new Timer();
@@ -595,6 +704,22 @@ namespace Ixlarix.LorraNor.ClientApplication
 			this.btnReady.Text = "Pronto";
 			this.btnReady.Click += new EventHandler(this.OnReadyClick);
 			// 
+			// btnSuspend, btnAbandon, btnTechnicalAbandon
+			// 
+			Button[] leaveButtons = { this.btnSuspend, this.btnAbandon, this.btnTechnicalAbandon };
+			string[] leaveNames = { "btnSuspend", "btnAbandon", "btnTechnicalAbandon" };
+			string[] leaveTexts = { "Sospendi", "Abbandona", "Abbandono tecnico" };
+			EventHandler[] leaveClicks = { this.OnSuspendClick, this.OnAbandonClick, this.OnTechnicalAbandonClick };
+			for (int i = 0; i < 3; i++)
+			{
+				leaveButtons[i].Location = new Point(610 + 95 * i, 145);
+				leaveButtons[i].Name = leaveNames[i];
+				leaveButtons[i].Size = new Size(i == 2 ? 120 : 90, 24);
+				leaveButtons[i].Text = leaveTexts[i];
+				leaveButtons[i].Click += leaveClicks[i];
+				this.Controls.Add(leaveButtons[i]);
+			}
+			// 
 			// cboDeclaration
 			// 
 			this.cboDeclaration.DropDownStyle = ComboBoxStyle.DropDownList;
@@ -605,9 +730,9 @@ namespace Ixlarix.LorraNor.ClientApplication
 			// 
 			// chatPanelTable
 			// 
-			this.chatPanelTable.Location = new Point(610, 150);
+			this.chatPanelTable.Location = new Point(610, 175);
 			this.chatPanelTable.Name = "chatPanelTable";
-			this.chatPanelTable.Size = new Size(280, 405);
+			this.chatPanelTable.Size = new Size(280, 380);
 			this.chatPanelTable.MessageSent += new ChatPanelEventHandler(this.OnChatMessageSent);
 			// 
 			// turnTimer

@@ -219,6 +219,57 @@ namespace Ixlarix.LorraNor.ClientApplication.Tests
         }
 
         /// <summary>
+        /// The Tressette and Scopone table window: the other player's request to suspend answered
+        /// in the main window's poll (refused), then "Sospendi" allowed by the other player: the
+        /// match is stored and the table window closes.
+        /// </summary>
+        [Theory]
+        [InlineData("Tressette", "TwoPlayer To31")]
+        [InlineData("Scopone", "TwoPlayer To21")]
+        public void ATressetteOrScoponeMatchIsSuspendedFromTheTableWindow(string room, string table)
+        {
+            using (Host bruno = server.Client(Bruno, Password))
+            {
+                bruno.Expect("ready");
+                bruno.Send("join " + room);
+                bruno.Expect("in " + room);
+                Ui.Run(ui =>
+                {
+                    LorraNorMainWnd window = OnlineTests.LogIn(ui, Anna, Password);
+                    try
+                    {
+                        ClientMatchChannelContainer rooms = Ui.Field<ClientMatchChannelContainer>(window, "rootChannel");
+                        OnlineTests.Call(window, "OnUserJoiningChannel", null, new ChannelsListEventArgs(rooms.GetMatchChannelId(room), room));
+                        bruno.Send("create " + room + " T1 " + room + " " + table + " True");
+                        bruno.Send("sit " + room + " T1 Est");
+                        TableTests.Expect(bruno, "seatresult Libero");
+                        Guid matchId = Guid.Empty;
+                        OnlineTests.Until(() => (matchId = Ui.Field<TablesListView>(window, "tablesListView").FindUserInTables(Bruno)) != Guid.Empty);
+                        OnlineTests.Call(window, "PlayAt", matchId, TablesListView.BUTTON_NORTH);
+                        OnlineTests.Until(() => Application.OpenForms["TressetteTableWindow"] != null);
+                        Form tableWindow = Application.OpenForms["TressetteTableWindow"];
+                        OnlineTests.Call(tableWindow, "OnReadyClick", null, EventArgs.Empty);
+                        bruno.Send("ready");
+                        TableTests.Expect(bruno, "cards ");
+                        ui.Expect(form => form.Text == "Sondaggio", form => Ui.Press(form, "btnPoll7"));
+                        bruno.Send("suspend");
+                        ui.Wait();
+                        TableTests.Expect(bruno, "suspension refused");
+                        OnlineTests.Call(tableWindow, "OnSuspendClick", null, EventArgs.Empty);
+                        TableTests.Expect(bruno, "poll 6=Consenti_sospensione");
+                        bruno.Send("answer 6");
+                        OnlineTests.Until(() => Application.OpenForms["TressetteTableWindow"] == null);
+                        Assert.Equal("T1", Db.Sql("SELECT m.MatchName FROM `match` m JOIN playersinmatch p ON p.MatchID = m.MatchID JOIN aspnet_users u ON u.UserId = p.UserId WHERE u.LoweredUserName = ?name", "?name", Anna.ToLower()));
+                    }
+                    finally
+                    {
+                        OnlineTests.Item(window, "mnuFileDisconnect").PerformClick();
+                    }
+                });
+            }
+        }
+
+        /// <summary>
         /// A table's poll, as the table window hands it to the main window: the question with its
         /// answers, the one pressed sent to the server.
         /// </summary>

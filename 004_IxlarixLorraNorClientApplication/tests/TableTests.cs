@@ -317,7 +317,9 @@ namespace Ixlarix.LorraNor.ClientApplication.Tests
                 }
             }
             AddToATris(table);
-            ClickCard(table, 0);
+            // the first card with no other of its value, so the hand keeps its pairs for a tris
+            List<string> names = Ui.Field<List<Card>>(table, "handCards").ConvertAll(card => System.Text.RegularExpressions.Regex.Match(card.ToString().Trim(), "^[A-Z][a-z]+").Value);
+            ClickCard(table, Math.Max(0, names.FindIndex(name => names.FindAll(other => other == name).Count == 1)));
             OnlineTests.Call(table, "btnDiscard_Click", null, EventArgs.Empty);
             return melds;
         }
