@@ -143,6 +143,18 @@ namespace Ixlarix.LorraNor.ClientApplication
 			btnStart.Enabled = false;
 			btnSuspend.Enabled = btnAbandon.Enabled = btnTechnicalAbandon.Enabled = !isObserver;
 			lblStatus.Text = isObserver ? "Stai osservando la partita." : "Premi Pronto per iniziare.";
+			// the seats taken before the player came to the table, as the server holds them; in a
+			// match under way (observed, or a seat taken again) the table, the stack and the turn too
+			match.UpdateMatch();
+			if (match.HasStarted())
+			{
+				match.UpdateMatchForObserver();
+				isInTurn = !isObserver && ownerPlayer.IsInTurn;
+				hasDrawn = isInTurn && ownerPlayer.CanDiscard;
+				btnReady.Enabled = false;
+				if (isInTurn)
+					lblStatus.Text = hasDrawn ? "Cala o scarta una carta." : "Tocca a te: pesca una carta o raccogli gli scarti.";
+			}
 			// a seat taken again comes with its hand
 			ShowHand();
 			ShowButtons();

@@ -2635,6 +2635,7 @@ namespace Ixlarix.LorraNor.ClientApplication
 			UpdateTabTitle(channel.MatchChannelName);
 			UpdateMenuStatus(EnableType.GeneralChannelOnly);
 			UpdateTitleBar();
+			UpdateStatusBar();
 		}
 
 		private void LeaveChannel(ClientMatchChannel channel)

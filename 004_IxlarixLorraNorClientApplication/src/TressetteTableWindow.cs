@@ -712,9 +712,9 @@ namespace Ixlarix.LorraNor.ClientApplication
 			EventHandler[] leaveClicks = { this.OnSuspendClick, this.OnAbandonClick, this.OnTechnicalAbandonClick };
 			for (int i = 0; i < 3; i++)
 			{
-				leaveButtons[i].Location = new Point(610 + 95 * i, 145);
+				leaveButtons[i].Location = new Point(610 + 85 * i, 145);
 				leaveButtons[i].Name = leaveNames[i];
-				leaveButtons[i].Size = new Size(i == 2 ? 120 : 90, 24);
+				leaveButtons[i].Size = new Size(i == 2 ? 110 : 80, 24);
 				leaveButtons[i].Text = leaveTexts[i];
 				leaveButtons[i].Click += leaveClicks[i];
 				this.Controls.Add(leaveButtons[i]);

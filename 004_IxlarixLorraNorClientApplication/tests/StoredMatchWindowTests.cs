@@ -161,6 +161,10 @@ namespace Ixlarix.LorraNor.ClientApplication.Tests
                         ui.Wait();
                         anna.Expect("seated " + Bruno + " Est");
                         OnlineTests.Until(() => Application.OpenForms["BurracoTableWindow"] != null);
+                        // the table as the server holds it: the stack after the deal, the discard (mend: a full stack, no discard)
+                        ClientMatch match = Ui.Field<ClientMatch>(Application.OpenForms["BurracoTableWindow"], "match");
+                        Assert.Equal(63, match.PlayingCardStackNumber);
+                        Assert.Equal(1, match.DiscardCardSet.NumberOfCards);
                         // the main chat's system messages (its events document)
                         Control chat = Ui.Field<Control>(window, "chatPanelMain");
                         OnlineTests.Until(() => Ui.Field<System.Xml.XmlDocument>(chat, "documentEvent").OuterXml.Contains("il tavolo ha atteso"));

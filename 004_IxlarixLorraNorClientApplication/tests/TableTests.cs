@@ -253,6 +253,8 @@ namespace Ixlarix.LorraNor.ClientApplication.Tests
                     LorraNorConfiguration.BurracoSoundEnabled = LorraNorConfiguration.PinellaSoundEnabled = LorraNorConfiguration.PozzettoSoundEnabled = LorraNorConfiguration.WrongMoveSoundEnabled = false;
                     Click(window, "TH", TablesListView.BUTTON_NORTH);
                     BurracoTableWindow table = Open<BurracoTableWindow>();
+                    // the seat taken before the window opened (mend: the window showed it free)
+                    Assert.StartsWith("Est: " + TableServer.Other, Text(table, "lblEst"));
                     // the table chat, as its panel sends it
                     OnlineTests.Call(table, "OnTableChatMessageSent", null, new ChatPanelEventArgs("ciao tavolo"));
                     OnlineTests.Until(() => Ui.Field<XmlDocument>(Ui.Field<Control>(table, "chatPanelTable"), "documentChat").OuterXml.Contains("ciao tavolo"));

@@ -84,6 +84,8 @@ namespace Ixlarix.LorraNor.ClientApplication.Tests
 						ClientMatchChannelContainer rooms = Ui.Field<ClientMatchChannelContainer>(window, "rootChannel");
 						OnlineTests.Call(window, "OnUserJoiningChannel", null, new ChannelsListEventArgs(rooms.GetMatchChannelId(room), room));
 						Assert.Equal(room, Ui.Field<ClientMatchChannel>(window, "currentChannel").MatchChannelName);
+						// the status bar names the room joined (mend: it kept the first room's name)
+						Assert.Equal("Connesso come " + member + " nella stanza " + room + ".", OnlineTests.Status(window));
 						host.Send("create " + room + " " + table);
 						host.Send("sit " + room + " T1 Est");
 						Next(host, "seatresult Libero");

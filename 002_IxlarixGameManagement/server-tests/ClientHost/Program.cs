@@ -131,8 +131,12 @@ static class Program
                 case "create":
                     // create ROOM NAME GAME TYPE SETTYPE OBSERVERS, as the create dialogs give them
                     string[] create = command[2].Split(' ');
+                    ids.Remove(create[0]);
                     Room(command[1]).CreateMatch(create[0], (MatchType)Enum.Parse(typeof(MatchType), create[2]),
                         (MatchSetType)Enum.Parse(typeof(MatchSetType), create[3]), bool.Parse(create[4]), (GameIdType)Enum.Parse(typeof(GameIdType), create[1]));
+                    // the next command (a seat) waits for the table's event to this client
+                    for (int wait = 0; wait < 200 && !ids.ContainsKey(create[0]); wait++)
+                        Thread.Sleep(50);
                     break;
                 case "sit":
                     // sit ROOM NAME [POSITION]: joins the table, then asks for the seat
@@ -538,7 +542,12 @@ static class Program
         IEnumerable tables = kind == "tressette" ? (IEnumerable)room.GetTressetteMatches() : kind == "scopone" ? (IEnumerable)room.GetScoponeMatches() : room.GetMatches();
         List<Guid> tableIds = new List<Guid>();
         foreach (dynamic table in tables)
+        {
+            // a table made before this player joined can be sat at too
             tableIds.Add(table.MatchId);
+            ids[table.MatchName] = table.MatchId;
+            games[table.MatchName] = kind == "tressette" ? GameIdType.Tressette : kind == "scopone" ? GameIdType.Scopone : GameIdType.Burraco;
+        }
         room.QueryMatchInfo(tableIds);
         List<string> list = new List<string>();
         foreach (dynamic table in tables)
