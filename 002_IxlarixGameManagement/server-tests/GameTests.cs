@@ -129,6 +129,7 @@ namespace Ixlarix.LorraNor.Server.Tests
                 p[0].Send("create Azzurra T1 Burraco FourPlayer DueSet True");
                 p[1].Expect("table Azzurra T1");
                 p[0].Send("sit Azzurra T1 Nord");
+                p[0].Expect("seatresult Libero");
                 p[1].Send("observe Azzurra T1");
                 p[1].Expect("observing T1");
                 p[0].Expect("observer H6Bruno");

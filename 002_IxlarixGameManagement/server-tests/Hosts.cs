@@ -246,11 +246,15 @@ namespace Ixlarix.LorraNor.Server.Tests
         /// the friends and blacklist lists compare it with), aspnet_membership (the password as
         /// CalmeTec.Crypto.Encrypt gives it) and the profile's UserAccountStatus (1 approved).
         /// </summary>
+        static readonly object games = new object();
+
         public static int AddMember(string name, string password, int accountStatus)
         {
             RemoveMember(name);
-            if (Sql("SELECT GameID FROM games WHERE GameName = 'Burraco'") == null)
-                Sql("INSERT INTO games (GameName, Description) VALUES ('Burraco', '')");
+            // one game row, whatever test classes run at once
+            lock (games)
+                if (Sql("SELECT GameID FROM games WHERE GameName = 'Burraco'") == null)
+                    Sql("INSERT INTO games (GameName, Description) VALUES ('Burraco', '')");
             int id = Convert.ToInt32(Sql("INSERT INTO aspnet_users (ApplicationId, UserName, LoweredUserName, isadmin, ISHiddenObserver) " +
                 "VALUES ((SELECT GameID FROM games WHERE GameName = 'Burraco'), ?name, ?lowered, 0, 0); SELECT LAST_INSERT_ID()",
                 "?name", name, "?lowered", name.ToLower()));
