@@ -240,6 +240,8 @@ namespace Ixlarix.LorraNor.ClientApplication.Tests
                 Ui.Run(ui =>
                 {
                     LorraNorMainWnd window = OnlineTests.LogIn(ui, Anna, Password);
+                    // no sounds (no Sounds folder beside the test runner)
+                    LorraNorConfiguration.StartSetSoundEnabled = LorraNorConfiguration.YourTurnSoundEnabled = false;
                     try
                     {
                         ClientMatchChannelContainer rooms = Ui.Field<ClientMatchChannelContainer>(window, "rootChannel");
