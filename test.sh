@@ -19,7 +19,9 @@ out=$(mktemp)
 crashed=0
 for dll in bin/*.Tests/*.Tests.dll; do
   one=$(mktemp)
-  LANG=it_IT.UTF-8 xvfb-run -a mono "$runner" "$dll" 2>&1 | tee "$one"
+  # to a file, not a pipe: a server left by a crashed run would hold a pipe open
+  LANG=it_IT.UTF-8 xvfb-run -a mono "$runner" "$dll" > "$one" 2>&1
+  cat "$one"
   grep -q 'Total: *[0-9]*, Errors' "$one" || { crashed=$((crashed + 1)); echo "no summary: $dll"; }
   cat "$one" >> "$out"
 done
