@@ -3267,38 +3267,17 @@ namespace Ixlarix.LorraNor.ClientApplication
 				return;
 			}
 			GameIdType game = GameOf(currentChannel);
-			MatchType numberOfPlayers;
-			MatchSetType matchSetType;
-			bool allowObservers;
-			OnTablePosition position;
-			if (game == GameIdType.Burraco)
+			// the two dialogs give the same four values, with no type in common
+			dynamic createMatch = game == GameIdType.Burraco ? (Form)new CreateMatch() : new TressetteCreateMatch();
+			if (createMatch.ShowDialog(this) != DialogResult.OK)
 			{
-				CreateMatch createMatch = new CreateMatch();
-				if (createMatch.ShowDialog(this) != DialogResult.OK)
-				{
-					return;
-				}
-				numberOfPlayers = createMatch.NumberOfPlayers;
-				matchSetType = createMatch.MatchSetType;
-				allowObservers = createMatch.AllowObservers;
-				position = createMatch.Position;
+				return;
 			}
-			else
-			{
-				TressetteCreateMatch createMatch = new TressetteCreateMatch();
-				if (createMatch.ShowDialog(this) != DialogResult.OK)
-				{
-					return;
-				}
-				numberOfPlayers = createMatch.NumberOfPlayers;
-				matchSetType = createMatch.MatchSetType;
-				allowObservers = createMatch.AllowObservers;
-				position = createMatch.Position;
-			}
-			Guid matchId = currentChannel.CreateMatch(ownerPlayer.Username, numberOfPlayers, matchSetType, allowObservers, game);
+			Guid matchId = currentChannel.CreateMatch(ownerPlayer.Username, (MatchType)createMatch.NumberOfPlayers, (MatchSetType)createMatch.MatchSetType,
+				(bool)createMatch.AllowObservers, game);
 			if (matchId != Guid.Empty)
 			{
-				JoinTable(matchId, game, position);
+				JoinTable(matchId, game, (OnTablePosition)createMatch.Position);
 			}
 		}
 
