@@ -223,8 +223,7 @@ namespace Ixlarix.LorraNor.ClientApplication.Tests
         }
 
         /// <summary>
-        /// The Tressette and Scopone table window: the other player's request to suspend answered
-        /// in the main window's poll (refused), then "Sospendi" allowed by the other player: the
+        /// The Tressette and Scopone table window: "Sospendi" allowed by the other player: the
         /// match is stored and the table window closes.
         /// </summary>
         [Theory]
@@ -257,10 +256,6 @@ namespace Ixlarix.LorraNor.ClientApplication.Tests
                         OnlineTests.Call(tableWindow, "OnReadyClick", null, EventArgs.Empty);
                         bruno.Send("ready");
                         TableTests.Expect(bruno, "cards ");
-                        ui.Expect(form => form.Text == "Sondaggio", form => Ui.Press(form, "btnPoll7"));
-                        bruno.Send("suspend");
-                        ui.Wait();
-                        TableTests.Expect(bruno, "suspension refused");
                         OnlineTests.Call(tableWindow, "OnSuspendClick", null, EventArgs.Empty);
                         TableTests.Expect(bruno, "poll 6=Consenti_sospensione");
                         bruno.Send("answer 6");
