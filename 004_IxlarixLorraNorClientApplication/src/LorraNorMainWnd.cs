@@ -2370,11 +2370,13 @@ namespace Ixlarix.LorraNor.ClientApplication
 
 			if (!LorraNorConfiguration.SocioCompiled)
 			{
-				DialogSocio socioDialog = new DialogSocio(LorraNorConfiguration.Username, LorraNorConfiguration.Password);
-				if (socioDialog.ShowDialog(this) == DialogResult.Abort)
+				using (DialogSocio socioDialog = new DialogSocio(LorraNorConfiguration.Username, LorraNorConfiguration.Password))
 				{
-					ExitProgram();
-					return;
+					if (socioDialog.ShowDialog(this) == DialogResult.Abort)
+					{
+						ExitProgram();
+						return;
+					}
 				}
 			}
 
@@ -3500,9 +3502,11 @@ namespace Ixlarix.LorraNor.ClientApplication
 
 		private void tsbShowSocio_Click(object sender, EventArgs e)
 		{
-			DialogSocio socioDialog = new DialogSocio(LorraNorConfiguration.Username, LorraNorConfiguration.Password);
-			socioDialog.fromButton = true;
-			socioDialog.ShowDialog(this);
+			using (DialogSocio socioDialog = new DialogSocio(LorraNorConfiguration.Username, LorraNorConfiguration.Password))
+			{
+				socioDialog.fromButton = true;
+				socioDialog.ShowDialog(this);
+			}
 		}
 
 		private void apriLorraNorToolStripMenuItem_Click(object sender, EventArgs e)

@@ -223,7 +223,8 @@ namespace Ixlarix.LorraNor.ClientApplication.Tests
         }
 
         /// <summary>
-        /// The Tressette and Scopone table window: "Sospendi" allowed by the other player: the
+        /// The Tressette and Scopone table window: the other player's request to suspend answered
+        /// in the main window's poll (refused), then "Sospendi" allowed by the other player: the
         /// match is stored and the table window closes.
         /// </summary>
         [Theory]
@@ -253,9 +254,17 @@ namespace Ixlarix.LorraNor.ClientApplication.Tests
                         OnlineTests.Call(window, "PlayAt", matchId, TablesListView.BUTTON_NORTH);
                         OnlineTests.Until(() => Application.OpenForms["TressetteTableWindow"] != null);
                         Form tableWindow = Application.OpenForms["TressetteTableWindow"];
+                        // the member form of the start, left to the finalizer, would now turn off Mono's
+                        // browsers, and the poll's dialog could not disable the table window's chat
+                        GC.Collect();
+                        GC.WaitForPendingFinalizers();
                         OnlineTests.Call(tableWindow, "OnReadyClick", null, EventArgs.Empty);
                         bruno.Send("ready");
                         TableTests.Expect(bruno, "cards ");
+                        ui.Expect(form => form.Text == "Sondaggio", form => Ui.Press(form, "btnPoll7"));
+                        bruno.Send("suspend");
+                        ui.Wait();
+                        TableTests.Expect(bruno, "suspension refused");
                         OnlineTests.Call(tableWindow, "OnSuspendClick", null, EventArgs.Empty);
                         TableTests.Expect(bruno, "poll 6=Consenti_sospensione");
                         bruno.Send("answer 6");
