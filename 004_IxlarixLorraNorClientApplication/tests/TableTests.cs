@@ -342,9 +342,17 @@ namespace Ixlarix.LorraNor.ClientApplication.Tests
                 if (!set.IsTris || card == -1 || hand.Count == 1)
                     continue;
                 int count = set.NumberOfCards;
-                OnlineTests.Call(table, "pnlTable_MouseDown", null, new MouseEventArgs(MouseButtons.Left, 1, 7 + column * (CardView.CARD_WIDTH + 4), 297, 0));
+                MouseEventArgs onSet = new MouseEventArgs(MouseButtons.Left, 1, 7 + column * (CardView.CARD_WIDTH + 4), 297, 0);
+                OnlineTests.Call(table, "pnlTable_MouseDown", null, onSet);
                 ClickCard(table, card);
                 OnlineTests.Call(table, "btnAddToSet_Click", null, EventArgs.Empty);
+                if (!Text(table, "lblStatus").StartsWith("Cala "))
+                {
+                    // refused by the rule (a hand left to close with no burraco): card and set let go
+                    ClickCard(table, card);
+                    OnlineTests.Call(table, "pnlTable_MouseDown", null, onSet);
+                    return;
+                }
                 // the hand shown again without the card (or with the pozzetto)
                 Card added = hand[card];
                 OnlineTests.Until(() => !Ui.Field<List<Card>>(table, "handCards").Contains(added) && Ui.Field<List<Card>>(table, "handCards").Count > 0);
