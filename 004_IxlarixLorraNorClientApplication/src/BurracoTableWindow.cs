@@ -638,17 +638,24 @@ namespace Ixlarix.LorraNor.ClientApplication
 		}
 
 		/// <summary>
-		/// The score dialog with each hand played so far.
+		/// The score dialog with each hand played so far, modal as its "OK" makes it, once the
+		/// match's event has returned. Closed modeless, its web view turned off Mono's stand-in
+		/// browser before the table's own had loaded, and the next poll's dialog failed.
 		/// </summary>
 		private void ShowScoreDialog(bool matchCompleted)
 		{
-			ScoreDialog scoreDialog = new ScoreDialog(matchCompleted);
-			for (int i = 0; i < nordSudScores.Count; i++)
+			BeginInvoke(new MethodInvoker(delegate
 			{
-				scoreDialog.AddNordSudSetScore(nordSudScores[i]);
-				scoreDialog.AddEstOvestSetScore(estOvestScores[i]);
-			}
-			scoreDialog.Show(this);
+				using (ScoreDialog scoreDialog = new ScoreDialog(matchCompleted))
+				{
+					for (int i = 0; i < nordSudScores.Count; i++)
+					{
+						scoreDialog.AddNordSudSetScore(nordSudScores[i]);
+						scoreDialog.AddEstOvestSetScore(estOvestScores[i]);
+					}
+					scoreDialog.ShowDialog(this);
+				}
+			}));
 		}
 
 		/// <summary>

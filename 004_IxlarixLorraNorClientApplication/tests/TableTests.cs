@@ -268,6 +268,12 @@ namespace Ixlarix.LorraNor.ClientApplication.Tests
                     else
                         other.Send("start");
 
+                    XmlDocument content = null;
+                    ui.Expect(form => form is ScoreDialog, form =>
+                    {
+                        content = (XmlDocument)OnlineTests.Call(form, "RenderScoresToXml");
+                        Ui.Press(form, "btnOK");
+                    });
                     int melds = 0;
                     string line;
                     while ((line = Expect(other, "turn ", "handscore ")).StartsWith("turn "))
@@ -280,13 +286,17 @@ namespace Ixlarix.LorraNor.ClientApplication.Tests
                     Assert.True(melds > 0);
 
                     string[] score = line.Split(' ');
-                    ScoreDialog scores = Open<ScoreDialog>();
-                    XmlDocument content = (XmlDocument)OnlineTests.Call(scores, "RenderScoresToXml");
+                    ui.Wait();
                     Assert.Equal(score[1], content.SelectSingleNode("/scores/set/ns/totalScore").InnerText);
                     Assert.Equal(score[2], content.SelectSingleNode("/scores/set/eo/totalScore").InnerText);
                     Assert.Equal("Nord-Sud " + score[3] + " - Est-Ovest " + score[4], Text(table, "lblScore"));
                     other.Send("score");
                     Expect(other, "serverscore " + score[3] + " " + score[4]);
+                    // a poll after the score dialog (mend: the dialog closed modeless made it fail)
+                    ui.Expect(form => form.Text == "Sondaggio", form => Ui.Press(form, "btnPoll7"));
+                    other.Send("suspend");
+                    ui.Wait();
+                    Expect(other, "suspension refused");
                 });
             }
         }
