@@ -85,11 +85,12 @@ namespace Ixlarix.LorraNor.ClientApplication {
         }
         
         /// <summary>
-        /// Threads of the message dispatcher (Mono adds pool threads slowly: few start at once).
+        /// Threads of the message dispatcher: one, so the server's events are handled in the order
+        /// they come (a seat after its table).
         /// </summary>
         [global::System.Configuration.ApplicationScopedSettingAttribute()]
         [global::System.Diagnostics.DebuggerNonUserCodeAttribute()]
-        [global::System.Configuration.DefaultSettingValueAttribute("4")]
+        [global::System.Configuration.DefaultSettingValueAttribute("1")]
         public int DispatchThreads {
             get {
                 return ((int)(this["DispatchThreads"]));

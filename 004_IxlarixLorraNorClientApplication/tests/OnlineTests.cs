@@ -293,6 +293,33 @@ namespace Ixlarix.LorraNor.ClientApplication.Tests
         }
 
         [Fact]
+        public void Job3_TablesCreatedAndTakenInABurstShowTheirSeats()
+        {
+            using (Host other = Other(game))
+            {
+                other.Send("join Tressette");
+                other.Expect("in Tressette");
+                Online(GameServer.Member, (ui, window) =>
+                {
+                    object rooms = Ui.Field<object>(window, "rootChannel");
+                    Guid tressette = (Guid)rooms.GetType().GetMethod("GetMatchChannelId").Invoke(rooms, new object[] { "Tressette" });
+                    Call(window, "OnUserJoiningChannel", null, new ChannelsListEventArgs(tressette, "Tressette"));
+                    for (int i = 0; i < 12; i++)
+                    {
+                        other.Send("create Tressette B" + i + " Tressette TwoPlayer To31 True");
+                        other.Send("sit Tressette B" + i + " Est");
+                    }
+                    // the events reach the window while its thread is busy
+                    for (int i = 0; i < 12; i++)
+                        other.Expect("seatresult");
+                    // each table in the list with the host at Est (mend: with four dispatch threads a
+                    // seat's event was handled before its table's and lost)
+                    Until(() => Rows(window, "tablesListView").Split(new[] { "|Gioca|" + GameServer.Other + "|" }, StringSplitOptions.None).Length == 13);
+                });
+            }
+        }
+
+        [Fact]
         public void Job4_LobbyChatSentReceivedAndSaved()
         {
             using (Host other = Other(game))
