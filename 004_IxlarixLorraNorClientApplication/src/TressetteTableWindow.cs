@@ -553,7 +553,12 @@ namespace Ixlarix.LorraNor.ClientApplication
 			{
 				Label seat = lblSeats[(i - ((int)own - (int)OnTablePosition.Nord) + 4) % 4];
 				seat.Text = names[i] + ": " + (players[i] == null ? "libero" : players[i].Username);
-				seat.Font = new Font(seat.Font, players[i] != null && players[i].IsInTurn ? FontStyle.Bold : FontStyle.Regular);
+				// a new font only when the style changes (each turn made four, left to the finalizer)
+				FontStyle style = players[i] != null && players[i].IsInTurn ? FontStyle.Bold : FontStyle.Regular;
+				if (seat.Font.Style != style)
+				{
+					seat.Font = new Font(seat.Font, style);
+				}
 			}
 		}
 
