@@ -112,14 +112,25 @@ namespace Ixlarix.LorraNor.Server.Tests
             }
         }
 
+        /// <summary>
+        /// A port the system has free and no other server of this process was given: the system
+        /// can hand the same one to two test classes that run at once, and the second server's
+        /// clients then reached the first.
+        /// </summary>
         static int FreePort()
         {
-            TcpListener probe = new TcpListener(IPAddress.Loopback, 0);
-            probe.Start();
-            int port = ((IPEndPoint)probe.LocalEndpoint).Port;
-            probe.Stop();
-            return port;
+            lock (given)
+                while (true)
+                {
+                    TcpListener probe = new TcpListener(IPAddress.Loopback, 0);
+                    probe.Start();
+                    int port = ((IPEndPoint)probe.LocalEndpoint).Port;
+                    probe.Stop();
+                    if (given.Add(port))
+                        return port;
+                }
         }
+        static readonly HashSet<int> given = new HashSet<int>();
 
         /// <summary>
         /// A client of this server: ClientHost VERSION USERNAME PASSWORD.
