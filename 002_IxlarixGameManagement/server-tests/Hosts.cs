@@ -112,6 +112,8 @@ namespace Ixlarix.LorraNor.Server.Tests
             }
         }
 
+        static readonly HashSet<int> given = new HashSet<int>();
+
         /// <summary>
         /// A port the system has free and no other server of this process was given: the system
         /// can hand the same one to two test classes that run at once, and the second server's
@@ -130,7 +132,6 @@ namespace Ixlarix.LorraNor.Server.Tests
                         return port;
                 }
         }
-        static readonly HashSet<int> given = new HashSet<int>();
 
         /// <summary>
         /// A client of this server: ClientHost VERSION USERNAME PASSWORD.
@@ -252,13 +253,13 @@ namespace Ixlarix.LorraNor.Server.Tests
             }
         }
 
+        static readonly object games = new object();
+
         /// <summary>
         /// A member as the web site makes it: aspnet_users (ApplicationId: Burraco's GameID, which
         /// the friends and blacklist lists compare it with), aspnet_membership (the password as
         /// CalmeTec.Crypto.Encrypt gives it) and the profile's UserAccountStatus (1 approved).
         /// </summary>
-        static readonly object games = new object();
-
         public static int AddMember(string name, string password, int accountStatus)
         {
             RemoveMember(name);
