@@ -2270,11 +2270,6 @@ namespace Ixlarix.LorraNor.ClientApplication
 		private Guid profileUserId = Guid.Empty;
 
 		/// <summary>
-		/// The last page of the web site the window opened.
-		/// </summary>
-		private string lastWebPageUrl = string.Empty;
-
-		/// <summary>
 		/// The suspended matches of the user, as the server last listed them.
 		/// </summary>
 		private ArrayList storedMatches = new ArrayList();
@@ -2783,12 +2778,16 @@ namespace Ixlarix.LorraNor.ClientApplication
 		#region Web site pages
 
 		/// <summary>
-		/// Opens a page of the web site under CurrentBaseURL in the browser.
+		/// Opens a page of the web site under CurrentBaseURL in the browser. On Unix, Mono does not
+		/// hand a URL to the desktop's opener, so the URL goes to xdg-open.
 		/// </summary>
 		private void OpenWebPage(string page)
 		{
-			lastWebPageUrl = CurrentBaseURL + page;
-			Process.Start(lastWebPageUrl);
+			string url = CurrentBaseURL + page;
+			if (Environment.OSVersion.Platform == PlatformID.Unix)
+				Process.Start("xdg-open", url);
+			else
+				Process.Start(url);
 		}
 
 		private string CurrentUsername

@@ -1,5 +1,4 @@
 using System;
-using System.ComponentModel;
 using System.Drawing;
 using System.Linq;
 using System.IO;
@@ -268,10 +267,8 @@ namespace Ixlarix.LorraNor.ClientApplication.Tests
                     { "commentiESuggerimentiToolStripMenuItem", "/Help/Suggerimenti.aspx" } };
                 for (int i = 0; i < pages.GetLength(0); i++)
                 {
-                    // Mono cannot hand a URL to a browser here: Process.Start throws.
-                    Exception thrown = Record.Exception(() => Item(window, pages[i, 0]).PerformClick());
-                    Assert.True(thrown == null || thrown is Win32Exception);
-                    Assert.Equal("http://www.cardgames.example" + pages[i, 1], Ui.Field<string>(window, "lastWebPageUrl"));
+                    Assert.Equal("http://www.cardgames.example" + pages[i, 1], Ui.PageOpenedBy(Item(window, pages[i, 0]).PerformClick));
+                    Assert.True(window.Visible);
                 }
             });
         }

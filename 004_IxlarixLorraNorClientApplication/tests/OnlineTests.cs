@@ -445,15 +445,18 @@ namespace Ixlarix.LorraNor.ClientApplication.Tests
                     Call(window, "btlFormTrill_Click", null, EventArgs.Empty);
                     other.Expect("trill " + GameServer.Member);
 
-                    // Mono cannot open a web page here: Process.Start throws after the URL is built
-                    foreach (string[] page in new string[][] {
-                        new string[] { "btnFormProfile_Click", "/User/Profilo.aspx?u=" },
-                        new string[] { "OnUsersListRemoveFromFavourites", "/Community/Preferiti.aspx?remove=" },
-                        new string[] { "OnUsersListAddToBlackList", "/Community/ListaNera.aspx?add=" } })
-                    {
-                        Assert.IsType<System.ComponentModel.Win32Exception>(Record.Exception(() => Call(window, page[0], null, page[0].StartsWith("btn") ? EventArgs.Empty : annaArgs)).InnerException);
-                        Assert.Equal("http://www.cardgames.example" + page[1] + GameServer.Other, Ui.Field<string>(window, "lastWebPageUrl"));
-                    }
+                    Assert.Equal("http://www.cardgames.example/User/Profilo.aspx?u=" + GameServer.Other, Ui.PageOpenedBy(Ui.Field<Button>(window, "btnFormProfile").PerformClick));
+                    // Anna's row in the favourites list, clicked, and two items of the list's menu
+                    UsersListView favourites = Ui.Field<UsersListView>(window, "favouriteUsersList");
+                    XPTable.Models.Table users = Ui.Field<XPTable.Models.Table>(favourites, "tblUsers");
+                    int row = 0;
+                    while (users.TableModel.Rows[row].Tag.ToString() != anna.ToString())
+                        row++;
+                    System.Drawing.Rectangle cell = users.CellRect(row, 1);
+                    Call(users, "OnMouseDown", new MouseEventArgs(MouseButtons.Left, 1, cell.X + 2, cell.Y + 2, 0));
+                    Assert.Equal("http://www.cardgames.example/Community/Preferiti.aspx?remove=" + GameServer.Other, Ui.PageOpenedBy(Ui.Field<ToolStripMenuItem>(favourites, "removeFromFavouritesMenuItem").PerformClick));
+                    Assert.Equal("http://www.cardgames.example/Community/ListaNera.aspx?add=" + GameServer.Other, Ui.PageOpenedBy(Ui.Field<ToolStripMenuItem>(favourites, "addToBlackListMenuItem").PerformClick));
+                    Assert.True(window.Visible);
 
                     Call(window, "OnUsersListShowStatistic", null, annaArgs);
                     Form statistics = Application.OpenForms["StatisticsDialog"];

@@ -1,5 +1,4 @@
 using System;
-using System.ComponentModel;
 using System.Reflection;
 using System.Windows.Forms;
 using Ixlarix.GameManagement;
@@ -334,9 +333,7 @@ namespace Ixlarix.LorraNor.ClientApplication.Tests
                     { "LogtoolStripButton", "/User/StoricoPartite.aspx?u=" } };
                 for (int i = 0; i < pages.GetLength(0); i++)
                 {
-                    Exception thrown = Record.Exception(() => OnlineTests.Item(window, pages[i, 0]).PerformClick());
-                    Assert.True(thrown == null || thrown is Win32Exception);
-                    Assert.Equal("http://www.cardgames.example" + pages[i, 1], Ui.Field<string>(window, "lastWebPageUrl"));
+                    Assert.Equal("http://www.cardgames.example" + pages[i, 1], Ui.PageOpenedBy(OnlineTests.Item(window, pages[i, 0]).PerformClick));
                 }
             });
         }

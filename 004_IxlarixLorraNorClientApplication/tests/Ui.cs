@@ -45,6 +45,31 @@ namespace Ixlarix.LorraNor.ClientApplication.Tests
             return folder;
         }
 
+        /// <summary>
+        /// stubs/xdg-open, first on PATH, writes the page the window hands it to this file.
+        /// </summary>
+        static readonly string opened = OpenerStandIn();
+
+        static string OpenerStandIn()
+        {
+            string stubs = Path.GetFullPath(Path.Combine(Ixlarix.LorraNor.Server.Tests.Host.Folder, "..", "..", "stubs"));
+            Environment.SetEnvironmentVariable("PATH", stubs + Path.PathSeparator + Environment.GetEnvironmentVariable("PATH"));
+            string file = Path.Combine(Path.GetTempPath(), "lorranor-opened-" + Guid.NewGuid().ToString("N"));
+            Environment.SetEnvironmentVariable("XDG_OPEN_LOG", file);
+            return file;
+        }
+
+        /// <summary>
+        /// The URL that the opener got from this click.
+        /// </summary>
+        public static string PageOpenedBy(Action click)
+        {
+            File.Delete(opened);
+            click();
+            OnlineTests.Until(() => File.Exists(opened) && File.ReadAllText(opened).EndsWith("\n"));
+            return File.ReadAllText(opened).TrimEnd('\n');
+        }
+
         public static object RegistryValue(string name)
         {
             return Registry.CurrentUser.GetValue(@"Software\LorraNor.it\LorraNor\" + name);
