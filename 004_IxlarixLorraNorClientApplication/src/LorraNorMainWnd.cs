@@ -2525,17 +2525,11 @@ namespace Ixlarix.LorraNor.ClientApplication
 			ownerPlayer.UserPrivateMessageReceived += new ChatMessageHandler(OnUserPrivateMessageReceived);
 			tsmLineaTorneo.Visible = gestisciTorneoToolStripMenuItem.Visible = ownerPlayer.IsAdmin;
 
-			MatchChannelCollection channels = rootChannel.GetMatchChannels();
-			List<Guid> channelIds = new List<Guid>();
-			foreach (IMatchChannel channel in channels)
-			{
-				channelIds.Add(channel.MatchChannelId);
-			}
-			rootChannel.QueryMatchChannelInfo(channelIds);
-			foreach (IMatchChannel channel in channels)
+			// the counts of the rooms come when the general room is joined (JoinChannel)
+			foreach (IMatchChannel channel in rootChannel.GetMatchChannels())
 			{
 				ClientMatchChannel clientChannel = (ClientMatchChannel)channel;
-				channelsList.AddChannel(clientChannel.MatchChannelId, clientChannel.MatchChannelName, clientChannel.QueriedPlayersCount, clientChannel.QueriedMatchCount);
+				channelsList.AddChannel(clientChannel.MatchChannelId, clientChannel.MatchChannelName);
 				// The rooms come in no order: the first by name is the general one.
 				if (generalChannel == null || string.CompareOrdinal(clientChannel.MatchChannelName, generalChannel.MatchChannelName) < 0)
 				{
@@ -2629,10 +2623,32 @@ namespace Ixlarix.LorraNor.ClientApplication
 			ListTables(channel);
 			chatPanelChannel.Clear();
 			channelsList.SetCurrentChannel(channel.MatchChannelId);
+			UpdateChannelCounts();
 			UpdateTabTitle(channel.MatchChannelName);
 			UpdateMenuStatus(EnableType.GeneralChannelOnly);
 			UpdateTitleBar();
 			UpdateStatusBar();
+		}
+
+		/// <summary>
+		/// Asks the server for the players and the tables of every room and shows them in the rooms list.
+		/// </summary>
+		private void UpdateChannelCounts()
+		{
+			// the rooms as the login listed them: GetMatchChannels would make them anew, and the
+			// joined room would no longer get its replies
+			MatchChannelCollection channels = rootChannel.MatchChannels;
+			List<Guid> channelIds = new List<Guid>();
+			foreach (IMatchChannel channel in channels)
+			{
+				channelIds.Add(channel.MatchChannelId);
+			}
+			rootChannel.QueryMatchChannelInfo(channelIds);
+			foreach (IMatchChannel channel in channels)
+			{
+				ClientMatchChannel clientChannel = (ClientMatchChannel)channel;
+				channelsList.UpdateChannel(clientChannel.MatchChannelId, clientChannel.QueriedPlayersCount, clientChannel.QueriedMatchCount);
+			}
 		}
 
 		private void LeaveChannel(ClientMatchChannel channel)

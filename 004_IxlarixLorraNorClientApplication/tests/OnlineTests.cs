@@ -293,6 +293,28 @@ namespace Ixlarix.LorraNor.ClientApplication.Tests
         }
 
         [Fact]
+        public void Job3_JoiningARoomShowsThePlayersAndTablesOfEachRoom()
+        {
+            using (Host other = Other(game))
+            {
+                Online(GameServer.Member, (ui, window) =>
+                {
+                    other.Send("join Rossa");
+                    other.Expect("in Rossa");
+                    other.Send("table Rossa C1");
+                    other.Expect("table Rossa C1");
+                    object rooms = Ui.Field<object>(window, "rootChannel");
+                    Guid gialla = (Guid)rooms.GetType().GetMethod("GetMatchChannelId").Invoke(rooms, new object[] { "Gialla" });
+                    Call(window, "OnUserJoiningChannel", null, new ChannelsListEventArgs(gialla, "Gialla"));
+                    XPTable.Models.Table channels = Ui.Field<XPTable.Models.Table>(Ui.Field<Control>(window, "channelsList"), "tblChannels");
+                    foreach (XPTable.Models.Row row in channels.TableModel.Rows)
+                        if (row.Cells[1].Text == "Rossa")
+                            Assert.Equal("1 1", row.Cells[2].Data + " " + row.Cells[3].Data);
+                });
+            }
+        }
+
+        [Fact]
         public void Job3_TablesCreatedAndTakenInABurstShowTheirSeats()
         {
             using (Host other = Other(game))
