@@ -854,6 +854,13 @@ namespace Ixlarix.LorraNor.ClientApplication
 				isInTurn = false;
 				turnTimer.Stop();
 				lblStatus.Text = "La partita è finita.";
+				// closed with the hand under way (by a tournament round's time): no hand ended, and
+				// the dialog gets the hand the server closed
+				if (match.CurrentSetStarted)
+				{
+					nordSudScores.Add(match.NordSudScoreTable);
+					estOvestScores.Add(match.EstOvestScoreTable);
+				}
 				ShowButtons();
 				ShowScore();
 				bool won = IsNordSud ? match.NordSudScore > match.EstOvestScore : match.EstOvestScore > match.NordSudScore;

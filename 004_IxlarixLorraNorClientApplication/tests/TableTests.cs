@@ -374,7 +374,7 @@ namespace Ixlarix.LorraNor.ClientApplication.Tests
         /// <summary>
         /// A click on a card of the hand, on its part that the next card leaves in sight.
         /// </summary>
-        static void ClickCard(BurracoTableWindow table, int index)
+        internal static void ClickCard(BurracoTableWindow table, int index)
         {
             CardView card = Ui.Field<List<CardView>>(table, "handViews")[index];
             OnlineTests.Call(table, "pnlTable_MouseDown", null, new MouseEventArgs(MouseButtons.Left, 1, card.Left + 2, card.Top + 2, 0));

@@ -175,6 +175,90 @@ namespace Ixlarix.LorraNor.ClientApplication.Tests
             });
         }
 
+        /// <summary>
+        /// Issue 22: the round's time closes the match at the window user's table with the hand
+        /// under way; the score dialog shows the score the match ended with and the round's
+        /// victory points, and the window stays open.
+        /// </summary>
+        [Fact]
+        public void TheRoundsTimeClosesTheMatchAtTheWindowUsersTable()
+        {
+            InTorneo(3, "TorFabio", (ui, window, torneoID, p) =>
+            {
+                LorraNorConfiguration.YourTurnSoundEnabled = LorraNorConfiguration.StartSetSoundEnabled = LorraNorConfiguration.EndSetSoundEnabled = false;
+                LorraNorConfiguration.WinnersSoundEnabled = LorraNorConfiguration.LoosersSoundEnabled = false;
+                Manage(ui, window, torneoID, () => ui.ExpectMessageBox("Gestisci torneo"));
+                for (int i = 1; i < 4; i++)
+                    p[i].Expect("seatresult Libero");
+                Until(() => Application.OpenForms["BurracoTableWindow"] != null);
+                BurracoTableWindow table = (BurracoTableWindow)Application.OpenForms["BurracoTableWindow"];
+                OnlineTests.Call(table, "btnReady_Click", null, EventArgs.Empty);
+                for (int i = 1; i < 4; i++)
+                    p[i].Send("ready");
+                string dealer = TableTests.Expect(p[1], "dealer ");
+                if (dealer.EndsWith(" TorFabio"))
+                {
+                    Until(() => Ui.Field<Button>(table, "btnStart").Enabled);
+                    OnlineTests.Call(table, "btnStart_Click", null, EventArgs.Empty);
+                }
+                else
+                    p[Array.IndexOf(Names, dealer.Substring(7))].Send("start");
+
+                System.Xml.XmlDocument content = null;
+                ui.Expect(form => form is ScoreDialog, form =>
+                {
+                    content = (System.Xml.XmlDocument)OnlineTests.Call(form, "RenderScoresToXml");
+                    Ui.Press(form, "btnOK");
+                });
+                string line;
+                while ((line = TableTests.Expect(p[1], "turn ", "matchscore ")).StartsWith("turn "))
+                {
+                    if (line == "turn TorFabio")
+                    {
+                        // the round's last turn may end the match as the window's turn comes
+                        if (Status(table, "Tocca a te"))
+                        {
+                            OnlineTests.Call(table, "btnDraw_Click", null, EventArgs.Empty);
+                            if (Status(table, "Cala o scarta una carta."))
+                            {
+                                TableTests.ClickCard(table, 0);
+                                OnlineTests.Call(table, "btnDiscard_Click", null, EventArgs.Empty);
+                            }
+                        }
+                        continue;
+                    }
+                    Host player = p[Array.IndexOf(Names, line.Substring(5))];
+                    player.Send("draw");
+                    string drawn = TableTests.Expect(player, "drawn ", "matchscore ");
+                    if (drawn.StartsWith("drawn "))
+                        player.Send("discard 0");
+                    else if (player == p[1])
+                    {
+                        line = drawn;
+                        break;
+                    }
+                }
+                ui.Wait();
+                string[] score = line.Split(' ');
+                Assert.Equal(score[1], content.SelectSingleNode("/scores/@nsGrandTotal").Value);
+                Assert.Equal(score[2], content.SelectSingleNode("/scores/@eoGrandTotal").Value);
+                Assert.Equal(20, int.Parse(content.SelectSingleNode("/scores/@nsEuroWeb").Value) + int.Parse(content.SelectSingleNode("/scores/@eoEuroWeb").Value));
+                Assert.True(window.Visible);
+                ListView standings = Ui.Field<ListView>(Ui.Field<TorneoListView>(window, "torneoListView1"), "lvTorneo");
+                Until(() => standings.Items.Count == 2);
+                Assert.Contains("TorFabio-TorGina", standings.Items[0].SubItems[1].Text + standings.Items[1].SubItems[1].Text);
+            });
+        }
+
+        /// <summary>
+        /// Waits until the table's status starts with this text (true) or tells that the match ended.
+        /// </summary>
+        static bool Status(BurracoTableWindow table, string start)
+        {
+            Until(() => Ui.Field<Label>(table, "lblStatus").Text.StartsWith(start) || Ui.Field<Label>(table, "lblStatus").Text == "La partita è finita.");
+            return Ui.Field<Label>(table, "lblStatus").Text.StartsWith(start);
+        }
+
         [Fact]
         public void TheAdministratorRemovesTheAbsentPlayers()
         {
