@@ -43,7 +43,12 @@ namespace Ixlarix.LorraNor.Server.Tests
 
         public string Expect(params string[] starts)
         {
-            DateTime end = DateTime.Now.AddSeconds(30);
+            return ExpectWithin(30, starts);
+        }
+
+        public string ExpectWithin(int seconds, params string[] starts)
+        {
+            DateTime end = DateTime.Now.AddSeconds(seconds);
             lock (lines)
             {
                 while (true)

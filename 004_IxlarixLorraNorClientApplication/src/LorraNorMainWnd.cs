@@ -3300,7 +3300,7 @@ namespace Ixlarix.LorraNor.ClientApplication
 
 		/// <summary>
 		/// Joins a table of the room with the client match of its game, takes the seat (with None,
-		/// observes the match) and opens the table.
+		/// observes the match; in a match under way, with the seat's hand) and opens the table.
 		/// </summary>
 		private void JoinTable(Guid matchId, GameIdType game, OnTablePosition position)
 		{
@@ -3309,7 +3309,11 @@ namespace Ixlarix.LorraNor.ClientApplication
 			{
 				return;
 			}
-			match.JoinMatch(endPoint.ID, ownerPlayer.Username);
+			// a user refused a seat (or observing) is in the match already: a second join is refused
+			if (!match.IsPlayerInMatch(endPoint.ID))
+			{
+				match.JoinMatch(endPoint.ID, ownerPlayer.Username);
+			}
 			if (position == OnTablePosition.None)
 			{
 				match.ObserveMatch(endPoint.ID);
@@ -3323,6 +3327,12 @@ namespace Ixlarix.LorraNor.ClientApplication
 					MessageBox.Show(this, result == MatchSetPositionResult.Occupato ? "Il posto scelto è già occupato." : "Non puoi sederti a questo tavolo.",
 						"LorraNor", MessageBoxButtons.OK, MessageBoxIcon.Information);
 					return;
+				}
+				// a seat freed in a match under way comes with the hand the server kept for it
+				match.UpdateMatch();
+				if (match.HasStarted())
+				{
+					match.SetAsSubstitute(position);
 				}
 			}
 			OpenTable(matchId, game);

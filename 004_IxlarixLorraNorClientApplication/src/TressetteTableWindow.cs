@@ -141,11 +141,32 @@ namespace Ixlarix.LorraNor.ClientApplication
 				scoponeMatch.TechnicalAbandonRequestAllowed += new EventHandler(OnLeaveAllowed);
 			}
 			ownerPlayer.CardsReceived += new CardSetEventHandler(OnCardsReceived);
-			// the seats taken before the player came to the table, as the server holds them
+			// the seats taken before the player came to the table, as the server holds them; in a
+			// match under way (a seat taken by a substitute) the table and the turn too
+			ClientPlayer inTurn = null;
 			if (game == GameIdType.Tressette)
+			{
 				tressetteMatch.UpdateMatch();
+				if (tressetteMatch.HasStarted())
+				{
+					tressetteMatch.UpdateMatchForObserver();
+					inTurn = tressetteMatch.PlayerInTurn;
+				}
+			}
 			else
+			{
 				scoponeMatch.UpdateMatch();
+				if (scoponeMatch.HasStarted())
+				{
+					scoponeMatch.UpdateMatchForObserver();
+					inTurn = scoponeMatch.PlayerInTurn;
+				}
+			}
+			if (inTurn != null)
+			{
+				playerInTurn = inTurn.PlayerId;
+				lblTurn.Text = "Turno di " + inTurn.Username;
+			}
 			btnReady.Enabled = !ownerPlayer.IsObserver;
 			btnSuspend.Enabled = btnAbandon.Enabled = btnTechnicalAbandon.Enabled = !ownerPlayer.IsObserver;
 			UpdateSeats();

@@ -43,7 +43,7 @@ namespace Ixlarix.LorraNor.ClientApplication.Tests
             }
         }
 
-        static void Clear(int userId, string name)
+        internal static void Clear(int userId, string name)
         {
             Db.Sql("DELETE FROM `match` WHERE MatchID IN (SELECT MatchID FROM playersinmatch WHERE UserId = ?id)", "?id", userId);
             Db.Sql("DELETE FROM playersinmatch WHERE UserId = ?id", "?id", userId);

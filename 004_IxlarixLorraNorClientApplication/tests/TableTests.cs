@@ -109,7 +109,7 @@ namespace Ixlarix.LorraNor.ClientApplication.Tests
         /// <summary>
         /// A click on a cell of a table's row in the window's tables list, as the mouse gives it.
         /// </summary>
-        static void Click(LorraNorMainWnd window, string name, int column)
+        internal static void Click(LorraNorMainWnd window, string name, int column)
         {
             XPTable.Models.Table table = Ui.Field<XPTable.Models.Table>(Ui.Field<TablesListView>(window, "tablesListView"), "tblTables");
             int row = 0;
