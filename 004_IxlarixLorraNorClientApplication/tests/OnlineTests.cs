@@ -36,20 +36,9 @@ namespace Ixlarix.LorraNor.ClientApplication.Tests
                 "?nome", "LobSponsor", "?descrizione", "Carte Lob", "?image", "lob.png", "?link", "http://lob.example");
             Server = new ServerHost();
             SetPort(Server.Port);
-            // SoundManager plays Sounds\*.wav and ChatPanel reads Themes\chat.xsl beside the program, here the test runner
-            foreach (string folder in new string[] { "Sounds", "Themes" })
-            {
-                string beside = Path.Combine(Application.StartupPath, folder);
-                if (Directory.Exists(beside))
-                    continue;
-                Directory.CreateDirectory(beside);
-                foreach (string file in Directory.GetFiles(Path.Combine(Host.Folder, folder)))
-                    File.Copy(file, Path.Combine(beside, Path.GetFileName(file)));
-                made.Add(beside);
-            }
         }
 
-        readonly System.Collections.Generic.List<string> made = new System.Collections.Generic.List<string>();
+        readonly ProgramFiles files = new ProgramFiles();
 
         /// <summary>
         /// The client's settings are read from the entry program's config (here the test runner's):
@@ -66,6 +55,34 @@ namespace Ixlarix.LorraNor.ClientApplication.Tests
             Server.Dispose();
             Db.Sql("DELETE FROM tblsponsor WHERE Nome = 'LobSponsor'");
             smtp.Dispose();
+            files.Dispose();
+        }
+    }
+
+    /// <summary>
+    /// SoundManager plays Sounds\*.wav, ChatPanel and the score dialogs read Themes\*.xsl beside
+    /// the program, here the test runner: the folders are copied there while a window test runs.
+    /// </summary>
+    public class ProgramFiles : IDisposable
+    {
+        readonly System.Collections.Generic.List<string> made = new System.Collections.Generic.List<string>();
+
+        public ProgramFiles()
+        {
+            foreach (string folder in new string[] { "Sounds", "Themes" })
+            {
+                string beside = Path.Combine(Application.StartupPath, folder);
+                if (Directory.Exists(beside))
+                    continue;
+                Directory.CreateDirectory(beside);
+                foreach (string file in Directory.GetFiles(Path.Combine(Host.Folder, folder)))
+                    File.Copy(file, Path.Combine(beside, Path.GetFileName(file)));
+                made.Add(beside);
+            }
+        }
+
+        public void Dispose()
+        {
             foreach (string folder in made)
                 Directory.Delete(folder, true);
         }

@@ -25,6 +25,7 @@ namespace Ixlarix.LorraNor.ClientApplication.Tests
         internal const string Substitute = "SubCarla";
         static readonly string[] Names = { "SubAnna", "SubBruno", "SubSara", "SubSergio", Substitute };
         internal readonly ServerHost Server = new ServerHost();
+        readonly ProgramFiles files = new ProgramFiles();
         internal readonly Host Burraco, Scopone;
         internal readonly List<string> BurracoHand, ScoponeHand;
         internal readonly string BurracoPoll, ScoponePoll;
@@ -89,6 +90,7 @@ namespace Ixlarix.LorraNor.ClientApplication.Tests
             foreach (Host host in hosts)
                 host.Dispose();
             Server.Dispose();
+            files.Dispose();
             foreach (string name in Names)
             {
                 object id = Db.Sql("SELECT UserId FROM aspnet_users WHERE LoweredUserName = ?lowered", "?lowered", name.ToLower());

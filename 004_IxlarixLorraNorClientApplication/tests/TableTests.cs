@@ -1,7 +1,6 @@
 using System;
 using System.Collections;
 using System.Collections.Generic;
-using System.IO;
 using System.Reflection;
 using System.Threading;
 using System.Windows.Forms;
@@ -23,28 +22,19 @@ namespace Ixlarix.LorraNor.ClientApplication.Tests
     {
         public const string Player = "BurAnna", Other = "BurBruno";
         internal readonly ServerHost Server;
-        readonly string themes = Path.Combine(Application.StartupPath, "Themes");
-        readonly bool madeThemes;
+        readonly ProgramFiles files = new ProgramFiles();
 
         public TableServer()
         {
             Db.AddMember(Player, GameServer.Password, 1);
             Db.AddMember(Other, GameServer.Password, 1);
             Server = new ServerHost();
-            if (!Directory.Exists(themes))
-            {
-                Directory.CreateDirectory(themes);
-                foreach (string file in Directory.GetFiles(Path.Combine(Host.Folder, "Themes")))
-                    File.Copy(file, Path.Combine(themes, Path.GetFileName(file)));
-                madeThemes = true;
-            }
         }
 
         public void Dispose()
         {
             Server.Dispose();
-            if (madeThemes)
-                Directory.Delete(themes, true);
+            files.Dispose();
         }
     }
 

@@ -38,6 +38,7 @@ namespace Ixlarix.LorraNor.ClientApplication.Tests
                     members[i] = Db.AddMember(Names[i], "secret", 1);
                 Db.Sql("UPDATE aspnet_users SET isadmin = 1 WHERE LoweredUserName = ?name", "?name", windowUser.ToLower());
                 torneoID = Tournament.Make(Turno.Tipo.MITCHELL, durata, new int[] { members[0], members[1], members[2], members[3] });
+                using (new ProgramFiles())
                 using (ServerHost server = new ServerHost())
                 {
                     GameServer.SetPort(server.Port);
