@@ -7,6 +7,7 @@ using System.Threading;
 using System.Windows.Forms;
 using System.Xml;
 using Ixlarix.CommunicationLayer;
+using Ixlarix.GameManagement.Client;
 using Ixlarix.LorraNor.ClientApplication;
 using Ixlarix.LorraNor.ClientApplication.Controls;
 using Ixlarix.LorraNor.Server.Tests;
@@ -38,8 +39,6 @@ namespace Ixlarix.LorraNor.ClientApplication.Tests
             SetPort(Server.Port);
         }
 
-        readonly ProgramFiles files = new ProgramFiles();
-
         /// <summary>
         /// The client's settings are read from the entry program's config (here the test runner's):
         /// the port is set as App.config would set it.
@@ -55,36 +54,6 @@ namespace Ixlarix.LorraNor.ClientApplication.Tests
             Server.Dispose();
             Db.Sql("DELETE FROM tblsponsor WHERE Nome = 'LobSponsor'");
             smtp.Dispose();
-            files.Dispose();
-        }
-    }
-
-    /// <summary>
-    /// SoundManager plays Sounds\*.wav, ChatPanel and the score dialogs read Themes\*.xsl beside
-    /// the program, here the test runner: the folders are copied there while a window test runs.
-    /// </summary>
-    public class ProgramFiles : IDisposable
-    {
-        readonly System.Collections.Generic.List<string> made = new System.Collections.Generic.List<string>();
-
-        public ProgramFiles()
-        {
-            foreach (string folder in new string[] { "Sounds", "Themes" })
-            {
-                string beside = Path.Combine(Application.StartupPath, folder);
-                if (Directory.Exists(beside))
-                    continue;
-                Directory.CreateDirectory(beside);
-                foreach (string file in Directory.GetFiles(Path.Combine(Host.Folder, folder)))
-                    File.Copy(file, Path.Combine(beside, Path.GetFileName(file)));
-                made.Add(beside);
-            }
-        }
-
-        public void Dispose()
-        {
-            foreach (string folder in made)
-                Directory.Delete(folder, true);
         }
     }
 
@@ -110,6 +79,16 @@ namespace Ixlarix.LorraNor.ClientApplication.Tests
         internal static string Status(LorraNorMainWnd window)
         {
             return Ui.Field<ToolStripStatusLabel>(window, "mainStatusLabel").Text;
+        }
+
+        /// <summary>
+        /// A room chosen in the rooms list, as its double click hands it on; gives the room's id.
+        /// </summary>
+        internal static Guid JoinRoom(LorraNorMainWnd window, string room)
+        {
+            Guid id = Ui.Field<ClientMatchChannelContainer>(window, "rootChannel").GetMatchChannelId(room);
+            Call(window, "OnUserJoiningChannel", null, new ChannelsListEventArgs(id, room));
+            return id;
         }
 
         internal static object Call(object owner, string method, params object[] args)
@@ -289,9 +268,7 @@ namespace Ixlarix.LorraNor.ClientApplication.Tests
                 other.Expect("table Tressette T3");
                 Online(GameServer.Member, (ui, window) =>
                 {
-                    object rooms = Ui.Field<object>(window, "rootChannel");
-                    Guid tressette = (Guid)rooms.GetType().GetMethod("GetMatchChannelId").Invoke(rooms, new object[] { "Tressette" });
-                    Call(window, "OnUserJoiningChannel", null, new ChannelsListEventArgs(tressette, "Tressette"));
+                    Guid tressette = JoinRoom(window, "Tressette");
                     Until(() => Rows(window, "usersInChannelList").Contains(GameServer.Other));
                     Assert.Contains("T3", Rows(window, "tablesListView"));
                     Assert.Equal("Chat Tressette", Ui.Field<TabPage>(window, "tabRoomChat").Text);
@@ -320,13 +297,13 @@ namespace Ixlarix.LorraNor.ClientApplication.Tests
                     other.Expect("in Rossa");
                     other.Send("table Rossa C1");
                     other.Expect("table Rossa C1");
-                    object rooms = Ui.Field<object>(window, "rootChannel");
-                    Guid gialla = (Guid)rooms.GetType().GetMethod("GetMatchChannelId").Invoke(rooms, new object[] { "Gialla" });
-                    Call(window, "OnUserJoiningChannel", null, new ChannelsListEventArgs(gialla, "Gialla"));
+                    JoinRoom(window, "Gialla");
                     XPTable.Models.Table channels = Ui.Field<XPTable.Models.Table>(Ui.Field<Control>(window, "channelsList"), "tblChannels");
+                    XPTable.Models.Row rossa = null;
                     foreach (XPTable.Models.Row row in channels.TableModel.Rows)
                         if (row.Cells[1].Text == "Rossa")
-                            Assert.Equal("1 1", row.Cells[2].Data + " " + row.Cells[3].Data);
+                            rossa = row;
+                    Assert.Equal("1 1", rossa.Cells[2].Data + " " + rossa.Cells[3].Data);
                 });
             }
         }
@@ -340,9 +317,7 @@ namespace Ixlarix.LorraNor.ClientApplication.Tests
                 other.Expect("in Tressette");
                 Online(GameServer.Member, (ui, window) =>
                 {
-                    object rooms = Ui.Field<object>(window, "rootChannel");
-                    Guid tressette = (Guid)rooms.GetType().GetMethod("GetMatchChannelId").Invoke(rooms, new object[] { "Tressette" });
-                    Call(window, "OnUserJoiningChannel", null, new ChannelsListEventArgs(tressette, "Tressette"));
+                    JoinRoom(window, "Tressette");
                     for (int i = 0; i < 12; i++)
                     {
                         other.Send("create Tressette B" + i + " Tressette TwoPlayer To31 True");

@@ -243,8 +243,7 @@ namespace Ixlarix.LorraNor.ClientApplication.Tests
                     LorraNorConfiguration.StartSetSoundEnabled = LorraNorConfiguration.YourTurnSoundEnabled = false;
                     try
                     {
-                        ClientMatchChannelContainer rooms = Ui.Field<ClientMatchChannelContainer>(window, "rootChannel");
-                        OnlineTests.Call(window, "OnUserJoiningChannel", null, new ChannelsListEventArgs(rooms.GetMatchChannelId(room), room));
+                        OnlineTests.JoinRoom(window, room);
                         bruno.Send("create " + room + " T1 " + room + " " + table + " True");
                         bruno.Send("sit " + room + " T1 Est");
                         TableTests.Expect(bruno, "seatresult Libero");

@@ -25,7 +25,6 @@ namespace Ixlarix.LorraNor.ClientApplication.Tests
         internal const string Substitute = "SubCarla";
         static readonly string[] Names = { "SubAnna", "SubBruno", "SubSara", "SubSergio", Substitute };
         internal readonly ServerHost Server = new ServerHost();
-        readonly ProgramFiles files = new ProgramFiles();
         internal readonly Host Burraco, Scopone;
         internal readonly List<string> BurracoHand, ScoponeHand;
         internal readonly string BurracoPoll, ScoponePoll;
@@ -90,7 +89,6 @@ namespace Ixlarix.LorraNor.ClientApplication.Tests
             foreach (Host host in hosts)
                 host.Dispose();
             Server.Dispose();
-            files.Dispose();
             foreach (string name in Names)
             {
                 object id = Db.Sql("SELECT UserId FROM aspnet_users WHERE LoweredUserName = ?lowered", "?lowered", name.ToLower());
@@ -165,8 +163,7 @@ namespace Ixlarix.LorraNor.ClientApplication.Tests
             DroppedTables.AllowSubstitute(sara, tables.ScoponePoll);
             OnlineTests.Online(DroppedTables.Substitute, (ui, window) =>
             {
-                ClientMatchChannelContainer rooms = Ui.Field<ClientMatchChannelContainer>(window, "rootChannel");
-                OnlineTests.Call(window, "OnUserJoiningChannel", null, new ChannelsListEventArgs(rooms.GetMatchChannelId("Scopone"), "Scopone"));
+                OnlineTests.JoinRoom(window, "Scopone");
                 TableTests.Click(window, "T1", TablesListView.BUTTON_EAST);
                 OnlineTests.Until(() => Application.OpenForms["TressetteTableWindow"] != null);
                 TressetteTableWindow table = (TressetteTableWindow)Application.OpenForms["TressetteTableWindow"];

@@ -22,7 +22,6 @@ namespace Ixlarix.LorraNor.ClientApplication.Tests
     {
         public const string Player = "BurAnna", Other = "BurBruno";
         internal readonly ServerHost Server;
-        readonly ProgramFiles files = new ProgramFiles();
 
         public TableServer()
         {
@@ -34,7 +33,6 @@ namespace Ixlarix.LorraNor.ClientApplication.Tests
         public void Dispose()
         {
             Server.Dispose();
-            files.Dispose();
         }
     }
 
@@ -142,9 +140,7 @@ namespace Ixlarix.LorraNor.ClientApplication.Tests
             {
                 OnlineTests.Online(TableServer.Player, (ui, window) =>
                 {
-                    object rooms = Ui.Field<object>(window, "rootChannel");
-                    Guid tressette = (Guid)rooms.GetType().GetMethod("GetMatchChannelId").Invoke(rooms, new object[] { "Tressette" });
-                    OnlineTests.Call(window, "OnUserJoiningChannel", null, new ChannelsListEventArgs(tressette, "Tressette"));
+                    OnlineTests.JoinRoom(window, "Tressette");
                     ui.Expect(form => form is TressetteCreateMatch, form => Ui.Press(form, "btnOK"));
                     OnlineTests.Item(window, "creaUnaPartitaDueGiocatoriToolStripMenuItem").PerformClick();
                     Expect(other, "table Tressette " + TableServer.Player + " Tressette FourPlayer To31 True");

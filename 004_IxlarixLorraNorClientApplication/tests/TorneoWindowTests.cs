@@ -1,5 +1,4 @@
 using System;
-using System.Reflection;
 using System.Text;
 using System.Threading;
 using System.Windows.Forms;
@@ -38,7 +37,6 @@ namespace Ixlarix.LorraNor.ClientApplication.Tests
                     members[i] = Db.AddMember(Names[i], "secret", 1);
                 Db.Sql("UPDATE aspnet_users SET isadmin = 1 WHERE LoweredUserName = ?name", "?name", windowUser.ToLower());
                 torneoID = Tournament.Make(Turno.Tipo.MITCHELL, durata, new int[] { members[0], members[1], members[2], members[3] });
-                using (new ProgramFiles())
                 using (ServerHost server = new ServerHost())
                 {
                     GameServer.SetPort(server.Port);
@@ -67,10 +65,7 @@ namespace Ixlarix.LorraNor.ClientApplication.Tests
                             try
                             {
                                 // the room chosen in the rooms list
-                                object rooms = Ui.Field<object>(window, "rootChannel");
-                                Guid torneo = (Guid)rooms.GetType().GetMethod("GetMatchChannelId").Invoke(rooms, new object[] { "Torneo" });
-                                window.GetType().GetMethod("OnUserJoiningChannel", BindingFlags.NonPublic | BindingFlags.Instance)
-                                    .Invoke(window, new object[] { null, new ChannelsListEventArgs(torneo, "Torneo") });
+                                OnlineTests.JoinRoom(window, "Torneo");
                                 body(ui, window, torneoID, hosts);
                             }
                             finally

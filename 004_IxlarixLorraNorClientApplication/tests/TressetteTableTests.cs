@@ -81,8 +81,7 @@ namespace Ixlarix.LorraNor.ClientApplication.Tests
 					host.Expect("in " + room);
 					OnlineTests.Online(member, (ui, window) =>
 					{
-						ClientMatchChannelContainer rooms = Ui.Field<ClientMatchChannelContainer>(window, "rootChannel");
-						OnlineTests.Call(window, "OnUserJoiningChannel", null, new ChannelsListEventArgs(rooms.GetMatchChannelId(room), room));
+						OnlineTests.JoinRoom(window, room);
 						Assert.Equal(room, Ui.Field<ClientMatchChannel>(window, "currentChannel").MatchChannelName);
 						// the status bar names the room joined (mend: it kept the first room's name)
 						Assert.Equal("Connesso come " + member + " nella stanza " + room + ".", OnlineTests.Status(window));

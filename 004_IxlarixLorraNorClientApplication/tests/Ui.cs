@@ -75,6 +75,27 @@ namespace Ixlarix.LorraNor.ClientApplication.Tests
             return Registry.CurrentUser.GetValue(@"Software\LorraNor.it\LorraNor\" + name);
         }
 
+        static bool programFiles;
+
+        /// <summary>
+        /// SoundManager plays Sounds\*.wav, ChatPanel and the score dialogs read Themes\*.xsl beside
+        /// the program, here the test runner: the folders are copied there before the first window,
+        /// and those made here are removed when the tests' domain unloads.
+        /// </summary>
+        static void CopyProgramFiles()
+        {
+            foreach (string folder in new string[] { "Sounds", "Themes" })
+            {
+                string beside = Path.Combine(Application.StartupPath, folder);
+                if (Directory.Exists(beside))
+                    continue;
+                Directory.CreateDirectory(beside);
+                foreach (string file in Directory.GetFiles(Path.Combine(Ixlarix.LorraNor.Server.Tests.Host.Folder, folder)))
+                    File.Copy(file, Path.Combine(beside, Path.GetFileName(file)));
+                AppDomain.CurrentDomain.DomainUnload += (sender, e) => Directory.Delete(beside, true);
+            }
+        }
+
         /// <summary>
         /// Runs a test body on the one STA thread of the tests, with a timer that answers its
         /// dialogs. One thread serves every test: Mono's WinForms marshals posted work (e.g. a
@@ -82,6 +103,11 @@ namespace Ixlarix.LorraNor.ClientApplication.Tests
         /// </summary>
         public static void Run(Action<Ui> body)
         {
+            if (!programFiles)
+            {
+                programFiles = true;
+                CopyProgramFiles();
+            }
             Exception failure = null;
             ManualResetEvent done = new ManualResetEvent(false);
             lock (bodies)
