@@ -689,8 +689,11 @@ namespace Ixlarix.CommunicationLayer.Client
                 else
                 {
                     eine = new ErrorEvtArgs();
-                    eine.Address = m_tcpClient.LocalServerAddress;
-                    eine.Port = m_tcpClient.LocalServerPort;
+                    if (m_tcpClient != null)
+                    {
+                        eine.Address = m_tcpClient.LocalServerAddress;
+                        eine.Port = m_tcpClient.LocalServerPort;
+                    }
                     eine.ErrCode = string.Empty;
                     eine.ErrMsg = "IPAddress or Port not initialized.";
                     this.OnError(this, eine);
@@ -722,8 +725,11 @@ namespace Ixlarix.CommunicationLayer.Client
                 {
 					m_iLogger.Warn("------------------------->1");
                     eine = new ErrorEvtArgs();
-                    eine.Address = m_tcpClient.LocalServerAddress;
-                    eine.Port = m_tcpClient.LocalServerPort;
+                    if (m_tcpClient != null)
+                    {
+                        eine.Address = m_tcpClient.LocalServerAddress;
+                        eine.Port = m_tcpClient.LocalServerPort;
+                    }
                     eine.ErrMsg = "Client is disconnected.";
                     eine.ErrCode = string.Empty;
                     this.OnError(this, eine);
