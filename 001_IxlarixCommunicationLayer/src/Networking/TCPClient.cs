@@ -689,8 +689,8 @@ namespace Ixlarix.CommunicationLayer.Networking
 				strAddress = ipendpoint.Address.ToString();
 				iPort = ipendpoint.Port;
 
-				// The waiting caller in AsyncDisconnect is released only after EndDisconnect
-				// returns normally.
+				// On success, the waiting caller in AsyncDisconnect is released after
+				// EndDisconnect returns; on failure it is released when the callback ends.
 				sck.EndDisconnect(ar);
         
         // Signal the main thread to continue.
@@ -757,6 +757,11 @@ namespace Ixlarix.CommunicationLayer.Networking
 				ctxObj.Client.ConnectState = ConnectState.Disconnected;
 
 				ctxObj.Client.OnDisconnectFailed( ctxObj.Client, eeaErrorEvent );        
+			}
+			finally
+			{
+				// Signal the main thread to continue.
+				disconnectDone.Set();
 			}
 		}
 
@@ -1096,9 +1101,8 @@ namespace Ixlarix.CommunicationLayer.Networking
       p_eaEvent = new CustomEvtArgs();
 			try
 			{
-				// A second Connect is refused while a socket reference exists, even if that socket
-				// is already closed.
-				if( m_sckClient != null )
+				// A second Connect is refused while the existing socket is still connected.
+				if( m_sckClient != null && m_sckClient.Connected )
 				{
 					m_iLogger.Error("ErrMsg = Connection already open.");
 					p_eaEvent.ReturnCode = ReturnCode.FAILURE;
@@ -1117,14 +1121,13 @@ namespace Ixlarix.CommunicationLayer.Networking
 				}
 				else
 				{
-					ipaddress = iphe.AddressList[0];
+					ipaddress = Array.Find( iphe.AddressList, delegate( IPAddress a ) { return a.AddressFamily == AddressFamily.InterNetwork; } ) ?? iphe.AddressList[0];
 				}
 
 				ipendpoint = new IPEndPoint( ipaddress, p_iRemoteServerPort );       
 
-				// The socket is created for IPv4 (InterNetwork) regardless of the resolved address
-				// family.
-				m_sckClient = new Socket(AddressFamily.InterNetwork, SocketType.Stream, ProtocolType.Tcp);
+				// The socket is created for the family of the chosen address, IPv4 being preferred.
+				m_sckClient = new Socket(ipaddress.AddressFamily, SocketType.Stream, ProtocolType.Tcp);
         m_sRemoteServerAddress = p_sRemoteServerAddress;
         m_iRemoteServerPort = p_iRemoteServerPort;
         
@@ -1388,12 +1391,12 @@ namespace Ixlarix.CommunicationLayer.Networking
 				}
 				else
 				{
-					ipaddress = iphe.AddressList[0];
+					ipaddress = Array.Find( iphe.AddressList, delegate( IPAddress a ) { return a.AddressFamily == AddressFamily.InterNetwork; } ) ?? iphe.AddressList[0];
 				}
 
 				ipendpoint = new IPEndPoint( ipaddress , p_iPortNumber );
 
-				m_sckClient = new Socket( AddressFamily.InterNetwork, SocketType.Stream, ProtocolType.Tcp );
+				m_sckClient = new Socket( ipaddress.AddressFamily, SocketType.Stream, ProtocolType.Tcp );
 
 				
 				// The socket is restricted to overlapped I/O for the BeginConnect path.
