@@ -250,16 +250,17 @@ namespace Ixlarix.CommunicationLayer.Networking
 		{
 			ErrorEvtArgs eea = null;
 			IAsyncResult iar = null;
+			Socket sckListener = m_sckListener;
 			try
 			{
-				while (this.State == ListenState.LISTENING)
+				while (this.State == ListenState.LISTENING && m_sckListener == sckListener)
 				{
 					// Set the event to nonsignaled state.
 					allDone.Reset();
 
 					// Start an asynchronous socket to listen for connections.
 					// It have to to keep main thread free.								
-					iar = this.AsyncAcceptConnection(ref m_sckListener);
+					iar = this.AsyncAcceptConnection(ref sckListener);
 					// A null result means AsyncAcceptConnection has already raised
 					// ConnectionAddFailed. The wait is skipped and the loop re-checks State.
 					if (iar == null)
@@ -276,10 +277,11 @@ namespace Ixlarix.CommunicationLayer.Networking
 				canShutdown.WaitOne();
 
 				// Closing Listener socket
-				m_sckListener.Close();
+				if (sckListener != null)
+					sckListener.Close();
 				// Cleared so a later Listen call creates a new socket, because a closed Socket
 				// cannot be bound again.
-				m_sckListener = null;
+				Interlocked.CompareExchange(ref m_sckListener, null, sckListener);
 			}
 			catch (SocketException sex)
 			{
@@ -503,14 +505,13 @@ namespace Ixlarix.CommunicationLayer.Networking
 					return;
 				}
 
-				// Get the host info for the server
-				hostInfo = Dns.GetHostEntry(p_sIPAddress);
-
-				// Some hosts info return always the name... with this check we avoid this.
-				if (hostInfo.AddressList[0].ToString().Equals(p_sIPAddress))
-					addrip = IPAddress.Parse(p_sIPAddress);
-				else
+				// A numeric address is used as given; only names are resolved.
+				if (!IPAddress.TryParse(p_sIPAddress, out addrip))
+				{
+					// Get the host info for the server
+					hostInfo = Dns.GetHostEntry(p_sIPAddress);
 					addrip = hostInfo.AddressList[0];
+				}
 			}
 			catch (ArgumentNullException arnullex)
 			{
@@ -612,7 +613,7 @@ namespace Ixlarix.CommunicationLayer.Networking
 					m_ipepLocalEndPoint = new IPEndPoint(ipaddr, p_iPortNumber);
 
 					// Only first time must be the Listener Socket initialized.			
-					if (m_sckListener == null) m_sckListener = new Socket(AddressFamily.InterNetwork, SocketType.Stream, ProtocolType.Tcp);
+					if (m_sckListener == null) m_sckListener = new Socket(ipaddr.AddressFamily, SocketType.Stream, ProtocolType.Tcp);
 					m_sckListener.Bind(m_ipepLocalEndPoint);
 
 					// Start listening
@@ -780,6 +781,9 @@ namespace Ixlarix.CommunicationLayer.Networking
 					allDone.Set();
 					// Wait to close socket
 					canShutdown.Set();
+					// Close the socket here so a following Listen can bind again at once.
+					m_sckListener.Close();
+					m_sckListener = null;
 				}
 
 				// New instance of CntShutdownEvtArgs class
