@@ -729,6 +729,10 @@ namespace Ixlarix.GameManagement.Client
 					if (senderId != Guid.Empty)
 					{
 						player = GetPlayerById(senderId);
+						if (player == null)
+						{
+							break;
+						}
 						((ClientPlayer) player).NumberOfCards -= 1;
 
 						// A positive count sent by the server overrides the local decrement. Zero
@@ -1134,7 +1138,7 @@ namespace Ixlarix.GameManagement.Client
 
 					player = GetPlayerById(documentMessage.SenderId);
 
-					chatEventArgs = new ChatMessageEventArgs(player.PlayerId, player.Username, documentMessage.Body); 
+					chatEventArgs = new ChatMessageEventArgs(documentMessage.SenderId, player != null ? player.Username : String.Empty, documentMessage.Body); 
 					OnChatMessageReceived(chatEventArgs);
 
 					break;
