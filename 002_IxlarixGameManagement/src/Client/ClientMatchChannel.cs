@@ -277,18 +277,18 @@ namespace Ixlarix.GameManagement.Client
         protected override void OnMatchDestroyed(MatchEventArgs e)
         {
             // Removal is routed by the channel name, while creation is routed by the game id in
-            // the session metadata; the two have to agree for the match to be found.
-            if (matchChannelName.ToLower() == "tressette")
+            // the session metadata; a match missing from the channel's game collection is looked
+            // up in the general list.
+            if (matchChannelName.ToLower() == "tressette" && tressetteMatches.GetMatchById(e.MatchId) != null)
             {
                 TressetteIMatch tressetteClientMatch = tressetteMatches.GetMatchById(e.MatchId);
 
-                // The match is fetched before it is removed so it can still be destroyed; if the
-                // id is unknown the lookup can return null and Destroy then fails.
+                // The match is fetched before it is removed so it can still be destroyed.
                 tressetteMatches.RemoveMatch(e.MatchId);
 
                 tressetteClientMatch.Destroy();
             }
-            else if (matchChannelName.ToLower() == "scopone")
+            else if (matchChannelName.ToLower() == "scopone" && scoponeMatches.GetMatchById(e.MatchId) != null)
             {
                 ScoponeIMatch scoponeClientMatch = scoponeMatches.GetMatchById(e.MatchId);
 
@@ -304,7 +304,8 @@ namespace Ixlarix.GameManagement.Client
                 // Removing the Match
                 matches.RemoveMatch(e.MatchId);
 
-                clientMatch.Destroy();
+                if (clientMatch != null)
+                    clientMatch.Destroy();
             }
 
             // Subscribers are notified only after the match has been removed locally and
@@ -807,14 +808,13 @@ namespace Ixlarix.GameManagement.Client
 
                     // The integer goes straight into the enum with no range check.
                     OnTablePosition position = (OnTablePosition)playerPositionAsInt;
-                    // A player unknown to the directory is logged, but the dereference on the next
-                    // line then throws.
+                    // A player unknown to the directory is logged and reported with an empty name.
                     IPlayer clientPlayer = GetPlayerById(playerId);
 
                     if (clientPlayer == null)
                         logger.InfoFormat("{0} {1} {2}", playerId, position, isPlaying1);
 
-                    matchEventArgs = new MatchEventArgs(matchId, position, playerId, clientPlayer.Username, isPlaying1);
+                    matchEventArgs = new MatchEventArgs(matchId, position, playerId, clientPlayer != null ? clientPlayer.Username : String.Empty, isPlaying1);
 
                     OnMatchStatusUpdated(matchEventArgs);
                     break;
@@ -909,9 +909,8 @@ namespace Ixlarix.GameManagement.Client
                         // Notify chat message...
                         IPlayer messageSender = GetPlayerById(documentMessage.SenderId);
 
-                        // The sender has to be in PlayersDirectory; an unknown sender id leads to
-                        // a null dereference.
-                        ChatMessageEventArgs chatMessageEventArgs = new ChatMessageEventArgs(messageSender.PlayerId, messageSender.Username, documentMessage.Body);
+                        // A sender unknown to PlayersDirectory is reported with an empty name.
+                        ChatMessageEventArgs chatMessageEventArgs = new ChatMessageEventArgs(documentMessage.SenderId, messageSender != null ? messageSender.Username : String.Empty, documentMessage.Body);
                         OnChatMessageReceived(chatMessageEventArgs);
                     }
                     break;
