@@ -929,10 +929,10 @@ namespace Ixlarix.GameManagement.Client
                     if (playerId != Guid.Empty)
                     {
                         player = GetPlayerById(playerId);
-                        ((ClientPlayer)player).NumberOfCards = ((ClientPlayer)player).NumberOfCards - 1;
-                        this.playersNumberOfCards[(int)player.TablePosition] = this.playersNumberOfCards[(int)player.TablePosition] - 1;
                         if (player != null)
                         {
+                            ((ClientPlayer)player).NumberOfCards = ((ClientPlayer)player).NumberOfCards - 1;
+                            this.playersNumberOfCards[(int)player.TablePosition] = this.playersNumberOfCards[(int)player.TablePosition] - 1;
                             player.DiscardCard(card);
                             ((ClientPlayer)player).CanDiscard = false;
 
@@ -1253,10 +1253,9 @@ namespace Ixlarix.GameManagement.Client
                     break;
                 case GameProtocolMessageCodes.Chat_Message:
 
-                    // The sender must be known in PlayersDirectory; the lookup result is
-                    // dereferenced without a check.
+                    // A sender unknown to PlayersDirectory is reported with an empty name.
                     player = GetPlayerById(documentMessage.SenderId);
-                    chatEvent = new ChatMessageEventArgs(player.PlayerId, player.Username, documentMessage.Body);
+                    chatEvent = new ChatMessageEventArgs(documentMessage.SenderId, player != null ? player.Username : String.Empty, documentMessage.Body);
                     this.OnChatMessageReceived(chatEvent);
 
                     break;
@@ -1794,10 +1793,19 @@ namespace Ixlarix.GameManagement.Client
                 request = this.messageFactory.CreateCommandMessageGetPlayerStartHandID();
                 this.session.SendMessage(request);
                 result = this.session.ReceiveMessageByCorrelationId(request.MessageId);
-                string temp = request.Body;
-                if (temp != Guid.Empty.ToString())
+                string temp = result.Body;
+                Guid startHandId = Guid.Empty;
+                try
                 {
-                    this.playerWhoStartHand = (ClientPlayer)GetPlayerById(new Guid(result.Body));
+                    startHandId = new Guid(temp);
+                }
+                catch
+                {
+                    startHandId = Guid.Empty;
+                }
+                if (startHandId != Guid.Empty)
+                {
+                    this.playerWhoStartHand = (ClientPlayer)GetPlayerById(startHandId);
                 }
                 else
                 {
