@@ -2986,8 +2986,7 @@ namespace Ixlarix.GameManagement
             Regex reEstCards = new Regex("<ecsid id=\"(?<id>[^\"]+)\" ot=\"(?<isOnPlayingTable>[^\"]+)\" it=\"(?<isTris>[^\"]+)\" sc=\"(?<score>[^\"]+)\" bt=\"(?<burracoType>[^\"]+)\">(?<cardsValue>[^z]+)z</ecsid>", RegexOptions.IgnoreCase | RegexOptions.Compiled);
 
             nordCards = new TressetteCardSet();
-            // The helper receives the object by value. The assignments it makes to its parameter
-            // are not visible through nordCards, which stays the empty set created above.
+            // The helper fills the set created above with the parsed table cards.
             ReadTressetteCardsOnTable(reNordCards, nordCards, body);
 
             Regex reEstScore = new Regex("<escore>(?<estScore>.+)</escore>", RegexOptions.IgnoreCase | RegexOptions.Compiled);
@@ -2998,7 +2997,7 @@ namespace Ixlarix.GameManagement
             }
 
             estCards = new TressetteCardSet();
-            // As with nordCards, estCards stays the newly created empty set after this call.
+            // As with nordCards, the helper fills estCards with the parsed table cards.
             ReadTressetteCardsOnTable(reEstCards, estCards, body);
 
         }
@@ -3187,8 +3186,7 @@ namespace Ixlarix.GameManagement
             Regex reEstCards = new Regex("<ecsid id=\"(?<id>[^\"]+)\" ot=\"(?<isOnPlayingTable>[^\"]+)\" it=\"(?<isTris>[^\"]+)\" sc=\"(?<score>[^\"]+)\" bt=\"(?<burracoType>[^\"]+)\">(?<cardsValue>[^z]+)z</ecsid>", RegexOptions.IgnoreCase | RegexOptions.Compiled);
 
             nordCards = new ScoponeCardSet();
-            // The helper's assignments to its own parameter do not reach nordCards, so it remains
-            // the empty set created above.
+            // The helper fills the set created above with the parsed table cards.
             ReadScoponeCardsOnTable(reNordCards, nordCards, body);
 
             Regex reEstScore = new Regex("<escore>(?<estScore>.+)</escore>", RegexOptions.IgnoreCase | RegexOptions.Compiled);
@@ -3199,7 +3197,7 @@ namespace Ixlarix.GameManagement
             }
 
             estCards = new ScoponeCardSet();
-            // estCards likewise remains the empty set created just above.
+            // The helper likewise fills estCards with the parsed table cards.
             ReadScoponeCardsOnTable(reEstCards, estCards, body);
 
         }
@@ -3388,11 +3386,10 @@ namespace Ixlarix.GameManagement
 
                     string cardsValue = cardsSetMatch.Groups["cardsValue"].Value;
 
-                    // The static reCard expects a colour digit. Under that pattern, "<212>" is
-                    // read as suit 2, colour 1, value 2.
-                    cards = new TressetteCard[reCard.Matches(cardsValue).Count];
+                    // The colourless reTressetteCard pattern reads "<212>" as suit 2, value 12.
+                    cards = new TressetteCard[reTressetteCard.Matches(cardsValue).Count];
                     i = 0;
-                    foreach (Match cardMatch in reCard.Matches(cardsValue))
+                    foreach (Match cardMatch in reTressetteCard.Matches(cardsValue))
                     {
                         if (cardMatch.Success)
                         {
@@ -3418,7 +3415,12 @@ namespace Ixlarix.GameManagement
 
                     cs.ListOfPlayingCards = new ArrayList(cards);
 
-                    cardsOnTable = cs;
+                    cardsOnTable.CardSetId = cs.CardSetId;
+                    cardsOnTable.IsOnPlayingTable = cs.IsOnPlayingTable;
+                    cardsOnTable.IsTris = cs.IsTris;
+                    cardsOnTable.Score = cs.Score;
+                    cardsOnTable.BurracoType = cs.BurracoType;
+                    cardsOnTable.ListOfPlayingCards = cs.ListOfPlayingCards;
                 }
             }
         }
@@ -3485,11 +3487,11 @@ namespace Ixlarix.GameManagement
 
                     string cardsValue = cardsSetMatch.Groups["cardsValue"].Value;
 
-                    // As in the Tressette reader, the cards are matched with the colour-aware
-                    // static reCard pattern.
-                    cards = new ScoponeCard[reCard.Matches(cardsValue).Count];
+                    // As in the Tressette reader, the cards are matched with the colourless
+                    // static reScoponeCard pattern.
+                    cards = new ScoponeCard[reScoponeCard.Matches(cardsValue).Count];
                     i = 0;
-                    foreach (Match cardMatch in reCard.Matches(cardsValue))
+                    foreach (Match cardMatch in reScoponeCard.Matches(cardsValue))
                     {
                         if (cardMatch.Success)
                         {
@@ -3515,7 +3517,12 @@ namespace Ixlarix.GameManagement
 
                     cs.ListOfPlayingCards = new ArrayList(cards);
 
-                    cardsOnTable = cs;
+                    cardsOnTable.CardSetId = cs.CardSetId;
+                    cardsOnTable.IsOnPlayingTable = cs.IsOnPlayingTable;
+                    cardsOnTable.IsTris = cs.IsTris;
+                    cardsOnTable.Score = cs.Score;
+                    cardsOnTable.BurracoType = cs.BurracoType;
+                    cardsOnTable.ListOfPlayingCards = cs.ListOfPlayingCards;
                 }
             }
         }
