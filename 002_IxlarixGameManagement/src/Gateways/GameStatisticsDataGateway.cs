@@ -385,7 +385,7 @@ namespace Ixlarix.GameManagement.Gateways
                                                  " WHERE GameID = ?GameID AND Date = ?Date", conn);
 
             query.Parameters.Add("?GameID", MySqlDbType.Int32).Value = gameID;
-            query.Parameters.Add("?Date", MySqlDbType.Date).Value = time;
+            query.Parameters.Add("?Date", MySqlDbType.DateTime).Value = time;
 
             MySqlDataReader dr = null;
 
@@ -429,7 +429,7 @@ namespace Ixlarix.GameManagement.Gateways
 
                 query.Parameters.Add("?" + valueName, MySqlDbType.Int32).Value = value;
                 query.Parameters.Add("?GameID", MySqlDbType.Int32).Value = gameID;
-                query.Parameters.Add("?Date", MySqlDbType.Date).Value = time;
+                query.Parameters.Add("?Date", MySqlDbType.DateTime).Value = time;
 
                 int count = query.ExecuteNonQuery();
 
@@ -444,7 +444,7 @@ namespace Ixlarix.GameManagement.Gateways
                                                         " (GameID, Date, " + valueName + ") VALUES (?GameID, ?Date, ?" + valueName + ")", conn);
 
                 query.Parameters.Add("?GameID", MySqlDbType.Int32).Value = gameID;
-                query.Parameters.Add("?Date", MySqlDbType.Date).Value = time;
+                query.Parameters.Add("?Date", MySqlDbType.DateTime).Value = time;
                 query.Parameters.Add("?" + valueName, MySqlDbType.Int32).Value = value;
 
                 int count = query.ExecuteNonQuery();
