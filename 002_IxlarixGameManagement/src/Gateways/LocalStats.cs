@@ -209,8 +209,8 @@ namespace Ixlarix.GameManagement.Gateways
 
             // Values are formatted with the current culture, so the date layout and the float
             // decimal separator depend on the server's regional settings. Deserialize reads the
-            // date with fixed day-first layouts and the numbers with Convert under the current
-            // culture, so both ends need compatible settings.
+            // date under the current culture, falling back to fixed day-first layouts, and the
+            // numbers with Convert under the current culture, so both ends need compatible settings.
             sb.AppendFormat(
                 "<localstats localstatsid=\"{0}\" ispenalty=\"{1}\" statsdate=\"{2}\" username=\"{3}\" tablename=\"{4}\" position=\"{5}\" oldpoints=\"{6}\" matchpoints=\"{7}\" newpoints=\"{8}\" matchplayedcount=\"{9}\" wonmatchcount=\"{10}\" lostmatchcount=\"{11}\" abandoncount=\"{12}\" nsscore=\"{13}\" eoscore=\"{14}\" matchtype=\"{15}\" />",
                 localStatsID, isPenalty.ToString(), statsDate, username, tableName, position, oldPoints, matchPoints, newPoints, matchPlayedCount, wonMatchCount,
@@ -225,11 +225,10 @@ namespace Ixlarix.GameManagement.Gateways
 
             // This overload ignores the userId, srvMatch, oldPoints, matchPoints and userStats
             // arguments. The output uses the isPenalty, username and tableName arguments, with
-            // every other value taken from this instance's fields. Unlike the other overload, it
-            // puts two spaces before matchtype, so Deserialize, which expects exactly one space
-            // there, does not match its output.
+            // every other value taken from this instance's fields. Its layout matches the other
+            // overload, so Deserialize reads its output.
             sb.AppendFormat(
-                "<localstats localstatsid=\"{0}\" ispenalty=\"{1}\" statsdate=\"{2}\" username=\"{3}\" tablename=\"{4}\" position=\"{5}\" oldpoints=\"{6}\" matchpoints=\"{7}\" newpoints=\"{8}\" matchplayedcount=\"{9}\" wonmatchcount=\"{10}\" lostmatchcount=\"{11}\" abandoncount=\"{12}\" nsscore=\"{13}\" eoscore=\"{14}\"  matchtype=\"{15}\" />",
+                "<localstats localstatsid=\"{0}\" ispenalty=\"{1}\" statsdate=\"{2}\" username=\"{3}\" tablename=\"{4}\" position=\"{5}\" oldpoints=\"{6}\" matchpoints=\"{7}\" newpoints=\"{8}\" matchplayedcount=\"{9}\" wonmatchcount=\"{10}\" lostmatchcount=\"{11}\" abandoncount=\"{12}\" nsscore=\"{13}\" eoscore=\"{14}\" matchtype=\"{15}\" />",
                 localStatsID, isPenalty.ToString(), statsDate, username, tableName, position, oldPoints, matchPoints, newPoints, matchPlayedCount, wonMatchCount,
                 lostMatchCount, abandonCount, nsScore, eoScore, matchType);
 
@@ -239,12 +238,11 @@ namespace Ixlarix.GameManagement.Gateways
         public void Deserialize(String modelData)
         {
             // The pattern spells the first attribute "localstatsID" while Serialize writes
-            // "localstatsid"; IgnoreCase is what lets the two match. Every group requires at least
-            // one character, so a record with an empty username or table name does not match at
-            // all.
+            // "localstatsid"; IgnoreCase is what lets the two match. The username and tablename
+            // groups accept empty text; every other group requires at least one character.
             Regex reg =
                 new Regex(
-                    "<localstats localstatsID=\"(?<localstatsid>[^\"]+)\" ispenalty=\"(?<ispenalty>[^\"]+)\" statsdate=\"(?<statsdate>[^\"]+)\" username=\"(?<username>[^\"]+)\" tablename=\"(?<tablename>[^\"]+)\" position=\"(?<position>[^\"]+)\" oldpoints=\"(?<oldpoints>[^\"]+)\" matchpoints=\"(?<matchpoints>[^\"]+)\" newpoints=\"(?<newpoints>[^\"]+)\" matchplayedcount=\"(?<matchplayedcount>[^\"]+)\" wonmatchcount=\"(?<wonmatchcount>[^\"]+)\" lostmatchcount=\"(?<lostmatchcount>[^\"]+)\" abandoncount=\"(?<abandoncount>[^\"]+)\" nsscore=\"(?<nsscore>[^\"]+)\" eoscore=\"(?<eoscore>[^\"]+)\" matchtype=\"(?<matchtype>[^\"]+)\" />",
+                    "<localstats localstatsID=\"(?<localstatsid>[^\"]+)\" ispenalty=\"(?<ispenalty>[^\"]+)\" statsdate=\"(?<statsdate>[^\"]+)\" username=\"(?<username>[^\"]*)\" tablename=\"(?<tablename>[^\"]*)\" position=\"(?<position>[^\"]+)\" oldpoints=\"(?<oldpoints>[^\"]+)\" matchpoints=\"(?<matchpoints>[^\"]+)\" newpoints=\"(?<newpoints>[^\"]+)\" matchplayedcount=\"(?<matchplayedcount>[^\"]+)\" wonmatchcount=\"(?<wonmatchcount>[^\"]+)\" lostmatchcount=\"(?<lostmatchcount>[^\"]+)\" abandoncount=\"(?<abandoncount>[^\"]+)\" nsscore=\"(?<nsscore>[^\"]+)\" eoscore=\"(?<eoscore>[^\"]+)\" matchtype=\"(?<matchtype>[^\"]+)\" />",
                     RegexOptions.Compiled | RegexOptions.IgnoreCase);
             // When the text does not match, the method returns without touching any field, so the
             // object keeps whatever values it had before the call.
@@ -260,12 +258,17 @@ namespace Ixlarix.GameManagement.Gateways
                 username = match.Groups["username"].Value;
                 tableName = Convert.ToString(match.Groups["tablename"].Value);
                 position = Convert.ToInt32(match.Groups["position"].Value);
-                // Only day-first layouts are accepted, with either colons or dots between the time
+                // The current culture, which Serialize uses, is tried first; otherwise only
+                // day-first layouts are accepted, with either colons or dots between the time
                 // parts. ParseExact throws FormatException when the statsdate text fits none of
                 // them.
                 string[] formatStrings ={ "dd/MM/yyyy HH:mm:ss tt", "dd/MM/yyyy HH:mm:ss", "dd/M/yyyy H:mm:ss tt", "dd/M/yyyy H:mm:ss", "dd/MM/yyyy HH.mm.ss tt", "dd/MM/yyyy HH.mm.ss", "dd/M/yyyy H.mm.ss tt", "dd/M/yyyy H.mm.ss" };
-                statsDate = DateTime.ParseExact(match.Groups["statsdate"].Value, formatStrings,
-                    CultureInfo.InvariantCulture, DateTimeStyles.None);
+                DateTime parsedDate;
+                if (DateTime.TryParse(match.Groups["statsdate"].Value, CultureInfo.CurrentCulture, DateTimeStyles.None, out parsedDate))
+                    statsDate = parsedDate;
+                else
+                    statsDate = DateTime.ParseExact(match.Groups["statsdate"].Value, formatStrings,
+                        CultureInfo.InvariantCulture, DateTimeStyles.None);
                 oldPoints = (float)Convert.ToDouble(match.Groups["oldpoints"].Value);
                 matchPoints = (float)Convert.ToDouble(match.Groups["matchpoints"].Value);
                 newPoints = (float)Convert.ToDouble(match.Groups["newpoints"].Value);
