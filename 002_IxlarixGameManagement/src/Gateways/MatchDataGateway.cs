@@ -89,7 +89,7 @@ namespace Ixlarix.GameManagement.Gateways
 			MySqlConnection connection =
 				new MySqlConnection(connectionString);
 
-			string command = string.Format("SELECT `MatchID` FROM `{0}` WHERE `UserId` = " + "?UserId ", Match_TableName);
+			string command = string.Format("SELECT `MatchID` FROM `{0}` WHERE `UserId` = " + "?UserId ", Players_TableName);
 			
 			MySqlCommand mySqlCommand =
 				new MySqlCommand(command, connection);
