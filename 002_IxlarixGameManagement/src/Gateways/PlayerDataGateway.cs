@@ -761,9 +761,9 @@ namespace Ixlarix.GameManagement.Gateways
 
             MySqlConnection conn = new MySqlConnection(connectionString);
 
-            // The match id is written into the RoleId column and TablePosition is left unset. Rows
+            // The match id is written into the MatchID column and TablePosition is left unset. Rows
             // added here are not ordered by GetPlayersInMatch the way AddPlayersToMatch rows are.
-            MySqlCommand cmd = new MySqlCommand("INSERT INTO " + Players_TableName + " (UserId, RoleId) VALUES (?UserId, ?MatchID)", conn);
+            MySqlCommand cmd = new MySqlCommand("INSERT INTO " + Players_TableName + " (UserId, MatchID) VALUES (?UserId, ?MatchID)", conn);
 
             MySqlParameter paramUserId = cmd.Parameters.Add("?UserId", MySqlDbType.Int32);
 
