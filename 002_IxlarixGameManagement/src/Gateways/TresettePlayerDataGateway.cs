@@ -666,7 +666,7 @@ namespace Ixlarix.GameManagement.Gateways
 			
 			// Create Command
 			MySqlCommand mySqlCommand = new MySqlCommand(	"INSERT INTO " + Players_TableName + 
-				" (UserId, RoleId) VALUES (?UserId, ?MatchID)", mySqlConnection);
+				" (UserId, MatchID) VALUES (?UserId, ?MatchID)", mySqlConnection);
 
 			MySqlParameter pUserId = mySqlCommand.Parameters.Add("?UserId", MySqlDbType.Int32);
 			MySqlParameter pMatchID = mySqlCommand.Parameters.Add("?MatchID", MySqlDbType.Int32);
