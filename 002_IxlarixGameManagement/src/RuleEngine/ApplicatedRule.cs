@@ -732,7 +732,7 @@ namespace Ixlarix.GameManagement.RuleEngine
 				{
 					if (PinelleGroup.IsPinella(c.CardValue))
 					{
-						isCorrect			= pinelle.Add(c);
+						isCorrect			= pinelle.Add(c) && isCorrect;
 					}
 					else if (c.Suit != scaleSuit)
 					{
