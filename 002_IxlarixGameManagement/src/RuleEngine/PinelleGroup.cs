@@ -159,6 +159,12 @@ namespace Ixlarix.GameManagement.RuleEngine
 								realPinella = secondPinella;
 								realPinellaPosition = secondPinellaPosition;
 							}
+							else
+							{
+								falsePinella = firstPinella;
+								realPinella = secondPinella;
+								realPinellaPosition = secondPinellaPosition;
+							}
 						}
 						else
 						{
