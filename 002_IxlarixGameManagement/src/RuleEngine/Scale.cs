@@ -522,7 +522,7 @@ namespace Ixlarix.GameManagement.RuleEngine
 						cardsList.Insert(position, c);
 					}
 					// Inserting at or before the wild shifts it one place right.
-					if(position <= pinelle.GetRealPinellaPosition() + pinellaDisplacement)
+					if((order == 1 ? position + 1 : position) <= pinelle.GetRealPinellaPosition() + pinellaDisplacement)
 					{
 						pinellaDisplacement++;
 					}
@@ -538,6 +538,7 @@ namespace Ixlarix.GameManagement.RuleEngine
 					{
 						cardsList.Insert(position+1, card);
 						cardsList.Insert(position+2, c);
+						pinellaDisplacement = 0;
 						pinelle.SetRealPinellaPosition(position+1);
 					}
 					else
@@ -554,6 +555,11 @@ namespace Ixlarix.GameManagement.RuleEngine
 					cardsList.Remove(card);
 					cardsList.Insert(position, card);
 					cardsList.Insert(position+1, c);
+					if(pinelle.GetRealPinellaPosition() + pinellaDisplacement == 0)
+					{
+						pinellaDisplacement = 0;
+						pinelle.SetRealPinellaPosition(position);
+					}
 					if(position < pinelle.GetRealPinellaPosition() + pinellaDisplacement)
 					{
 						pinellaDisplacement++;
