@@ -563,7 +563,7 @@ namespace Ixlarix.GameManagement.Scopone.RuleEngine
 
 				foreach (Card card in cardSetToAdd.ListOfPlayingCards) {
 					if (ScoponePinelleGroup.IsPinella(card.CardValue)) {
-						isCorrect = tempPinelleGroup.Add(card);
+						isCorrect = tempPinelleGroup.Add(card) && isCorrect;
 					} else if (card.Suit != suit) {
 						isCorrect = false;
 						returnedError = ErrorCode.SUIT_ERROR;
