@@ -646,7 +646,7 @@ namespace Ixlarix.GameManagement.Scopone.RuleEngine
 					}
 					// An insert at or before the wildcard shifts its index, so the offset grows to
 					// keep it in place.
-					if (position <= pinelle.GetRealPinellaPosition()+pinellaDisplacement)
+					if ((order == 1 ? position+1 : position) <= pinelle.GetRealPinellaPosition()+pinellaDisplacement)
 					{
 						pinellaDisplacement++;
 					}
@@ -663,6 +663,7 @@ namespace Ixlarix.GameManagement.Scopone.RuleEngine
 					{
 						this.cardsList.Insert(position+1, currentPinella);
 						this.cardsList.Insert(position+2, c);
+						pinellaDisplacement = 0;
 						pinelle.SetRealPinellaPosition(position+1);
 					}
 					else
@@ -670,7 +671,7 @@ namespace Ixlarix.GameManagement.Scopone.RuleEngine
 						this.cardsList.Insert(position, currentPinella);
 						// Both inserts use the same index, so c ends up in front of the wildcard.
 						this.cardsList.Insert(position , c);
-						pinelle.SetRealPinellaPosition(position);
+						pinelle.SetRealPinellaPosition(position+1-pinellaDisplacement);
 					}
 				}
 				else if (distance == 2 && VerifyExtremePinellaExchange() && order>0)
@@ -678,12 +679,17 @@ namespace Ixlarix.GameManagement.Scopone.RuleEngine
 					// Moves the leading wildcard to the far end to bridge a gap of 2 there; this
 					// runs only for order > 0.
 					Card temp = (Card)cardsList[0];
+					bool realPinellaMoved = (pinelle.GetRealPinellaPosition()+pinellaDisplacement == 0);
 					cardsList.Remove(temp);
 					cardsList.Insert(position, temp);
 					cardsList.Insert(position+1, c);
-					if (position<pinelle.GetRealPinellaPosition()+pinellaDisplacement)
+					if (realPinellaMoved)
 					{
-						pinellaDisplacement++;
+						pinelle.SetRealPinellaPosition(position-pinellaDisplacement);
+					}
+					else if (position>=pinelle.GetRealPinellaPosition()+pinellaDisplacement)
+					{
+						pinellaDisplacement--;
 					}
 				}
 				else
