@@ -74,7 +74,7 @@ namespace Ixlarix.GameManagement.Scopone.Types
 
                 for (int suit = 0; suit < 4; suit++)
                 {
-                    for (int val = 4; val < 13; val++)
+                    for (int val = 1; val < 11; val++)
                     {
                         cardsList.Add(new ScoponeCard(suit, val));
                     }
@@ -120,7 +120,7 @@ namespace Ixlarix.GameManagement.Scopone.Types
 
             for (i = 0; i < numTopPozzetto; i++)
             {
-                int index = cardsList.Count - (i + 1);
+                int index = cardsList.Count - 1;
 
                 topPozzetto[i] = cardsList[index];
 
@@ -129,7 +129,7 @@ namespace Ixlarix.GameManagement.Scopone.Types
 
             for (i = 0; i < numBottomPozzetto; i++)
             {
-                int index = cardsList.Count - (i + 1);
+                int index = cardsList.Count - 1;
 
                 bottomPozzetto[i] = cardsList[index];
 
