@@ -139,12 +139,15 @@ namespace Ixlarix.GameManagement.Scopone.Types
 		{
 			Guid returnMatchId = Guid.Empty;
 			// The first match with an exactly equal name wins. Guid.Empty means none was found.
-			foreach (IMatch match in matches.Values)
+			lock(matches.SyncRoot)
 			{
-				if (match.MatchName == matchName)
+				foreach (IMatch match in matches.Values)
 				{
-					returnMatchId = match.MatchId;
-					break;
+					if (match.MatchName == matchName)
+					{
+						returnMatchId = match.MatchId;
+						break;
+					}
 				}
 			}
 
