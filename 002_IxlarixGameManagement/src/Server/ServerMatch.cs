@@ -637,6 +637,7 @@ namespace Ixlarix.GameManagement.Server
             this.abandonTimer.AutoReset = false;
             this.abandonTimer.Elapsed += new ElapsedEventHandler(OnAbandonTimerElapsed);
             this.abandonedPlayers = new SortedList<string,OnTablePosition>();
+            this.substitutedPlayers = new SortedList<string, int>();
             this.allowOtherPlayers = false;
             this.substitutedPositions = new List<OnTablePosition>();
             this.technicalAbandonPlayers = new List<string>();
