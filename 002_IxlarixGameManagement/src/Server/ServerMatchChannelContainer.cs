@@ -1035,7 +1035,7 @@ namespace Ixlarix.GameManagement.Server
                     else
                     {
                         
-                        TorneoMatch.StartTurno(e.TorneoID,  e.TurnoID);
+                        TorneoMatch.StartTurno(e.TorneoID,  col[0].TurnoID);
                         col[0].TurnoConcluso = Turno.TurnoStato.InCorso;
                         col[0].Update(); 
                         return;
@@ -1114,13 +1114,13 @@ namespace Ixlarix.GameManagement.Server
             if (presenceswitch == true)
             {
                 string Message = "Utenti eliminati : " + notpresent.Substring(0, notpresent.Length - 1);
-                TorneoMatch.SendChatMessage(Message);
+                if (!start) TorneoMatch.SendChatMessage(Message);
                 if (notpresent.Length > 0) e.Metadata = notpresent.Substring(0, notpresent.Length - 1);
                 else e.Metadata = notpresent;
                 //cancella turno corrente e resetto lo stato del torneo per visualizzare data e ora
                 Collection<Turno> colT = Turno.GetItems("TorneoID=" + TorneoID, "turnoid desc");
 
-                if (colT.Count > 0)
+                if (!start && colT.Count > 0)
                 {
                     Turno.Delete(colT[0].TurnoID, TorneoID);
                 }
