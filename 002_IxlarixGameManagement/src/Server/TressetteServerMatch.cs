@@ -1276,6 +1276,10 @@ namespace Ixlarix.GameManagement.Server
                 case CommandMessageCodes.NO_REASON_ABANDON:
                     GameProtocolMessageInterpreter.ParseCommandMessageNoReasonAbandon(commandMessage, out playerID);
                     ServerPlayer player101 = (ServerPlayer)PlayersDirectory.GetPlayerById(playerID);
+                    if (player101 == null)
+                    {
+                        break;
+                    }
                     BannedPlayersDirectory.AddPlayer(player101.Username);
                     break;
             }
@@ -2647,7 +2651,7 @@ namespace Ixlarix.GameManagement.Server
         private void ComputeFinalScore(OnTablePosition closingPlayer, bool assignClosureBonus)
         {
             ComputeCardsOnTableScore();
-            if (this.nsCardSetOnTable.Score + this.eoCardSetOnTable.Score < 11)
+            if (assignClosureBonus && this.nsCardSetOnTable.Score + this.eoCardSetOnTable.Score < 11)
             {
                 if (closingPlayer == OnTablePosition.Nord || closingPlayer == OnTablePosition.Sud)
                 {
