@@ -737,7 +737,7 @@ namespace Ixlarix.GameManagement.Tressette.RuleEngine
 				{
 					if (TressettePinelleGroup.IsPinella(cardToAdd.CardValue))
 					{
-						result = pinelleToAdd.Add(cardToAdd);
+						result = pinelleToAdd.Add(cardToAdd) && result;
 					}
 					else if (cardToAdd.Suit != suit)
 					{
