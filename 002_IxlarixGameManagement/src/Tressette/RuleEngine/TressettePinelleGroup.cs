@@ -194,6 +194,12 @@ namespace Ixlarix.GameManagement.Tressette.RuleEngine
 								realPinella				= secondPinella;
 								realPinellaPosition		= secondPinellaPosition;
 							}
+							else
+							{
+								falsePinella			= firstPinella;
+								realPinella				= secondPinella;
+								realPinellaPosition		= secondPinellaPosition;
+							}
 						}
 						else
 						{
