@@ -686,7 +686,7 @@ namespace Ixlarix.GameManagement.Tressette.RuleEngine
 					// The group stores the pinella index as it was at construction or at its last
 					// SetRealPinellaPosition. Every card added at or before that index pushes the
 					// pinella one slot right, and pinellaDisplacement keeps track of that shift.
-					if(position <= pinelle.GetRealPinellaPosition() + pinellaDisplacement)
+					if((order == 1 ? position+1 : position) <= pinelle.GetRealPinellaPosition() + pinellaDisplacement)
 					{
 						this.pinellaDisplacement++;
 					}
@@ -715,12 +715,14 @@ namespace Ixlarix.GameManagement.Tressette.RuleEngine
 						cardsList.Insert(position+1, pc);
 						cardsList.Insert(position+2, c);
 						this.pinelle.SetRealPinellaPosition(position+1);
+						this.pinellaDisplacement = 0;
 					}
 					else
 					{
 						cardsList.Insert(position, pc);
 						cardsList.Insert(position, c);
-						this.pinelle.SetRealPinellaPosition(position);
+						this.pinelle.SetRealPinellaPosition(position+1);
+						this.pinellaDisplacement = 0;
 					}
 				}
 				// pvd indica quanto non calza inserendo la carta.
@@ -735,6 +737,11 @@ namespace Ixlarix.GameManagement.Tressette.RuleEngine
 					cardsList.Insert(position, pc);
 					cardsList.Insert(position+1, c); // inserisci a destra della carta in scala d'ordine 1
 
+					if(this.pinelle.GetRealPinellaPosition() + pinellaDisplacement == 0)
+					{
+						this.pinellaDisplacement = 0;
+						this.pinelle.SetRealPinellaPosition(position);
+					}
 					// This uses a strict "<", unlike the adjacent-card branch, because the pinella
 					// was taken from index 0 before the insertion.
 					if(position < this.pinelle.GetRealPinellaPosition() + pinellaDisplacement)
