@@ -82,7 +82,7 @@ namespace Ixlarix.GameManagement.Tressette.Types
                 int semeNumber, cardNumber;
                 for (semeNumber = 0; semeNumber < 4; semeNumber++)
                 {
-                    for (cardNumber = 4; cardNumber < 13; cardNumber++)
+                    for (cardNumber = 4; cardNumber < 14; cardNumber++)
                     {
                         cardsList.Add(new TressetteCard(semeNumber, cardNumber));
                     }
@@ -132,13 +132,13 @@ namespace Ixlarix.GameManagement.Tressette.Types
 
                 for (int i = 0; i < numTopPozzetto; i++)
                 {
-                    int number = cardsList.Count - (i + 1);
+                    int number = cardsList.Count - 1;
                     topPozzetto[i] = cardsList[number];
                     cardsList.RemoveAt(number);
                 }
                 for (int i = 0; i < numBottomPozzetto; i++)
                 {
-                    int number = cardsList.Count - (i + 1);
+                    int number = cardsList.Count - 1;
                     bottomPozzetto[i] = cardsList[number];
                     cardsList.RemoveAt(number);
                 }
