@@ -118,12 +118,15 @@ namespace Ixlarix.GameManagement.Tressette.Types
 		{
 			System.Guid matchId = System.Guid.Empty;
 
-			foreach(IMatch match in matches.Values)
+			lock(matches.SyncRoot)
 			{
-				if(match.MatchName == matchName)
+				foreach(IMatch match in matches.Values)
 				{
-					matchId = match.MatchId;
-					break;
+					if(match.MatchName == matchName)
+					{
+						matchId = match.MatchId;
+						break;
+					}
 				}
 			}
 			return matchId;
