@@ -123,13 +123,16 @@ namespace Ixlarix.GameManagement.Types
 		{
 			Guid matchId = Guid.Empty;
 
-			foreach (IMatch m in matches.Values)
+			lock (matches.SyncRoot)
 			{
-				if (m.MatchName == matchName)
+				foreach (IMatch m in matches.Values)
 				{
-					matchId = m.MatchId;
-					break;
-				}				
+					if (m.MatchName == matchName)
+					{
+						matchId = m.MatchId;
+						break;
+					}				
+				}
 			}
 
 			return matchId;
