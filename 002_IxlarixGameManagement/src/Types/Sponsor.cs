@@ -78,37 +78,47 @@ namespace Ixlarix.GameManagement.Types
 
 		public string Serialize()
 		{
-			// Values are inserted as-is, so a double quote inside any field produces text that
-			// Deserialize cannot match.
+			// Text values are escaped so that quotes and angle brackets are read back by
+			// Deserialize.
 			string pattern = "<sponsor si=\"{0}\" o=\"{1}\" n=\"{2}\" ip=\"{3}\" wl=\"{4}\" d=\"{5}\" />";
 			string modelData = string.Format( pattern,
 											  this.sponsorID,
 											  this.ordine,
-											  this.nome,
-											  this.imagePath,
-											  this.websiteLink,
-											  this.descrizione );
+											  Escape( this.nome ),
+											  Escape( this.imagePath ),
+											  Escape( this.websiteLink ),
+											  Escape( this.descrizione ) );
 
 			return modelData;
 		}
 
 		public void Deserialize( string modelData )
 		{
-			// Each group needs at least one character, so a record with any empty string field, as
-			// the default constructor makes, does not match and the object is left unchanged.
-			Regex regex = new Regex( "<sponsor si=\"(?<sponsorId>[^\"]+)\" o=\"(?<ordine>[^\"]+)\" n=\"(?<nome>[^\"]+)\" ip=\"(?<imagePath>[^\"]+)\" wl=\"(?<websiteLink>[^\"]+)\" d=\"(?<descrizione>[^\"]+)\" />", RegexOptions.IgnoreCase | RegexOptions.Compiled );
+			// Text groups may be empty, as the default constructor makes them; the numeric groups
+			// need at least one character.
+			Regex regex = new Regex( "<sponsor si=\"(?<sponsorId>[^\"]+)\" o=\"(?<ordine>[^\"]+)\" n=\"(?<nome>[^\"]*)\" ip=\"(?<imagePath>[^\"]*)\" wl=\"(?<websiteLink>[^\"]*)\" d=\"(?<descrizione>[^\"]*)\" />", RegexOptions.IgnoreCase | RegexOptions.Compiled );
 			Match match = regex.Match( modelData );
 			// On no match nothing is changed and no error is reported.
 			if( match.Success )
 			{
-				this.descrizione = Convert.ToString( match.Groups[ "descrizione" ] );
-				this.imagePath = Convert.ToString( match.Groups[ "imagePath" ] );
-				this.nome = Convert.ToString( match.Groups[ "nome" ] );
+				this.descrizione = Unescape( Convert.ToString( match.Groups[ "descrizione" ] ) );
+				this.imagePath = Unescape( Convert.ToString( match.Groups[ "imagePath" ] ) );
+				this.nome = Unescape( Convert.ToString( match.Groups[ "nome" ] ) );
 				// Convert.ToInt32 throws FormatException if the matched text is not a number.
 				this.ordine = Convert.ToInt32( match.Groups[ "ordine" ].Value );
-				this.websiteLink = Convert.ToString( match.Groups[ "websiteLink" ] );
+				this.websiteLink = Unescape( Convert.ToString( match.Groups[ "websiteLink" ] ) );
 				this.sponsorID = Convert.ToInt32( match.Groups[ "sponsorId" ].Value );
 			}
+		}
+
+		private static string Escape( string text )
+		{
+			return text.Replace( "&", "&amp;" ).Replace( "\"", "&quot;" ).Replace( "<", "&lt;" ).Replace( ">", "&gt;" );
+		}
+
+		private static string Unescape( string text )
+		{
+			return text.Replace( "&lt;", "<" ).Replace( "&gt;", ">" ).Replace( "&quot;", "\"" ).Replace( "&amp;", "&" );
 		}
 	}
 }
