@@ -23,7 +23,7 @@ namespace pelvibex
 		{
 			// convert string to a byte array
 			byte[] bufferArray;                   
-			// ASCII encoding turns every non-ASCII character into '?', so that text does not
+			// UTF-8 encoding keeps every non-ASCII character, so that text does
 			// round-trip.
 			bufferArray = ConvertStringToBytes(StringToCompress);
 		
@@ -105,7 +105,7 @@ namespace pelvibex
 		{
 			// return a byte array
 			String s = StringToConvert;
-			ASCIIEncoding enc = new ASCIIEncoding();
+			Encoding enc = new UTF8Encoding();
 			byte[] arr = enc.GetBytes(s);
 			return arr;
 		}
@@ -116,7 +116,7 @@ namespace pelvibex
 		public static String ConvertBytesToString(Byte[] BytesToConvert)
 		{
 			// return a regular string
-			ASCIIEncoding asciiEncoding = new ASCIIEncoding();
+			Encoding asciiEncoding = new UTF8Encoding();
 			string js;
 			js = asciiEncoding.GetString(BytesToConvert, 0, BytesToConvert.Length);
 			return js;
