@@ -36,11 +36,13 @@ namespace VelveMex.Providers
                 config.Add("description", "VelveMex MySql Web Event Provider");
             }
 
+            string connectionStringName = config["connectionStringName"];
+
             // Initialize the abstract base class.
             base.Initialize(name, config);
 
             // Initialize connection,
-            ConnectionStringSettings ConnectionStringSettings = ConfigurationManager.ConnectionStrings[config["connectionStringName"]];
+            ConnectionStringSettings ConnectionStringSettings = ConfigurationManager.ConnectionStrings[connectionStringName];
 
             if (ConnectionStringSettings == null || ConnectionStringSettings.ConnectionString.Trim() == "")
             {
@@ -106,7 +108,7 @@ namespace VelveMex.Providers
             try
             {
                 // The event id is stored in its string form.
-                dbCommand.Parameters.Add("?EventId", MySqlDbType.VarChar, 32).Value = raisedEvent.EventID.ToString();
+                dbCommand.Parameters.Add("?EventId", MySqlDbType.VarChar, 36).Value = raisedEvent.EventID.ToString();
                 dbCommand.Parameters.Add("?EventTimeUtc", MySqlDbType.DateTime).Value = raisedEvent.EventTimeUtc;
                 dbCommand.Parameters.Add("?EventTime", MySqlDbType.DateTime).Value = raisedEvent.EventTime;
                 // The runtime type name of the event is recorded as its type.
