@@ -168,6 +168,7 @@ namespace Ixlarix.LorraNor.ClientApplication
 			}
 			catch(Exception)
 			{
+				MessageBox.Show("Si è verificato un problema durante l'invio del messaggio.","LorraNor",MessageBoxButtons.OK,MessageBoxIcon.Warning);
 			}
 		}
 		#endregion
@@ -186,6 +187,15 @@ namespace Ixlarix.LorraNor.ClientApplication
 			if (LorraNorMainWnd.chatPlayers.Contains(userMessageGuid))
 			{
 				LorraNorMainWnd.chatPlayers.Remove(userMessageGuid);	
+			}
+
+			// rimuove gli handler registrati su player e canale
+			ownerPlayer.UserPrivateMessageReceived -= new ChatMessageHandler(ownerPlayer_UserPrivateMessageReceived);
+			// dopo una disconnessione il canale non c'è più
+			if (LorraNorMainWnd.rootChannel != null)
+			{
+				LorraNorMainWnd.rootChannel.PlayerDisconnected -= new PlayerEventHandler(OnPlayerDisconnected);
+				LorraNorMainWnd.rootChannel.PlayerConnected -= new PlayerEventHandler(OnPlayerConnected);
 			}
 		}
 		#endregion
