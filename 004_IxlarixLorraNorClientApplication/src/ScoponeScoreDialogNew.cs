@@ -25,6 +25,8 @@ namespace Ixlarix.LorraNor.ClientApplication
 		List<ScoponeCardSet> estOvestCardSetTaken = new List<ScoponeCardSet>();
 		List<Rectangle> rects = new List<Rectangle>();
 
+		private bool scoresBuilt = false;
+
 		private int SPACE_LABEL = 50;
 		private int CLOSURE_TIME = 20;
 
@@ -137,6 +139,12 @@ namespace Ixlarix.LorraNor.ClientApplication
 
 		protected override void OnPaint(PaintEventArgs e)
 		{
+			if (scoresBuilt)
+			{
+				return;
+			}
+			scoresBuilt = true;
+
 			Bitmap bmp = new Bitmap(this.Width, this.Height, e.Graphics);
 
 			Graphics gr = Graphics.FromImage(bmp);
@@ -155,7 +163,7 @@ namespace Ixlarix.LorraNor.ClientApplication
 
 			CreateLabels(0);
 
-			// Runs on every paint. Entry i of each card-set list is one hand, so the east-west
+			// Runs on the first paint only. Entry i of each card-set list is one hand, so the east-west
 			// list needs at least as many entries as the north-south list.
 			for (int i = 0; i <this.nordSudCardSetTaken.Count; i++)
 			{
