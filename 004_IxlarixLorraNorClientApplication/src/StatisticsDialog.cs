@@ -83,7 +83,7 @@ namespace Ixlarix.LorraNor.ClientApplication
 		}
 		
 		/// <summary>
-		/// A blank or whitespace-only name closes the form without navigating. A null value throws
+		/// A blank or whitespace-only name closes the form without navigating (at once if shown, else at Load). A null value throws
 		/// at Trim.
 		/// </summary>
 		public string Username{
@@ -91,7 +91,8 @@ namespace Ixlarix.LorraNor.ClientApplication
 				this.username = value;
 				if(this.username.Trim() == "")
 				{
-					this.Close();
+					if(this.IsHandleCreated)
+						this.Close();
 					return;
 				}
 				
