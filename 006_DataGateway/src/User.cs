@@ -25,6 +25,7 @@ namespace DataGateway
                 }
             }
         }
+        [ThreadStatic]
         private static MySqlProvider connection;
         private static MySqlProvider Connection
         {
@@ -356,6 +357,7 @@ namespace DataGateway
                 string sql = "Select * from aspnet_users where LCase(username)='" + EscapeSql(username.ToLower()) + "'";
                 MySqlCommand cmd = new MySqlCommand(sql, mySqlConn);
                 mySqlConn.Open();
+                dr.Close();
                 dr = cmd.ExecuteReader();
                 if (dr.HasRows)
                 {
@@ -363,6 +365,8 @@ namespace DataGateway
                 }
                 else
                 {
+                    dr.Close();
+                    mySqlConn.Close();
                     connection_old = ConfigurationSettings.AppSettings["LorraNorOldConnectionString"];
                     mySqlConn = new MySqlConnection(connection_old);
                     sql = "Select * from aspnet_users where LCase(username)='" + EscapeSql(username.ToLower()) + "'";
@@ -414,6 +418,7 @@ namespace DataGateway
                 string sql = "Select * from aspnet_users where LCase(username)='" + EscapeSql(username.ToLower()) + "'";
                 MySqlCommand cmd = new MySqlCommand(sql, mySqlConn);
                 mySqlConn.Open();
+                dr.Close();
                 dr = cmd.ExecuteReader();
                 if (dr.HasRows)
                 {
@@ -424,6 +429,8 @@ namespace DataGateway
                 }
                 else
                 {
+                    dr.Close();
+                    mySqlConn.Close();
                     connection_old = ConfigurationSettings.AppSettings["LorraNorOldConnectionString"];
                     mySqlConn = new MySqlConnection(connection_old);
                     sql = "Select * from aspnet_users where LCase(username)='" + EscapeSql(username.ToLower()) + "'";
@@ -475,6 +482,7 @@ namespace DataGateway
             MySqlDataReader dr = GetDataReader("UserId=" + userId + " and ActivationCode='" + EscapeSql(AC) + "' and AccountStatus=0", "");
             if (dr.HasRows)
             {
+                dr.Close();
                 return true;
             }
 
