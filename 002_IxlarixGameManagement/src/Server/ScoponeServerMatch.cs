@@ -838,6 +838,10 @@ namespace Ixlarix.GameManagement.Server
                 case GameProtocol.CommandNoReasonAbandon:
                     GameProtocolMessageInterpreter.ParseCommandMessageNoReasonAbandon(commandMessage, out playerID);
                     ServerPlayer player101 = (ServerPlayer)PlayersDirectory.GetPlayerById(playerID);
+                    if (player101 == null)
+                    {
+                        break;
+                    }
                     BannedPlayersDirectory.AddPlayer(player101.Username);
                     break;
             }
