@@ -1397,9 +1397,8 @@ namespace Ixlarix.GameManagement.Client
                 #region 3008 - ChatMessage
                 case 3008:
                     player = this.GetPlayerById(documentMessage.SenderId);
-                    // GetPlayerById is used straight away, so the sender must already be present
-                    // in PlayersDirectory.
-                    ChatMessageEventArgs mex = new ChatMessageEventArgs(player.PlayerId, (player.Username), documentMessage.Body);
+                    // A sender unknown to PlayersDirectory is reported with an empty name.
+                    ChatMessageEventArgs mex = new ChatMessageEventArgs(documentMessage.SenderId, player != null ? player.Username : String.Empty, documentMessage.Body);
                     this.OnChatMessageReceived(mex);
                     break;
                 #endregion
