@@ -11,7 +11,7 @@ namespace Ixlarix.GameManagement.Types
     public struct MatchDetails
     {
         public static Regex RegularExpression = new Regex(
-            "<md id=\"(?<id>[^\"]+)\" nm=\"(?<name>[^\"]+)\" dt=\"(?<date>[^\"]+)\" tp=\"(?<type>[^\"]+)\" st=\"(?<setType>[^\"]+)\" pp=\"(?<playerPosition>[^\"]+)\">(?<players>(<pl po=\"[^\"]+\" nm=\"[^\"]+\" />)*)</md>",
+            "<md id=\"(?<id>[^\"]+)\" nm=\"(?<name>[^\"]*)\" dt=\"(?<date>[^\"]+)\" tp=\"(?<type>[^\"]+)\" st=\"(?<setType>[^\"]+)\" pp=\"(?<playerPosition>[^\"]+)\">(?<players>(<pl po=\"[^\"]+\" nm=\"[^\"]+\" />)*)</md>",
             RegexOptions.IgnoreCase | RegexOptions.Compiled);
 
         public int ID;
@@ -30,7 +30,7 @@ namespace Ixlarix.GameManagement.Types
             // Enums are written as their integer values. The date is written as dd/MM/yyyy
             // HH:mm:ss.
             sb.AppendFormat("<md id=\"{0}\" nm=\"{1}\" dt=\"{2}\" tp=\"{3}\" st=\"{4}\" pp=\"{5}\">", this.ID,
-                this.Name, this.Date.ToString("dd/MM/yyyy HH:mm:ss"), (int)this.Type, (int)this.SetType, (int)this.PlayerPosition);
+                this.Name, this.Date.ToString("dd/MM/yyyy HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture), (int)this.Type, (int)this.SetType, (int)this.PlayerPosition);
             for (int i = 0; i < PlayerNames.Length; i++) {
                 // Positions are 1-based: the first name gets po="1".
                 sb.AppendFormat("<pl po=\"{0}\" nm=\"{1}\" />", i + 1, PlayerNames[i]);
@@ -52,9 +52,7 @@ namespace Ixlarix.GameManagement.Types
             if (m.Success) {
                 this.ID = Convert.ToInt32(m.Groups["id"].Value);
                 this.Name = m.Groups["name"].Value;
-                // This is parsed with the current culture, so that culture has to accept the
-                // dd/MM/yyyy form written by Serialize.
-                this.Date = Convert.ToDateTime(m.Groups["date"].Value);
+                this.Date = DateTime.ParseExact(m.Groups["date"].Value, "dd/MM/yyyy HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture);
                 this.Type = (MatchType)Convert.ToInt32(m.Groups["type"].Value);
                 this.SetType = (MatchSetType)Convert.ToInt32(m.Groups["setType"].Value);
                 this.PlayerPosition = (OnTablePosition)Convert.ToInt32(m.Groups["playerPosition"].Value);
