@@ -1,3 +1,4 @@
+using System;
 using System.Collections;
 using Ixlarix.GameManagement.RuleEngine;
 using Ixlarix.GameManagement.Types;
@@ -21,6 +22,25 @@ namespace Ixlarix.GameManagement.Tests
             while (hand.NumberOfCards < 11)
                 hand.AddCard(C(Suit.Picche, CardValue.King));
             return new ApplicatedRule(new Hashtable(), new CardSet(meld), hand, false, new CardSet());
+        }
+
+        private static ApplicatedRule AddTo(Card[] onTable, params Card[] added)
+        {
+            Guid id = Guid.NewGuid();
+            Hashtable table = new Hashtable();
+            table[id] = new CardSet(onTable, id);
+            CardSet hand = new CardSet(added);
+            while (hand.NumberOfCards < 11)
+                hand.AddCard(C(Suit.Picche, CardValue.King));
+            return new ApplicatedRule(table, new CardSet(added), id, hand, false, new CardSet());
+        }
+
+        private static string Values(CardSet set)
+        {
+            string values = "";
+            for (int i = 0; i < set.NumberOfCards; i++)
+                values += (int)set.GetCard(i).CardValue + " ";
+            return values.Trim();
         }
 
         [Fact]
@@ -56,6 +76,31 @@ namespace Ixlarix.GameManagement.Tests
 
             Assert.Equal(BurracoTypeEnum.puro, puro.GetNewCardSet().BurracoType);
             Assert.Equal(BurracoTypeEnum.sporco, sporco.GetNewCardSet().BurracoType);
+        }
+
+        [Fact]
+        public void CardsAddedToAScalaOnTheTableGoInOrder()
+        {
+            Card[] run = { C(Suit.Cuori, CardValue.Four), C(Suit.Cuori, CardValue.Five), C(Suit.Cuori, CardValue.Six) };
+            ApplicatedRule higher = AddTo(run, C(Suit.Cuori, CardValue.Seven), C(Suit.Cuori, CardValue.Eight));
+            // the wild at the high end stands for the seven and stays there
+            ApplicatedRule bothEnds = AddTo(new[] { run[0], run[1], run[2], C(Suit.Fiori, CardValue.Two) },
+                C(Suit.Cuori, CardValue.Eight), C(Suit.Cuori, CardValue.Three));
+
+            Assert.True(higher.IsCorrect());
+            Assert.Equal("4 5 6 7 8", Values(higher.GetNewCardSet()));
+            Assert.True(bothEnds.IsCorrect());
+            Assert.Equal("3 4 5 6 2 8", Values(bothEnds.GetNewCardSet()));
+        }
+
+        [Fact]
+        public void ACardOfAnotherSuitIsRefusedEvenWithAWildAfterIt()
+        {
+            ApplicatedRule rule = AddTo(new[] { C(Suit.Cuori, CardValue.Four), C(Suit.Cuori, CardValue.Five), C(Suit.Cuori, CardValue.Six) },
+                C(Suit.Picche, CardValue.Seven), C(Suit.Fiori, CardValue.Two));
+
+            Assert.False(rule.IsCorrect());
+            Assert.Equal(ErrorCode.SUIT_ERROR, rule.GetErrorCode());
         }
     }
 }

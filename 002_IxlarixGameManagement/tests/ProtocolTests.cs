@@ -172,5 +172,63 @@ namespace Ixlarix.GameManagement.Tests
             Assert.Equal(2, read.NumberOfCards);
             Assert.Equal(pile.GetScore(), read.GetScore());
         }
+
+        /// <summary>
+        /// An observer, or a player taking a seat in a match under way, asks for the table: the
+        /// cards each side took come back as they were, one-digit values and suits included.
+        /// </summary>
+        [Fact]
+        public void AnObserverReadsTheCardsEachSideTookInBothGames()
+        {
+            TressetteCardSet nord = new TressetteCardSet(new TressetteCard[] {
+                new TressetteCard((int)Tressette.Types.Suit.Coppe, (int)Tressette.Types.CardValue.Sette),
+                new TressetteCard((int)Tressette.Types.Suit.Spade, (int)Tressette.Types.CardValue.Tre) });
+            TressetteCardSet est = new TressetteCardSet(new TressetteCard[] { new TressetteCard((int)Tressette.Types.Suit.Denari, (int)Tressette.Types.CardValue.Asso) });
+            IMessage tressette = factory.CreateResponseMessageTressetteGetMatchDetailsForObserver(factory.CreateCommandMessageUpdateMatchForObserver(),
+                new TressetteCardSet(), 0, nord, 0, est, 20, MatchType.FourPlayer, 5, 5, 5, 5, false, false, OnTablePosition.Sud,
+                false, true, false, false, false, false, false, false, true);
+            TressetteCardSet discard, readNord, readEst;
+            int score, stack, cards;
+            bool flag;
+            OnTablePosition inTurn;
+            GameProtocolMessageInterpreter.ParseTressetteDiscardCardSetData(tressette.Body, out discard, out score, out readNord, out score, out readEst, out stack,
+                MatchType.FourPlayer, out cards, out cards, out cards, out cards, out flag, out flag, out inTurn,
+                out flag, out flag, out flag, out flag, out flag, out flag, out flag, out flag, out flag);
+            Assert.Equal(new[] { nord.GetCard(0).ObjectKey, nord.GetCard(1).ObjectKey }, new[] { readNord.GetCard(0).ObjectKey, readNord.GetCard(1).ObjectKey });
+            Assert.Equal(est.GetCard(0).ObjectKey, readEst.GetCard(0).ObjectKey);
+
+            ScoponeCardSet scoponeNord = new ScoponeCardSet(new ScoponeCard[] {
+                new ScoponeCard((int)Scopone.Types.Suit.Bastoni, (int)Scopone.Types.CardValue.Asso),
+                new ScoponeCard((int)Scopone.Types.Suit.Denari, (int)Scopone.Types.CardValue.Dieci) });
+            IMessage scopone = factory.CreateResponseMessageScoponeGetMatchDetailsForObserver(factory.CreateCommandMessageUpdateMatchForObserver(),
+                new ScoponeCardSet(), 0, scoponeNord, 0, new ScoponeCardSet(), 0, MatchType.FourPlayer, 5, 5, 5, 5, false, false, OnTablePosition.Sud,
+                false, true, false, false, false, false, false, false, true);
+            ScoponeCardSet scoponeDiscard, scoponeReadNord, scoponeReadEst;
+            GameProtocolMessageInterpreter.ParseScoponeDiscardCardSetData(scopone.Body, out scoponeDiscard, out score, out scoponeReadNord, out score, out scoponeReadEst, out stack,
+                MatchType.FourPlayer, out cards, out cards, out cards, out cards, out flag, out flag, out inTurn,
+                out flag, out flag, out flag, out flag, out flag, out flag, out flag, out flag, out flag);
+            Assert.Equal(2, scoponeReadNord.NumberOfCards);
+            Assert.Equal(scoponeNord.GetCard(0).ObjectKey, scoponeReadNord.GetCard(0).ObjectKey);
+        }
+
+        /// <summary>
+        /// The sponsors read at the login: a text with quotes or tags, or an empty one, comes back
+        /// as it was sent.
+        /// </summary>
+        [Fact]
+        public void SponsorsWithQuotesOrEmptyTextsReachTheClient()
+        {
+            Sponsor quoted = new Sponsor();
+            quoted.SponsorID = 1;
+            quoted.Nome = "Carte \"Lob\"";
+            quoted.Descrizione = "<b>l'asso</b> & co.";
+            List<Sponsor> read;
+            GameProtocolMessageInterpreter.ParseResponseMessageGetSponsorsList(
+                factory.CreateResponseMessageGetSponsorsList(factory.CreateCommandMessageGetSponsorsList(Guid.NewGuid()), new List<Sponsor> { quoted, new Sponsor() }), out read);
+            Assert.Equal(2, read.Count);
+            Assert.Equal(quoted.Nome, read[0].Nome);
+            Assert.Equal(quoted.Descrizione, read[0].Descrizione);
+            Assert.Equal("", read[0].ImagePath);
+        }
     }
 }

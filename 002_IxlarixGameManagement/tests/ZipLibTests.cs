@@ -11,7 +11,7 @@ namespace Ixlarix.GameManagement.Tests
         public void MatchStepsComeBackFromTheCompressedReply()
         {
             // The server keeps each step compressed and the reply compresses them all once more.
-            string[] models = { "<match id=\"1\" status=\"2\" />", "<match id=\"1\" status=\"3\" />" };
+            string[] models = { "<match id=\"1\" status=\"2\" />", "<match id=\"1\" status=\"3\" />", "<chat text=\"Però, che città!\" />" };
             ArrayList steps = new ArrayList();
             foreach (string model in models)
                 steps.Add(ZipLib.GetCompressedString(model));
