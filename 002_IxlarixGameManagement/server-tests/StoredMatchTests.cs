@@ -127,7 +127,7 @@ namespace Ixlarix.LorraNor.Server.Tests
 
         /// <summary>
         /// A suspended Burraco match (the one game ResumeStoredMatch creates) is taken again from the
-        /// list by the same players in their seats, each with the hand it held.
+        /// list by the same players in their seats, each with the hand it held, and can be left.
         /// </summary>
         [Fact]
         public void AStoredMatchIsResumed()
@@ -149,6 +149,10 @@ namespace Ixlarix.LorraNor.Server.Tests
                 p[1].Expect("seatresult Libero");
                 p[1].Send("substitute");
                 Assert.Equal(dealt[1].Substring(6), p[1].Expect("hand ").Substring(5));
+                p[1].Send("leavetable");
+                // the room sees the seat freed: taken, left, taken again on resuming and left again
+                for (int i = 0; i < 4; i++)
+                    p[0].Expect("seat Azzurra " + Names[1] + " Est");
             });
         }
 
