@@ -476,6 +476,11 @@ namespace Ixlarix.LorraNor.ClientApplication.Tests
                     Form statistics = Application.OpenForms["StatisticsDialog"];
                     Assert.Equal("Le statistiche di " + GameServer.Other, statistics.Text);
                     statistics.Close();
+                    // a player no longer online: the dialog has no name to show, and no error
+                    Call(window, "OnUsersListShowStatistic", null, new UsersListEventArgs(Guid.NewGuid(), "", 0, 70));
+                    statistics = Application.OpenForms["StatisticsDialog"];
+                    if (statistics != null)
+                        statistics.Close();
                 });
             }
         }

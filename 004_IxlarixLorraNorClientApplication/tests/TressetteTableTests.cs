@@ -221,6 +221,10 @@ namespace Ixlarix.LorraNor.ClientApplication.Tests
 				});
 				Assert.Equal(int.Parse(score[1]), Ui.Field<int>(box, "nsSetPointsLabel"));
 				Assert.Equal(int.Parse(score[2]), Ui.Field<int>(box, "eoSetPointsLabel"));
+				// painted again, as when it is moved, the dialog keeps the boxes it has
+				int boxes = Ui.Field<Panel>(scoreDialog, "scores").Controls.Count;
+				scoreDialog.Refresh();
+				Assert.Equal(boxes, Ui.Field<Panel>(scoreDialog, "scores").Controls.Count);
 			});
 		}
 	}
