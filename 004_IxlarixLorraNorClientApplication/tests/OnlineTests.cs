@@ -58,7 +58,7 @@ namespace Ixlarix.LorraNor.ClientApplication.Tests
     }
 
     /// <summary>
-    /// Issue 12: the main window against the game server program, one test per job.
+    /// The main window against the game server program, one test per job.
     /// </summary>
     public class OnlineTests : IClassFixture<GameServer>
     {
@@ -189,7 +189,7 @@ namespace Ixlarix.LorraNor.ClientApplication.Tests
         }
 
         [Fact]
-        public void Job1_LoginRefusedThenMemberGetsIn()
+        public void LoginRefusedThenMemberGetsIn()
         {
             Ui.Run(ui =>
             {
@@ -211,7 +211,7 @@ namespace Ixlarix.LorraNor.ClientApplication.Tests
         }
 
         [Fact]
-        public void Job1_FreeUserGetsInToTheFreeRooms()
+        public void FreeUserGetsInToTheFreeRooms()
         {
             // the trial is kept by this machine's serial, which the client sends after the password
             // (its first network card's address, the server's "disk-cpu" with no cpu part)
@@ -236,7 +236,7 @@ namespace Ixlarix.LorraNor.ClientApplication.Tests
         }
 
         [Fact]
-        public void Job2_AfterLoginUsersRoomsTablesAndMenus()
+        public void AfterLoginUsersRoomsTablesAndMenus()
         {
             using (Host other = Other(game))
             {
@@ -258,7 +258,7 @@ namespace Ixlarix.LorraNor.ClientApplication.Tests
         }
 
         [Fact]
-        public void Job3_JoinAnotherRoomAndLeaveIt()
+        public void JoinAnotherRoomAndLeaveIt()
         {
             using (Host other = Other(game))
             {
@@ -287,7 +287,7 @@ namespace Ixlarix.LorraNor.ClientApplication.Tests
         }
 
         [Fact]
-        public void Job3_JoiningARoomShowsThePlayersAndTablesOfEachRoom()
+        public void JoiningARoomShowsThePlayersAndTablesOfEachRoom()
         {
             using (Host other = Other(game))
             {
@@ -309,7 +309,7 @@ namespace Ixlarix.LorraNor.ClientApplication.Tests
         }
 
         [Fact]
-        public void Job3_TablesCreatedAndTakenInABurstShowTheirSeats()
+        public void TablesCreatedAndTakenInABurstShowTheirSeats()
         {
             using (Host other = Other(game))
             {
@@ -334,7 +334,7 @@ namespace Ixlarix.LorraNor.ClientApplication.Tests
         }
 
         [Fact]
-        public void Job4_LobbyChatSentReceivedAndSaved()
+        public void LobbyChatSentReceivedAndSaved()
         {
             using (Host other = Other(game))
             {
@@ -389,7 +389,7 @@ namespace Ixlarix.LorraNor.ClientApplication.Tests
         }
 
         [Fact]
-        public void Job6_PersonalStatusFromTheFileMenuAndTheTray()
+        public void PersonalStatusFromTheFileMenuAndTheTray()
         {
             // 002 carries no personal status to the lobby (ClientPlayer.ChangeStatus sets it here
             // only), but the match of the table the user is at carries it to its players
@@ -414,7 +414,7 @@ namespace Ixlarix.LorraNor.ClientApplication.Tests
         }
 
         [Fact]
-        public void Job5_PrivateMessageAndTrill()
+        public void PrivateMessageAndTrill()
         {
             using (Host other = Other(game))
             {
@@ -434,7 +434,7 @@ namespace Ixlarix.LorraNor.ClientApplication.Tests
         }
 
         [Fact]
-        public void Job7_ProfileFavouritesBlackListAndStatistics()
+        public void ProfileFavouritesBlackListAndStatistics()
         {
             const string carlo = "LobCarlo";
             Db.AddMember(carlo, GameServer.Password, 1);
@@ -486,7 +486,7 @@ namespace Ixlarix.LorraNor.ClientApplication.Tests
         }
 
         [Fact]
-        public void Job8_ServerClosingClearsTheWindow()
+        public void ServerClosingClearsTheWindow()
         {
             ServerHost own = new ServerHost();
             try

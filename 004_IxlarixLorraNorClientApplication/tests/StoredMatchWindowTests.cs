@@ -13,7 +13,7 @@ using Xunit;
 namespace Ixlarix.LorraNor.ClientApplication.Tests
 {
     /// <summary>
-    /// Issue 14 in the main window: suspended matches listed and resumed, the match lost with the
+    /// In the main window: suspended matches listed and resumed, the match lost with the
     /// connection offered at the next login, a table's poll answered, the site's pages of the
     /// played matches. The other players are ClientHost processes.
     /// </summary>

@@ -100,7 +100,7 @@ namespace Ixlarix.LorraNor.ClientApplication.Tests
     }
 
     /// <summary>
-    /// Issue 23: the players left allow a substitute, and the window's user, not at the table
+    /// The players left allow a substitute, and the window's user, not at the table
     /// before, takes the freed seat: the table window shows the hand the server kept for it, and
     /// play goes on with a card from that hand.
     /// </summary>

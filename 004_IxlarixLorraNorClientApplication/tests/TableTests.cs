@@ -37,7 +37,7 @@ namespace Ixlarix.LorraNor.ClientApplication.Tests
     }
 
     /// <summary>
-    /// Issue 13: tables created, seats taken, a match observed and a Burraco hand played from the
+    /// Tables created, seats taken, a match observed and a Burraco hand played from the
     /// main window and its table window, the other player a ClientHost.
     /// </summary>
     public class TableTests : IClassFixture<TableServer>

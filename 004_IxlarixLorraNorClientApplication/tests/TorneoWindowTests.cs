@@ -12,7 +12,7 @@ using Xunit;
 namespace Ixlarix.LorraNor.ClientApplication.Tests
 {
     /// <summary>
-    /// Issue 15 in the window: a tournament made through FenbeBex (server-tests/Tournament.cs),
+    /// In the window: a tournament made through FenbeBex (server-tests/Tournament.cs),
     /// its round started by the administrator from "Gestisci torneo", the players called to their
     /// seats and the standings in the "Classifica" tab; the other players are ClientHost processes.
     /// </summary>
@@ -172,7 +172,7 @@ namespace Ixlarix.LorraNor.ClientApplication.Tests
         }
 
         /// <summary>
-        /// Issue 22: the round's time closes the match at the window user's table with the hand
+        /// The round's time closes the match at the window user's table with the hand
         /// under way; the score dialog shows the score the match ended with and the round's
         /// victory points, and the window stays open.
         /// </summary>

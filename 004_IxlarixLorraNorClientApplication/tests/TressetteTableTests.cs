@@ -18,7 +18,7 @@ using ScoponeDiscardRule = Ixlarix.GameManagement.Scopone.RuleEngine.ScoponeDisc
 namespace Ixlarix.LorraNor.ClientApplication.Tests
 {
 	/// <summary>
-	/// Issue 13: a hand of Tressette and of Scopone, one player in the table window of the main
+	/// A hand of Tressette and of Scopone, one player in the table window of the main
 	/// window, the other a ClientHost process, against the server program.
 	/// </summary>
 	public class TressetteTableTests : IClassFixture<GameServer>
