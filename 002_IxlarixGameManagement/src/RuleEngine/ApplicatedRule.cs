@@ -766,9 +766,11 @@ namespace Ixlarix.GameManagement.RuleEngine
 					while (index < otherCardsList.Count && ! found)
 					{
 						Card testedCard		= (Card)otherCardsList[index];
-						// Cards below the current minimum are reversed so that they are inserted
-						// descending, each one next to the scala's low end. When the scala's
-						// minimum is an ace, no card counts as lower.
+						// Sort puts the cards high to low (Card.CompareTo). The ones above the
+						// current minimum, before the first lower card, are reversed so that they
+						// go in ascending at the scala's top; the lower ones stay descending, each
+						// next to its low end. When the scala's minimum is an ace, no card counts
+						// as lower.
 						if (IsLessThen(testedCard.CardValue, minValue))
 						{
 							found				= true;

@@ -766,9 +766,10 @@ namespace Ixlarix.GameManagement.Tressette.RuleEngine
 				//e inserisco le varie carte se tgutto combacia
 				if (result)
 				{
-					// Cards below the scala minimum are reversed so they are inserted downward
-					// from the minimum; higher cards stay ascending. For a scala starting at 5,
-					// adding 3,4,8 gives 4,3,8.
+					// Sort puts the cards high to low (Card.CompareTo); the ones above the scala's
+					// minimum are reversed so they go in ascending at its top, and the lower ones
+					// stay descending from the minimum. For a scala starting at 5, adding 3,4,8
+					// gives 8,4,3.
 					otherCardsList.Sort();
 					bool found = false;
 					int i = 0;
