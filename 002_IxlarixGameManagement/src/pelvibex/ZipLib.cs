@@ -116,9 +116,9 @@ namespace pelvibex
 		public static String ConvertBytesToString(Byte[] BytesToConvert)
 		{
 			// return a regular string
-			Encoding asciiEncoding = new UTF8Encoding();
+			Encoding enc = new UTF8Encoding();
 			string js;
-			js = asciiEncoding.GetString(BytesToConvert, 0, BytesToConvert.Length);
+			js = enc.GetString(BytesToConvert, 0, BytesToConvert.Length);
 			return js;
 		}
 		#endregion
