@@ -3343,7 +3343,8 @@ namespace Ixlarix.GameManagement
             {
                 if (cardsSetMatch.Success)
                 {
-                    TressetteCardSet cs = new TressetteCardSet();
+                    // The parsed values go straight into the caller's set.
+                    TressetteCardSet cs = cardsOnTable;
 
                     string csId = cardsSetMatch.Groups["id"].Value;
                     if (csId != null)
@@ -3415,12 +3416,6 @@ namespace Ixlarix.GameManagement
 
                     cs.ListOfPlayingCards = new ArrayList(cards);
 
-                    cardsOnTable.CardSetId = cs.CardSetId;
-                    cardsOnTable.IsOnPlayingTable = cs.IsOnPlayingTable;
-                    cardsOnTable.IsTris = cs.IsTris;
-                    cardsOnTable.Score = cs.Score;
-                    cardsOnTable.BurracoType = cs.BurracoType;
-                    cardsOnTable.ListOfPlayingCards = cs.ListOfPlayingCards;
                 }
             }
         }
@@ -3444,7 +3439,8 @@ namespace Ixlarix.GameManagement
             {
                 if (cardsSetMatch.Success)
                 {
-                    ScoponeCardSet cs = new ScoponeCardSet();
+                    // The parsed values go straight into the caller's set.
+                    ScoponeCardSet cs = cardsOnTable;
 
                     string csId = cardsSetMatch.Groups["id"].Value;
                     if (csId != null)
@@ -3517,12 +3513,6 @@ namespace Ixlarix.GameManagement
 
                     cs.ListOfPlayingCards = new ArrayList(cards);
 
-                    cardsOnTable.CardSetId = cs.CardSetId;
-                    cardsOnTable.IsOnPlayingTable = cs.IsOnPlayingTable;
-                    cardsOnTable.IsTris = cs.IsTris;
-                    cardsOnTable.Score = cs.Score;
-                    cardsOnTable.BurracoType = cs.BurracoType;
-                    cardsOnTable.ListOfPlayingCards = cs.ListOfPlayingCards;
                 }
             }
         }
