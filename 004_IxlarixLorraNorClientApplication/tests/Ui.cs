@@ -75,11 +75,9 @@ namespace Ixlarix.LorraNor.ClientApplication.Tests
             return Registry.CurrentUser.GetValue(@"Software\LorraNor.it\LorraNor\" + name);
         }
 
-        static bool programFiles;
-
         /// <summary>
         /// SoundManager plays Sounds\*.wav, ChatPanel and the score dialogs read Themes\*.xsl beside
-        /// the program, here the test runner: the folders are copied there before the first window,
+        /// the program, here the test runner: the folders missing there are copied before a window,
         /// and those made here are removed when the tests' domain unloads.
         /// </summary>
         static void CopyProgramFiles()
@@ -103,11 +101,7 @@ namespace Ixlarix.LorraNor.ClientApplication.Tests
         /// </summary>
         public static void Run(Action<Ui> body)
         {
-            if (!programFiles)
-            {
-                programFiles = true;
-                CopyProgramFiles();
-            }
+            CopyProgramFiles();
             Exception failure = null;
             ManualResetEvent done = new ManualResetEvent(false);
             lock (bodies)
