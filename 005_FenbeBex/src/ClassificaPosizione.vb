@@ -114,7 +114,7 @@ Public Class ClassificaPosizione
         Try
             _ds = _mysqlConnection.GetDS(sql)
         Catch ex As Exception
-            Return _ds
+            Throw
         End Try
         Return _ds
     End Function
@@ -135,7 +135,7 @@ Public Class ClassificaPosizione
         Try
             _ds = _mysqlConnection.GetDS(sql)
         Catch ex As Exception
-            Return Items
+            Throw
         End Try
         If _ds.Tables(0).Rows.Count > 0 Then
             For tempRandomID = 0 To _ds.Tables(0).Rows.Count - 1
@@ -172,7 +172,7 @@ Public Class ClassificaPosizione
         Try
             _ds = _mysqlConnection.GetDS(sql)
         Catch ex As Exception
-            Return _ClassificaPosizione
+            Throw
         End Try
         If _ds.Tables(0).Rows.Count > 0 Then
             Dim dr As DataRow = _ds.Tables(0).Rows(0)
@@ -250,7 +250,7 @@ Public Class ClassificaPosizione
         Try
             ret = _mysqlConnection.ExecuteSQL(sql)
         Catch ex As Exception
-            Return ret
+            Throw
         End Try
         Return ret
     End Function
