@@ -165,7 +165,7 @@ Public Class Coppia
             Return objColl
         End Try
 
-        If mydatatable.Rows.Count > 0 Then
+        If mydatatable IsNot Nothing AndAlso mydatatable.Rows.Count > 0 Then
             For CurrErr = 0 To mydatatable.Rows.Count - 1 Step 1
                 With mydatatable.Rows(CurrErr)
                     obj = New Coppia
@@ -293,7 +293,7 @@ Public Class Coppia
         StrSQL += "TurnoID=" & m_TurnoID & " "
         StrSQL += "where CoppiaID=" & m_CoppiaID
         Try
-            mydb.ExecuteSQL(StrSQL)
+            Return mydb.ExecuteSQL(StrSQL)
         Catch ex As Exception
             Return 0
         End Try
@@ -311,6 +311,7 @@ Public Class Coppia
         Catch ex As Exception
             Return CurrErr
         End Try
+        Return CurrErr
 
     End Function
     Public Shared Function DeleteByTorneo(ByVal PID As Integer) As Integer
@@ -324,6 +325,7 @@ Public Class Coppia
         Catch ex As Exception
             Return CurrErr
         End Try
+        Return CurrErr
 
     End Function
     Public Shared Function NumeraCoppie(ByVal PTorneoID As Integer, ByVal PCoppiaNumerazione As Integer, Optional ByVal Crescente As Boolean = False) As Integer
@@ -343,6 +345,7 @@ Public Class Coppia
         Catch ex As Exception
             Return CurrErr
         End Try
+        Return CurrErr
 
     End Function
 
