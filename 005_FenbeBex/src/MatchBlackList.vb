@@ -96,7 +96,7 @@ Public Shared Function GetDS(Optional ByVal FilterString As String = "", Optiona
      Try
          ds = ndc.GetDS(sSQL)
      Catch ex As Exception
-         Return ds
+         Throw
      End Try
      Return ds
  End Function
@@ -123,7 +123,7 @@ Public Shared Function GetDS(Optional ByVal FilterString As String = "", Optiona
      Try
          ds = ndc.GetDS(sSQL)
      Catch ex As Exception
-         Return items
+         Throw
      End Try
 
      For idx = 0 To ds.Tables(0).Rows.Count - 1
@@ -198,7 +198,7 @@ Public Shared Function GetDS(Optional ByVal FilterString As String = "", Optiona
          res = ndc.InsertSQL(sSQL)
          m_MatchBlackListID = res
      Catch ex As Exception
-         Return res
+         Throw
      End Try
      Return res
  End Function
@@ -219,7 +219,7 @@ Public Shared Function GetDS(Optional ByVal FilterString As String = "", Optiona
      Try
          res = ndc.ExecuteSQL(sSQL)
      Catch ex As Exception
-         Return res
+         Throw
      End Try
      Return res
  End Function
@@ -260,7 +260,7 @@ Public Shared Function GetDS(Optional ByVal FilterString As String = "", Optiona
      Try
          ds = ndc.GetDS(sSQL)
      Catch ex As Exception
-         Return True
+         Return False
      End Try
 
      If ds.Tables.Count > 0 Then
@@ -281,7 +281,7 @@ Public Shared Function GetDS(Optional ByVal FilterString As String = "", Optiona
      Try
          ds = ndc.GetDS(sSQL)
      Catch ex As Exception
-         Return True
+         Return False
      End Try
 
      If ds.Tables.Count > 0 Then
@@ -311,7 +311,7 @@ Public Shared Function GetDS(Optional ByVal FilterString As String = "", Optiona
      Try
          ds = ndc.GetDS(sSQL)
      Catch ex As Exception
-         Return True
+         Return False
      End Try
 
      If ds.Tables.Count > 0 Then
@@ -330,7 +330,7 @@ Public Shared Function GetDS(Optional ByVal FilterString As String = "", Optiona
      Try
          ds = ndc.GetDS(sSQL)
      Catch ex As Exception
-         Return True
+         Return False
      End Try
 
      If ds.Tables.Count > 0 Then
