@@ -172,6 +172,7 @@ Public Class Partecipante
             newItem.m_PartecipanteID = IIf("" & myRow.Item("PartecipanteID") = "", 0, myRow.Item("PartecipanteID"))
             newItem.m_TorneoID = IIf("" & myRow.Item("TorneoID") = "", 0, myRow.Item("TorneoID"))
             newItem.m_AssociatoID = IIf("" & myRow.Item("AssociatoID") = "", 0, myRow.Item("AssociatoID"))
+            newItem.m_Username = "" & myRow.Item("Username")
             newItem.m_SocioProposto = "" & myRow.Item("SocioProposto")
             newItem.m_Punteggio = IIf("" & myRow.Item("Punteggio") = "", 0, myRow.Item("Punteggio"))
             newItem.m_Risultato = IIf("" & myRow.Item("Risultato") = "", 0, myRow.Item("Risultato"))
@@ -297,6 +298,7 @@ Public Class Partecipante
         Catch ex As Exception
             Return _Result
         End Try
+        Return _Result
     End Function
 
     Public Shared Function UpdateScores_old(ByVal PPartecipanteID As Integer, ByVal PPunteggio As Integer, ByVal PRisultato As Integer) As Integer
@@ -313,6 +315,7 @@ Public Class Partecipante
         Catch ex As Exception
             Return _Result
         End Try
+        Return _Result
     End Function
 
     Shared Function Delete(ByVal PID As Integer) As Integer
@@ -325,6 +328,7 @@ Public Class Partecipante
         Catch ex As Exception
             Return _Result
         End Try
+        Return _RetValue
     End Function
 
     Public Function Delete() As Integer
@@ -337,6 +341,7 @@ Public Class Partecipante
         Catch ex As Exception
             Return _Result
         End Try
+        Return _RetValue
     End Function
 
     Public Function Delete(ByVal _TorneoID As Integer, ByVal _AssociatoID As Integer) As Integer
@@ -349,6 +354,7 @@ Public Class Partecipante
         Catch ex As Exception
             Return _Result
         End Try
+        Return _RetValue
     End Function
 
     Shared Function DeleteByTorneo(ByVal PTorneoID As Integer) As Integer
@@ -361,6 +367,7 @@ Public Class Partecipante
         Catch ex As Exception
             Return _Result
         End Try
+        Return _RetValue
     End Function
 
     Public Shared Function UpdateScores(ByVal PPartecipanteID As Integer, ByVal PTorneoID As Integer) As Integer
@@ -387,6 +394,7 @@ Public Class Partecipante
                 _Risultato = _Dt.Tables(0).Rows(0).Item("Risultato")
             End If
         Catch ex As Exception
+            Return _Result
         End Try
         _sSQL = "Update TblTorneoPartecipante set "
         _sSQL &= "Punteggio=" & _Punteggio & ","
@@ -397,6 +405,7 @@ Public Class Partecipante
         Catch ex As Exception
             Return _Result
         End Try
+        Return _Result
     End Function
 
 
