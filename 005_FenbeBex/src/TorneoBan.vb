@@ -38,7 +38,7 @@ Public Class TorneoBan
 			Ris = DB.GetDS(SQLSTring)
 			return ris
 		Catch ex as exception
-			Return Ris
+			Throw
 		end try
 	End Function
 	Public Shared Function GetItems( optional byval FilterString as string="" , optional byval SortString as string="") as Collection(Of TorneoBan)
@@ -60,7 +60,7 @@ Public Class TorneoBan
 		Try
 		Ris2 = DB.GetDS(SQLSTring)
 		Catch ex as exception
-			Return ris
+			Throw
 		end try
 		
 		For rowsAffacted = 0 To Ris2.Tables(0).Rows.count - 1
@@ -83,9 +83,11 @@ Public Class TorneoBan
 		Try
 		Ris2 = DB.GetDS(SQLSTring)
 		Catch ex as exception
-			Return ris
+			Throw
 		end try
+		If Ris2.Tables(0).Rows.Count > 0 Then
 		Ris=FillClass(Ris2.Tables(0).Rows(0))
+		End If
 		Return ris
 	End Function
 	Public Shared Function FillClass(byval RowToFill as DataRow) as TorneoBan
@@ -125,7 +127,7 @@ Public Class TorneoBan
 		Try
 			Ris=db.ExecuteSQL(SQLString)
 		Catch ex as exception
-			Return Ris
+			Throw
 		End Try
 		Return Ris
 	End Function
@@ -137,7 +139,7 @@ Public Class TorneoBan
 		Try
 			rowsaffected=db.ExecuteSQL(SQLString)
 		Catch ex as exception
-			Return rowsaffected
+			Throw
 		End Try
 		return rowsaffected
 	End Function
