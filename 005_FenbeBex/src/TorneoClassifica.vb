@@ -856,8 +856,8 @@ Assegna:
 
     ''' <summary>
     ''' Pairs participants at random for round PTurnoID, avoiding partnerships stored in any
-    ''' round of this tournament, and saves each pair. Needs an even participant count: with one
-    ''' left both indices are always 0 and the draw loop cannot end.
+    ''' round of this tournament, and saves each pair. With an odd participant count the last
+    ''' one left is not paired.
     ''' </summary>
     Public Shared Function CalcolaCoppieUCT(ByVal PTorneoID As Integer, ByVal PTurnoID As Integer) As Collection(Of Coppia)
         Dim dsPartner As New DataSet()
@@ -867,7 +867,7 @@ Assegna:
         Dim nuovacoppia As New Coppia
         Dim result As New Collection(Of Coppia)
         Dim tentativi As Integer = 0
-        While Partecipanti.Count > 0 And tentativi < 100
+        While Partecipanti.Count > 1 And tentativi < 100
             ' tentativi is reset for every pair, so the outer loop stops only when a single
             ' pair's search has used 100 tries.
             tentativi = 0
@@ -887,12 +887,10 @@ Assegna:
             While Righe.Length > 0 And tentativi < 100
                 ' Steps ix2 forward, skipping ix1 and wrapping to 0, until a new partnership
                 ' is found or 100 tries pass. The pair is saved even when the tries run out.
-                ix2 = ix2 + 1
+                ix2 = (ix2 + 1) Mod Partecipanti.Count
                 While ix2 = ix1
-                    ix2 = ix2 + 1
+                    ix2 = (ix2 + 1) Mod Partecipanti.Count
                 End While
-                If ix2 >= Partecipanti.Count Then : ix2 = 0
-                End If
 
                 rifQ = "( partecipante1ID=" & Partecipanti.Item(ix1).PartecipanteID & " and partecipante2ID=" & Partecipanti.Item(ix2).PartecipanteID & ") or "
                 rifQ &= "( partecipante1ID=" & Partecipanti.Item(ix2).PartecipanteID & " and partecipante2ID=" & Partecipanti.Item(ix1).PartecipanteID & ")  "
@@ -922,7 +920,7 @@ Assegna:
         If tentativi >= 100 Then
             ' Once the tries run out, the rest are paired first with last in score order with
             ' no history check: A, B, C, D by Punteggio give A-D and B-C.
-            While Partecipanti.Count > 0
+            While Partecipanti.Count > 1
                 nuovacoppia = New Coppia
                 With nuovacoppia
                     .Partecipante1ID = Partecipanti.Item(0).PartecipanteID
@@ -956,9 +954,9 @@ Assegna:
         Dim Coppie As New Collection(Of Coppia)
         Coppie = CalcolaCoppieUCT(TorneoID, TurnoID)
         Dim NumCoppieDispari As Boolean = Coppie.Count Mod 2 = 0 = False
-        ' Here the value is also the number of tables built: 7 pairs give 4, 5 pairs give 2,
-        ' because halves round to even.
-        Dim NumCalcoloSfide As Integer = Coppie.Count / 2
+        ' Here the value is also the number of tables built: 7 pairs give 3, 5 pairs give 2,
+        ' because integer division drops the half.
+        Dim NumCalcoloSfide As Integer = Coppie.Count \ 2
         Dim coppieSXTavolo As New ArrayList(NumCalcoloSfide)
         Dim coppieDXTavolo As New ArrayList(NumCalcoloSfide)
 

@@ -1,6 +1,7 @@
 Imports System.Collections.ObjectModel
 Imports System.Globalization
 Imports System.Threading
+Imports System.Threading.Tasks
 Imports MySql.Data.MySqlClient
 
 ' Sfida keeps one shared scoring view (dvPunti) that every loaded match filters: the test classes
@@ -134,6 +135,16 @@ Public Class TournamentRoundsTests
         TorneoTurnoClassifica.ArchiviaTorneo(torneoID)
         Dim best As DataTable = TorneoTurnoClassifica.GetBestTurni("TorneoID=" & torneoID, 3, "Punteggio")
         Assert.Equal(New Integer() {12, 15, 15}, best.Rows.Cast(Of DataRow)().Select(Function(r) CInt(r("Punteggio"))))
+
+        ' Six players, or seven with one left unpaired, make three pairs: one table, and the third
+        ' pair waits for the next round.
+        For Each players As Integer In New Integer() {6, 7}
+            Dim oddID As Integer = NewTorneo(players, 0)
+            AddTurno(oddID, 1, Turno.Tipo.UNOCONNTROTUTTI)
+            Assert.True(Task.Run(Sub() TorneoClassifica.DefinisciTurnoUNOCONTROTUTTI(oddID, 1)).Wait(TimeSpan.FromSeconds(30)))
+            Assert.Equal(3, Coppia.GetItems("TorneoID=" & oddID & " and TurnoID=1").Count)
+            Assert.Single(Tables(oddID, 1))
+        Next
     End Sub
 
     <Fact>
