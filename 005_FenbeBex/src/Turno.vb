@@ -482,6 +482,7 @@ Public Class Turno
         Catch ex As Exception
             Return intResult
         End Try
+        Return intResult
 
     End Function
 
@@ -519,6 +520,7 @@ Public Class Turno
         Catch ex As Exception
             Return intResult
         End Try
+        Return intResult
 
     End Function
 
