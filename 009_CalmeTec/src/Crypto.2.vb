@@ -26,7 +26,7 @@ Public Class Crypto
 
     Private Function EncryptString(ByVal Value As String) As String
         Dim strReturnValue As String = ""
-        Dim Buffer() As Byte = ASCIIEncoding.ASCII.GetBytes(Value)
+        Dim Buffer() As Byte = Encoding.UTF8.GetBytes(Value)
 
 
         SetKey(m_Provider)
@@ -52,7 +52,7 @@ Public Class Crypto
 
         Dim DESDecrypter As ICryptoTransform = DES.CreateDecryptor
         Dim Buffer() As Byte = DESDecrypter.TransformFinalBlock(strByte, 0, strByte.Length)
-        Return System.Text.ASCIIEncoding.ASCII.GetString(Buffer)
+        Return System.Text.Encoding.UTF8.GetString(Buffer)
     End Function
 
 
