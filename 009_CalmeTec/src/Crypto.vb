@@ -175,9 +175,14 @@ Public Class Crypto
         Dim plainTextBytes As Byte() = New Byte(cipherTextBytes.Length) {}
 
         ' Start decrypting.
-        Dim decryptedByteCount As Integer = cryptoStream.Read(plainTextBytes, _
-          0, _
-          plainTextBytes.Length)
+        Dim decryptedByteCount As Integer = 0
+        Dim bytesRead As Integer
+        Do
+            bytesRead = cryptoStream.Read(plainTextBytes, _
+              decryptedByteCount, _
+              plainTextBytes.Length - decryptedByteCount)
+            decryptedByteCount += bytesRead
+        Loop While bytesRead > 0
 
         ' Close both streams.
         memoryStream.Close()
