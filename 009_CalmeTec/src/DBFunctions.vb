@@ -76,9 +76,10 @@ Public Class DBFunctions
             ' already gives 1.
             GetEta = DateDiff(DateInterval.Year, CDate(DataNascita), Now)
             Try
-                ' The first six characters must be "dd/mm/". A 29/02 birthday in a non-leap year
-                ' fails CDate, and the uncorrected year difference is returned.
-                If CDate((DataNascita.Substring(0, 6) & Now.Year)) >= CDate(Now.ToShortDateString) Then
+                ' A 29/02 birthday in a non-leap year cannot be built for the current year, and the
+                ' uncorrected year difference is returned.
+                Dim Nascita As Date = CDate(DataNascita)
+                If New Date(Now.Year, Nascita.Month, Nascita.Day) > Now.Date Then
                     GetEta -= 1
                 End If
             Catch ex As Exception

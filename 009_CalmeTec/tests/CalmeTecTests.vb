@@ -26,6 +26,7 @@ Public Class CalmeTecTests
     Public Sub GetEtaCountsCompletedYears()
         Dim birthday As Date = Today.AddYears(-30)
         Assert.Equal(30, DBFunctions.GetEta(birthday.AddDays(-1).ToString("dd/MM/yyyy")))
+        Assert.Equal(30, DBFunctions.GetEta(birthday.ToString("dd/MM/yyyy")))
         Assert.Equal(29, DBFunctions.GetEta(birthday.AddDays(1).ToString("dd/MM/yyyy")))
         Assert.Equal(0, DBFunctions.GetEta("not a date"))
     End Sub
