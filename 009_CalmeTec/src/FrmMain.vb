@@ -85,7 +85,7 @@ Public Class FrmMain
     ''' </summary>
     ''' <remarks></remarks>
     Private Sub LvwEvents_DoubleClick(ByVal sender As Object, ByVal e As System.EventArgs) Handles LvwEvents.DoubleClick
-        If LvwEvents.SelectedItems Is Nothing Then Exit Sub
+        If LvwEvents.SelectedItems.Count = 0 Then Exit Sub
         'Call property window
         clEvent.CallProperty(LvwEvents.SelectedItems(0))
     End Sub 'LvwEvents_DoubleClick
