@@ -48,12 +48,17 @@ Public Class FrmNew
         If cboNM.SelectedItem Is Nothing Then
             Exit Sub
         End If
+        Dim myMachine As String = clEvent.MachineName
         clEvent.MachineName = cboNM.SelectedItem
         clEvent.PopolaCboLog(cboLog)
+        clEvent.MachineName = myMachine
     End Sub
 
     Private Sub txtDominio_Validated(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles txtDominio.Validated
+        Dim myNWName As String = clEvent.NetWorkName
+        clEvent.NetWorkName = txtDominio.Text
         clEvent.PopolaCboMachineName(cboNM)
+        clEvent.NetWorkName = myNWName
     End Sub
 
 End Class
