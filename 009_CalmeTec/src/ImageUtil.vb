@@ -50,66 +50,68 @@ Public Class ImageUtil
         ' The source file stays open until origImg is disposed, so resizedFilename must be a
         ' different path.
         origImg = New Bitmap(filename)
+        Try
+            eWidth = maxWidth
+            eHeight = maxHeight
 
-        eWidth = maxWidth
-        eHeight = maxHeight
+            ' compute the expected aspect ratio
+            Dim aratio As Double = origImg.Width / origImg.Height
 
-        ' compute the expected aspect ratio
-        Dim aratio As Double = origImg.Width / origImg.Height
+            ' if the original width is greater than the height, 
+            ' don't let the height ask for more space than is
+            ' available proportionally
+            If (origImg.Width > origImg.Height) Then
+                ' Only one bound is applied: the width for landscape images, the height otherwise. An
+                ' 800x600 image in a 200x200 box becomes 200x150. A 1000x900 image in a 100x50 box
+                ' becomes 100x90, which is taller than maxHeight. Smaller images are scaled up.
+                eHeight = eWidth / aratio
+            Else
+                ' there is more available height in this
+                ' rectangle, so don't let the width ask for
+                ' more space than is available proportionally
+                eWidth = eHeight * aratio
+            End If
 
-        ' if the original width is greater than the height, 
-        ' don't let the height ask for more space than is
-        ' available proportionally
-        If (origImg.Width > origImg.Height) Then
-            ' Only one bound is applied: the width for landscape images, the height otherwise. An
-            ' 800x600 image in a 200x200 box becomes 200x150. A 1000x900 image in a 100x50 box
-            ' becomes 100x90, which is taller than maxHeight. Smaller images are scaled up.
-            eHeight = eWidth / aratio
-        Else
-            ' there is more available height in this
-            ' rectangle, so don't let the width ask for
-            ' more space than is available proportionally
-            eWidth = eHeight * aratio
-        End If
+            resizedWidth = eWidth
+            resizedHeight = eHeight
 
-        resizedWidth = eWidth
-        resizedHeight = eHeight
+            ' A side that rounds to 0 makes the Bitmap constructor throw.
+            resizedImg = New Bitmap(CType(resizedWidth, Integer), _
+                             CType(resizedHeight, Integer), _
+                             Imaging.PixelFormat.Format24bppRgb)
 
-        ' A side that rounds to 0 makes the Bitmap constructor throw.
-        resizedImg = New Bitmap(CType(resizedWidth, Integer), _
-                         CType(resizedHeight, Integer), _
-                         Imaging.PixelFormat.Format24bppRgb)
+            brushBack = New SolidBrush(Color.White)
 
-        brushBack = New SolidBrush(Color.White)
+            tgtRectangle = New Rectangle(0, 0, CType(resizedWidth, Integer), _
+                                               CType(resizedHeight, Integer))
 
-        tgtRectangle = New Rectangle(0, 0, CType(resizedWidth, Integer), _
-                                           CType(resizedHeight, Integer))
+            gfxResized = Graphics.FromImage(resizedImg)
 
-        gfxResized = Graphics.FromImage(resizedImg)
+            gfxResized.InterpolationMode = Drawing2D.InterpolationMode.HighQualityBicubic
 
-        gfxResized.InterpolationMode = Drawing2D.InterpolationMode.HighQualityBicubic
+            ' fill the bounding rectangle with 
+            ' a white rectangle, so if the proportions
+            ' of the original image required that the pic
+            ' be shorter than the bounding box, the image will 
+            ' appear centered/middled vertically in the space
+            gfxResized.FillRectangle(brushBack, tgtRectangle)
+            ' tgtRectangle matches the bitmap size, so the picture covers the white fill completely.
+            gfxResized.DrawImage(origImg, tgtRectangle)
 
-        ' fill the bounding rectangle with 
-        ' a white rectangle, so if the proportions
-        ' of the original image required that the pic
-        ' be shorter than the bounding box, the image will 
-        ' appear centered/middled vertically in the space
-        gfxResized.FillRectangle(brushBack, tgtRectangle)
-        ' tgtRectangle matches the bitmap size, so the picture covers the white fill completely.
-        gfxResized.DrawImage(origImg, tgtRectangle)
+            ' we need to set JPEG quality as high as we
+            ' can to avoid subsequent JPEG compression
+            imageCodecInfo = GetEncoderInfo("image/jpeg")
+            encoderParams = New EncoderParameters(1)
+            encoderParams.Param(0) = New EncoderParameter(Encoder.Quality, JPEG_QUALITY)
 
-        ' we need to set JPEG quality as high as we
-        ' can to avoid subsequent JPEG compression
-        imageCodecInfo = GetEncoderInfo("image/jpeg")
-        encoderParams = New EncoderParameters(1)
-        encoderParams.Param(0) = New EncoderParameter(Encoder.Quality, JPEG_QUALITY)
+            resizedImg.Save(resizedFilename, imageCodecInfo, encoderParams)
 
-        resizedImg.Save(resizedFilename, imageCodecInfo, encoderParams)
-
-        brushBack.Dispose()
-        gfxResized.Dispose()
-        origImg.Dispose()
-        resizedImg.Dispose()
+        Finally
+            If brushBack IsNot Nothing Then brushBack.Dispose()
+            If gfxResized IsNot Nothing Then gfxResized.Dispose()
+            origImg.Dispose()
+            If resizedImg IsNot Nothing Then resizedImg.Dispose()
+        End Try
 
     End Sub
 
@@ -133,6 +135,7 @@ Public Class ImageUtil
             height = origImg.Height
             width = origImg.Width
             origImg.Save(memStream, format)
+            origImg.Dispose()
             Return memStream
         End If
 
@@ -150,6 +153,8 @@ Public Class ImageUtil
         End If
 
         resizedImg.Save(memStream, format)
+        If resizedImg IsNot origImg Then resizedImg.Dispose()
+        origImg.Dispose()
 
         Return memStream
     End Function
@@ -165,12 +170,14 @@ Public Class ImageUtil
         ' differ.
         orig = Image.FromFile(filename)
 
-        cropped = Crop(orig, width, height, AnchorPosition.Middle)
+        Try
+            cropped = Crop(orig, width, height, AnchorPosition.Middle)
 
-        cropped.Save(resizedFilename, ImageFormat.Jpeg)
-
-        orig.Dispose()
-        cropped.Dispose()
+            cropped.Save(resizedFilename, ImageFormat.Jpeg)
+        Finally
+            orig.Dispose()
+            If cropped IsNot Nothing Then cropped.Dispose()
+        End Try
     End Sub
 
     ''' <summary>
@@ -229,7 +236,7 @@ Public Class ImageUtil
         Dim grPhoto As Graphics = Graphics.FromImage(bmPhoto)
         grPhoto.InterpolationMode = InterpolationMode.HighQualityBicubic
         ' This strokes only a one-pixel outline. The scaled photo then covers the full canvas.
-        grPhoto.DrawRectangle(New Pen(Color.White), 0, 0, Width, Height)
+        grPhoto.DrawRectangle(Pens.White, 0, 0, Width, Height)
 
         grPhoto.DrawImage(imgPhoto, _
         New RectangleF(CSng(destX), CSng(destY), CSng(destWidth), CSng(destHeight)), _
@@ -255,6 +262,7 @@ Public Class ImageUtil
             ' Load the mask as a regular Bitmap from a file
             backBitmap = New Bitmap(targetFile)
         Catch ex As Exception
+            If frontBitmap IsNot Nothing Then frontBitmap.Dispose()
             Return
         End Try
 
