@@ -40,7 +40,7 @@ Public Class cListView
 
 		For i As Integer = 0 To DS.tables(0).rows.count-1
 
-			Line = DS.tables(0).Rows(i).Item(ArrSource(0))
+			Line = "" & DS.tables(0).Rows(i).Item(ArrSource(0))
 			Grid.Items.Add(Line)
 			' When HideIID is true, the row must have an "iId" column. Its value is kept in the
 			' item's Tag.
@@ -128,7 +128,8 @@ Public Class ListViewItemComparer
 		Catch Ex as Exception
 		End Try	
 
-		' Equal values never return 0. They give -1 when ascending and 1 when descending.
+		' Equal values return 0.
+		If val1 = val2 Then Return 0
 		If M_ASC Then
 			If val1 > val2 Then Return 1
 			Return - 1
