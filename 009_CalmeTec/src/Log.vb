@@ -150,6 +150,10 @@ Public Class Log
             End If
         End If
 
+        If Not Active Then
+            Return Nothing
+        End If
+
         If Not Directory.Exists(LogPath) Then
             Directory.CreateDirectory(LogPath)
         End If
@@ -224,6 +228,10 @@ Public Class Log
                 If CreateLog() Is Nothing Then
                     lnRetVal = -1
                 End If
+            End If
+
+            If Not Active Then
+                Return 0
             End If
 
             ' Example: RoutineName "Save" and EventDescription "ok" give "<date> <time> - Nome

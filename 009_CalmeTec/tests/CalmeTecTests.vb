@@ -76,6 +76,11 @@ Public Class CalmeTecTests
         Assert.Equal(0, clLog.WriteLog("Save", "ok"))
         Dim text As String = IO.File.ReadAllText(Directory.GetFiles(folder)(0))
         Assert.Contains("Nome Routine: Save -  - Evento : ok", text)
+
+        ' A log turned off in its settings writes nothing.
+        Dim off As String = SettingsFile("<LogSettings><Active>False</Active><LogPath>" & folder & "-off</LogPath></LogSettings>")
+        Assert.Equal(0, New Log(off).WriteLog("Save", "ok"))
+        Assert.False(Directory.Exists(folder & "-off"))
     End Sub
 
     <Fact>
