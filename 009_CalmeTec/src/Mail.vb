@@ -156,9 +156,9 @@ Public Class Mail
         Dim mail As New MailMessage(EmailFrom.Trim, EmailTo.Trim)
         mail.BodyEncoding = System.Text.Encoding.GetEncoding("iso-8859-1")
 
-        ' The plain-text alternative carries fixed text, not EmailBody. Body itself is never set,
+        ' The plain-text alternative carries EmailBody as well. Body itself is never set,
         ' so the content travels only in the two views.
-        Dim plainView As AlternateView = AlternateView.CreateAlternateViewFromString("LorraNor", Nothing, MediaTypeNames.Text.Plain)
+        Dim plainView As AlternateView = AlternateView.CreateAlternateViewFromString(EmailBody.ToString, Nothing, MediaTypeNames.Text.Plain)
         plainView.TransferEncoding = System.Net.Mime.TransferEncoding.QuotedPrintable
         mail.AlternateViews.Add(plainView)
 
@@ -213,14 +213,17 @@ Public Class Mail
         mailClient.Host = m_EmailServer
 
         If UserDefaultCredentials = False Then
-            ' The third argument is the credential's domain, filled here with the server name.
-            mailClient.Credentials = New System.Net.NetworkCredential(EmailFrom, Password, EmailServer.ToString)
+            ' The credential carries no domain, so the user name is sent as given.
+            mailClient.Credentials = New System.Net.NetworkCredential(EmailFrom, Password)
         End If
 
-        mailClient.Send(mail)
-
-        ' Dispose releases the attachment streams opened above.
-        mail.Dispose()
+        Try
+            mailClient.Send(mail)
+        Finally
+            ' Dispose releases the attachment streams opened above.
+            mail.Dispose()
+            mailClient.Dispose()
+        End Try
 
     End Function
 
