@@ -128,6 +128,7 @@ Public Class MySQLConnection
         End If
 
         StrSQL = "Server=" & Me.DBServer & ";Database=" & Me.DBName & ";Uid=" & Me.Username & ";Pwd=" & Me.Password & ";Charset=utf8;Pooling=false;"
+        If Me.Port.Trim <> "" Then StrSQL &= "Port=" & Me.Port.Trim & ";"
 
         Conn = New MySql.Data.MySqlClient.MySqlConnection(StrSQL)
         Conn.ConnectionString = StrSQL
@@ -147,7 +148,12 @@ Public Class MySQLConnection
         cmd.Connection = GetConn()
         cmd.CommandText = StrSQL
         da.SelectCommand = cmd
-        da.Fill(ds)
+        Try
+            da.Fill(ds)
+        Catch
+            If cmd.Connection IsNot Nothing Then cmd.Connection.Close()
+            Throw
+        End Try
 
         GetDS = ds
 
@@ -191,6 +197,7 @@ Public Class MySQLConnection
 
         Catch ex As Exception
             ExecuteString = ""
+            If cmd.Connection IsNot Nothing Then cmd.Connection.Close()
         End Try
     End Function
 
@@ -212,6 +219,7 @@ Public Class MySQLConnection
             End Try
         Catch ex As Exception
             ExecuteSQL = IIf(Err.Number > 0, -1 * Err.Number, Err.Number)
+            If cmd.Connection IsNot Nothing Then cmd.Connection.Close()
         End Try
     End Function
 
@@ -232,6 +240,7 @@ Public Class MySQLConnection
 
         Catch ex As Exception
             ExecuteScalar = IIf(Err.Number > 0, Err.Number * -1, Err.Number)
+            If cmd.Connection IsNot Nothing Then cmd.Connection.Close()
         End Try
     End Function
 
@@ -263,6 +272,7 @@ Public Class MySQLConnection
 
         Catch ex As Exception
             InsertDS = Err.Number
+            If cmd.Connection IsNot Nothing Then cmd.Connection.Close()
         End Try
     End Function
 
@@ -285,6 +295,7 @@ Public Class MySQLConnection
 
         Catch ex As Exception
             InsertSQL = IIf(Err.Number > 0, -1 * Err.Number, Err.Number)
+            If cmd.Connection IsNot Nothing Then cmd.Connection.Close()
 
             clLog.WriteLog("SqlServerConnection.InsertSQL", "", ex.Message & vbCrLf & StrSQL & vbCrLf)
         End Try
