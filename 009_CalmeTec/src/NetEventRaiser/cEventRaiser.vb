@@ -135,43 +135,44 @@ Public Class cEventRaiser
 	Public Sub RaiseEv()
 
 		' The source is registered first if missing, then one entry is written.
-		Dim eventLog As New System.Diagnostics.EventLog
+		Using eventLog As New System.Diagnostics.EventLog
 
-			'log che dovr欜ssere creato
-		With eventLog
-
-
-			' The source must be registered under this same log; writing through a source bound to
-			' another log throws.
-			.Log = Log 'nome del FILE!!! NON del LOG (deve essere uno fra "Application", "System", e "Security", a meno che non esista un file di log personalizzato perso creato)!
-
-			'Macchina sulla quale scrivere l弖va nel log
-			.MachineName = MachineName
+				'log che dovr欜ssere creato
+			With eventLog
 
 
-			' controlla che la stringa specificata che rappresenta il nome dell不pplicazione o
-			'dell弖ngresso nella categoria di registro sul computer tramite cui術no scritti gli eventi 
-			'esiste prima scrittura nel log
+				' The source must be registered under this same log; writing through a source bound to
+				' another log throws.
+				.Log = Log 'nome del FILE!!! NON del LOG (deve essere uno fra "Application", "System", e "Security", a meno che non esista un file di log personalizzato perso creato)!
 
-			If (eventLog.SourceExists(SourceName, MachineName) = False) Then
+				'Macchina sulla quale scrivere l弖va nel log
+				.MachineName = MachineName
 
-				'Crea nuovo log 
-				Dim Ev2Log As New cEventObject
-				' InserNewLog registers the source and also writes its own "Creazione Log" entry,
-				' so a first call can add that entry before this message.
-				Ev2Log.MachineName = MachineName
-				Ev2Log.SourceName = SourceName
-				Ev2Log.Log = Log
-				Ev2Log.InserNewLog()
 
-			End If
+				' controlla che la stringa specificata che rappresenta il nome dell不pplicazione o
+				'dell弖ngresso nella categoria di registro sul computer tramite cui術no scritti gli eventi 
+				'esiste prima scrittura nel log
 
-			'SourceName dell不pplicazione in cui si desidera memorizzare la riga di evento
-			.Source = SourceName
-			'Routine di Scrittura 
-			.WriteEntry(MessageString, TypeEvent)
+				If (eventLog.SourceExists(SourceName, MachineName) = False) Then
 
-		End With
+					'Crea nuovo log 
+					Dim Ev2Log As New cEventObject
+					' InserNewLog registers the source and also writes its own "Creazione Log" entry,
+					' so a first call can add that entry before this message.
+					Ev2Log.MachineName = MachineName
+					Ev2Log.SourceName = SourceName
+					Ev2Log.Log = Log
+					Ev2Log.InserNewLog()
+
+				End If
+
+				'SourceName dell不pplicazione in cui si desidera memorizzare la riga di evento
+				.Source = SourceName
+				'Routine di Scrittura 
+				.WriteEntry(MessageString, TypeEvent)
+
+			End With
+		End Using
 
 
 	End Sub
