@@ -16,12 +16,18 @@ Public Class cRegStg
         Dim RegItem As New Collection
         Dim Chiave As Int32
 
-        Dim RegEntry As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("SoftWare").OpenSubKey(Company).OpenSubKey(Product)
+        Using SoftKey As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("SoftWare")
+            Using CompKey As Microsoft.Win32.RegistryKey = SoftKey.OpenSubKey(Company)
+                Using RegEntry As Microsoft.Win32.RegistryKey = CompKey.OpenSubKey(Product)
 
-        Dim RegistrySubItem() As String = RegEntry.GetValueNames
-        For Chiave = 0 To RegistrySubItem.Length - 1
-            RegItem.Add(RegEntry.GetValue(RegistrySubItem(Chiave), ""), RegistrySubItem(Chiave), Nothing, Nothing)
-        Next
+                    Dim RegistrySubItem() As String = RegEntry.GetValueNames
+                    For Chiave = 0 To RegistrySubItem.Length - 1
+                        RegItem.Add(RegEntry.GetValue(RegistrySubItem(Chiave), ""), RegistrySubItem(Chiave), Nothing, Nothing)
+                    Next
+
+                End Using
+            End Using
+        End Using
 
         Return RegItem
 
@@ -43,9 +49,15 @@ Public Class cRegStg
             SubProd = SubProd & "\" & SubKey
         End If
 
-        Dim RegEntry As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("SoftWare").OpenSubKey(Company).OpenSubKey(SubProd)
+        Using SoftKey As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("SoftWare")
+            Using CompKey As Microsoft.Win32.RegistryKey = SoftKey.OpenSubKey(Company)
+                Using RegEntry As Microsoft.Win32.RegistryKey = CompKey.OpenSubKey(SubProd)
 
-        Return CStr(RegEntry.GetValue(KeyName, ""))
+                    Return CStr(RegEntry.GetValue(KeyName, ""))
+
+                End Using
+            End Using
+        End Using
 
     End Function
 
@@ -70,9 +82,15 @@ Public Class cRegStg
             SubProd = SubProd & "\" & SubKey
         End If
 
-        Dim regentry As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("SoftWare", True).OpenSubKey(Company, True).OpenSubKey(SubProd, True)
+        Using SoftKey As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("SoftWare", True)
+            Using CompKey As Microsoft.Win32.RegistryKey = SoftKey.OpenSubKey(Company, True)
+                Using regentry As Microsoft.Win32.RegistryKey = CompKey.OpenSubKey(SubProd, True)
 
-        regentry.SetValue(KeyName, KeyValue)
+                    regentry.SetValue(KeyName, KeyValue)
+
+                End Using
+            End Using
+        End Using
 
     End Sub
 
