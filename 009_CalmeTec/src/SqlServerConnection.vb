@@ -226,6 +226,8 @@ Public Class SqlServerConnection
             ExecuteSQL = 0
         Catch ex As Exception
             ExecuteSQL = IIf(Err.Number > 0, -1 * Err.Number, Err.Number)
+        Finally
+            If Not cmd.Connection Is Nothing Then cmd.Connection.Close()
         End Try
     End Function
 
@@ -239,6 +241,8 @@ Public Class SqlServerConnection
             cmd.Connection.Close()
         Catch ex As Exception
             ExecuteScalar = IIf(Err.Number > 0, Err.Number * -1, Err.Number)
+        Finally
+            If Not cmd.Connection Is Nothing Then cmd.Connection.Close()
         End Try
     End Function
 
@@ -256,6 +260,8 @@ Public Class SqlServerConnection
             da.Update(ds, TableName)
         Catch ex As Exception
             InsertDS = Err.Number
+        Finally
+            If Not cmd.Connection Is Nothing Then cmd.Connection.Close()
         End Try
     End Function
 
@@ -272,6 +278,8 @@ Public Class SqlServerConnection
             InsertSQL = IIf(Err.Number > 0, -1 * Err.Number, Err.Number)
 
             clLog.WriteLog("SqlServerConnection.InsertSQL", "", ex.Message & vbCrLf & StrSQL & vbCrLf)
+        Finally
+            If Not cmd.Connection Is Nothing Then cmd.Connection.Close()
         End Try
     End Function
 End Class
