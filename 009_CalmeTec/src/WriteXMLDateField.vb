@@ -18,13 +18,21 @@ Public Class WriteXMLDateField
 
     Public Overrides Sub WriteStartElement(ByVal prefix As String, ByVal localName As String, ByVal ns As String)
         MyBase.WriteStartElement(prefix, localName, ns)
-        If (0 = String.Compare(m_watchElement, localName)) Then
-            onWatch = True
-        End If
+        onWatch = (0 = String.Compare(m_watchElement, localName))
+    End Sub
+
+    Public Overrides Sub WriteEndElement()
+        onWatch = False
+        MyBase.WriteEndElement()
+    End Sub
+
+    Public Overrides Sub WriteFullEndElement()
+        onWatch = False
+        MyBase.WriteFullEndElement()
     End Sub
 
     Public Overrides Sub WriteString(ByVal text As String)
-        If onWatch Then
+        If onWatch AndAlso Me.WriteState <> System.Xml.WriteState.Attribute Then
             Try
                 text = DateTime.Parse(text).ToString("dd/MM/yyyy")
             Catch e As Exception
