@@ -13,6 +13,7 @@ Public Class cEventManager
         If (OwnerForm Is Nothing) Then
 			'Mostra modale
 			fbrma.ShowDialog()
+			fbrma.Dispose()
 
         Else
 			'Visualizza dentro una Mdi
