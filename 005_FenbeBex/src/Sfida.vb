@@ -413,6 +413,7 @@ Public Class Sfida
         Catch objException As Exception
             Return i
         End Try
+        Return i
     End Function
     ''' <summary>
     ''' A pair number of -1 means the other pair has no opponent. It wins 14 to 0 and the results
