@@ -72,13 +72,13 @@ Public Class DBFunctions
         If Not IsDate(DataNascita) Then
             GetEta = 0
         Else
+            Dim Nascita As Date = CDate(DataNascita)
             ' DateDiff by year counts only calendar-year boundaries, so 31/12/2000 to 01/01/2001
             ' already gives 1.
-            GetEta = DateDiff(DateInterval.Year, CDate(DataNascita), Now)
+            GetEta = DateDiff(DateInterval.Year, Nascita, Now)
             Try
                 ' A 29/02 birthday in a non-leap year cannot be built for the current year, and the
                 ' uncorrected year difference is returned.
-                Dim Nascita As Date = CDate(DataNascita)
                 If New Date(Now.Year, Nascita.Month, Nascita.Day) > Now.Date Then
                     GetEta -= 1
                 End If
