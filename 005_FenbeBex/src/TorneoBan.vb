@@ -86,7 +86,7 @@ Public Class TorneoBan
 			Throw
 		end try
 		If Ris2.Tables(0).Rows.Count > 0 Then
-		Ris=FillClass(Ris2.Tables(0).Rows(0))
+			Ris=FillClass(Ris2.Tables(0).Rows(0))
 		End If
 		Return ris
 	End Function
