@@ -83,7 +83,7 @@ static class Program
             return;
         }
         // a user who logged in while this one did is in the list, and is not announced again
-        foreach (IPlayer player in container.GetPlayers())
+        foreach (IPlayer player in Online())
         {
             Hook(player.PlayerId);
             if (player.PlayerId != endPoint.ID)
@@ -556,10 +556,23 @@ static class Program
         Say("tables " + string.Join(",", list.ToArray()));
     }
 
+    // The directory's list is live: the dispatch thread adds a user who logs in meanwhile, so it
+    // is copied under the lock its writers take.
+    static IPlayer[] Online()
+    {
+        PlayersCollection players = container.GetPlayers();
+        lock (players.SyncRoot)
+        {
+            IPlayer[] online = new IPlayer[players.Count];
+            players.GetPlayers().CopyTo(online, 0);
+            return online;
+        }
+    }
+
     static void Users()
     {
         List<Guid> ids = new List<Guid>();
-        foreach (IPlayer player in container.GetPlayers())
+        foreach (IPlayer player in Online())
             ids.Add(player.PlayerId);
         container.QueryPlayerProfiles(ids);
         List<string> users = new List<string>();
