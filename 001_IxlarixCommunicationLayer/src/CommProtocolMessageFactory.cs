@@ -273,7 +273,7 @@ namespace Ixlarix.CommunicationLayer
         {
             IMessage message = new Message(MessageTypes.Command, (int)CommandMessageIds.M_LeavedPartita);
 
-            message.Body = string.Format("<un>{0}</un>", Username);
+            message.Body = string.Format("<un>{0}</un>", Escape(Username));
 
             return message;
         }
@@ -313,7 +313,7 @@ namespace Ixlarix.CommunicationLayer
 
             foreach (IUser user in users)
             {
-            	usersInXML.AppendFormat("<usr id=\"{0}\" ia={2} iho={3} r={4}>{1}</usr>", user.UserId.ToString("N"), user.Username, user.IsAdmin, user.IsHiddenObserver, (int)user.Role);
+            	usersInXML.AppendFormat("<usr id=\"{0}\" ia={2} iho={3} r={4}>{1}</usr>", user.UserId.ToString("N"), Escape(user.Username), user.IsAdmin, user.IsHiddenObserver, (int)user.Role);
             }
             
             message.CorrelationId = sourceMessage.MessageId;
@@ -850,6 +850,14 @@ namespace Ixlarix.CommunicationLayer
 
         #region Format methods
         /// <summary>
+        /// Writes a user name as element text, so that markup in the name stays text.
+        /// </summary>
+        private static string Escape(string text)
+        {
+            return text == null ? null : text.Replace("&", "&amp;").Replace("<", "&lt;").Replace(">", "&gt;");
+        }
+
+        /// <summary>
 		/// Formats message body for a user object.
 		/// </summary>
 		/// <param name="userId">User identifier.</param>
@@ -862,7 +870,7 @@ namespace Ixlarix.CommunicationLayer
 			StringBuilder body = new StringBuilder();
 			
         	body.AppendFormat("<id>{0}</id>", userId.ToString("N"));
-        	body.AppendFormat("<un>{0}</un>", username);
+        	body.AppendFormat("<un>{0}</un>", Escape(username));
             body.AppendFormat("<ia>{0}</ia>", isAdmin);
         	body.AppendFormat("<iho>{0}</iho>", isHiddenObserver);
 			
@@ -882,7 +890,7 @@ namespace Ixlarix.CommunicationLayer
 			StringBuilder body = new StringBuilder();
 			
 			body.AppendFormat("<id>{0}</id>", userId.ToString("N"));
-			body.AppendFormat("<un>{0}</un>", username);
+			body.AppendFormat("<un>{0}</un>", Escape(username));
 			body.AppendFormat("<ia>{0}</ia>", isAdmin);
 			body.AppendFormat("<iho>{0}</iho>", isHiddenObserver);
 			body.AppendFormat("<ro>{0}</ro>", (int) role);
@@ -901,7 +909,7 @@ namespace Ixlarix.CommunicationLayer
 			StringBuilder body = new StringBuilder();
 			
         	body.AppendFormat("<id>{0}</id>", userId.ToString("N"));
-        	body.AppendFormat("<un>{0}</un>", username);
+        	body.AppendFormat("<un>{0}</un>", Escape(username));
 			
 			return body.ToString();
 		}
@@ -918,7 +926,7 @@ namespace Ixlarix.CommunicationLayer
 			StringBuilder body = new StringBuilder();
 
 			body.AppendFormat("<id>{0}</id>", userId.ToString("N"));
-			body.AppendFormat("<un>{0}</un>", username);
+			body.AppendFormat("<un>{0}</un>", Escape(username));
 			body.AppendFormat("<pw>{0}</pw>", password);
 
 			return body.ToString();
@@ -937,7 +945,7 @@ namespace Ixlarix.CommunicationLayer
 			StringBuilder body = new StringBuilder();
 
 			body.AppendFormat("<id>{0}</id>", userId.ToString("N"));
-			body.AppendFormat("<un>{0}</un>", username);
+			body.AppendFormat("<un>{0}</un>", Escape(username));
 			body.AppendFormat("<ia>{0}</ia>", isAdmin);
 			body.AppendFormat("<iho>{0}</iho>", isHiddenObserver);
 			body.AppendFormat("<meta>{0}</meta>", userMetadata);
@@ -996,7 +1004,7 @@ namespace Ixlarix.CommunicationLayer
         {
             IMessage message = new Message(MessageTypes.Command, (int)CommandMessageIds.M_SendStatusTorneoAndStart);
 
-            message.Body = string.Format("<un>{0}</un>", username);
+            message.Body = string.Format("<un>{0}</un>", Escape(username));
             
             if (start)
                 message.Body += string.Format("<start>{0}</start>", 1);
@@ -1035,7 +1043,7 @@ namespace Ixlarix.CommunicationLayer
         {
             IMessage message = new Message(MessageTypes.Command, (int)CommandMessageIds.TorneoEliminaAssenti);
 
-            message.Body = string.Format("<un>{0}</un>", username);
+            message.Body = string.Format("<un>{0}</un>", Escape(username));
             message.Body += string.Format("<torneoid>{0}</torneoid>", torneoID);
 
             if (start)

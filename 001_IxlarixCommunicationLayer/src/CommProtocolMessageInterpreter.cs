@@ -620,7 +620,7 @@ namespace Ixlarix.CommunicationLayer
                 {
                     Guid userId = new Guid(m.Groups["userId"].Value);
 
-                    string username = m.Groups["userName"].Value;
+                    string username = Unescape(m.Groups["userName"].Value);
 
                     bool isAdmin = Convert.ToBoolean(m.Groups["isAdmin"].Value);
 
@@ -1540,6 +1540,14 @@ namespace Ixlarix.CommunicationLayer
             }
         }
 
+        /// <summary>
+        /// Reads back a user name that the message factory wrote as element text.
+        /// </summary>
+        static string Unescape(string text)
+        {
+            return text.Replace("&lt;", "<").Replace("&gt;", ">").Replace("&amp;", "&");
+        }
+
         static void ParseUsername(string body, out string Username)
         {
             Username = string.Empty;
@@ -1548,7 +1556,7 @@ namespace Ixlarix.CommunicationLayer
 
             if (mUsername.Success)
             {
-                Username = mUsername.Groups["username"].Value;
+                Username = Unescape(mUsername.Groups["username"].Value);
             }
         }
 
@@ -1664,7 +1672,7 @@ namespace Ixlarix.CommunicationLayer
 
             if (mUsername.Success)
             {
-                username = mUsername.Groups["username"].Value;
+                username = Unescape(mUsername.Groups["username"].Value);
             }
 
             if (mIsAdmin.Success)
@@ -1709,7 +1717,7 @@ namespace Ixlarix.CommunicationLayer
 
             if (mUsername.Success)
             {
-                username = mUsername.Groups["username"].Value;
+                username = Unescape(mUsername.Groups["username"].Value);
             }
 
             if (mIsAdmin.Success)
@@ -1745,7 +1753,7 @@ namespace Ixlarix.CommunicationLayer
 
             if (mUsername.Success)
             {
-                username = mUsername.Groups["username"].Value;
+                username = Unescape(mUsername.Groups["username"].Value);
             }
 
             if (mPassword.Success)
@@ -1788,7 +1796,7 @@ namespace Ixlarix.CommunicationLayer
 
             if (mUsername.Success)
             {
-                username = mUsername.Groups["username"].Value;
+                username = Unescape(mUsername.Groups["username"].Value);
             }
 
             if (mMetadata.Success)

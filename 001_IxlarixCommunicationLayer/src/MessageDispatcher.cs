@@ -80,9 +80,11 @@ namespace Ixlarix.CommunicationLayer
             MessageDispatcher.Instance.incomingMessages.Clear();
             MessageDispatcher.Instance.incomingResponseMessages.Clear();
 
+            // A second Initialize first unhooks the endpoint of the first, so each message is
+            // queued once.
+            if (MessageDispatcher.Instance.endPoint != null)
+                MessageDispatcher.Instance.endPoint.MessageReceived -= OnMessageReceived;
             MessageDispatcher.Instance.endPoint = endPoint;
-            // Calling Initialize twice adds this handler twice, and each message is then queued
-            // twice.
             MessageDispatcher.Instance.endPoint.MessageReceived += new MessageEventHandler(OnMessageReceived);
             // Must be set before the threads start, or each worker sees false and exits at once.
             MessageDispatcher.Instance.dispatchMessages = true;
@@ -105,6 +107,8 @@ namespace Ixlarix.CommunicationLayer
             MessageDispatcher.Instance.incomingMessages.Clear();
             MessageDispatcher.Instance.incomingResponseMessages.Clear();
 
+            if (MessageDispatcher.Instance.endPoint != null)
+                MessageDispatcher.Instance.endPoint.MessageReceived -= OnMessageReceived;
             MessageDispatcher.Instance.endPoint = endPoint;
             MessageDispatcher.Instance.endPoint.MessageReceived += new MessageEventHandler(OnMessageReceived);
             MessageDispatcher.Instance.dispatchMessages = true;
@@ -307,10 +311,9 @@ namespace Ixlarix.CommunicationLayer
                 throw new ArgumentNullException();
             }
 
-            // send message
-            Monitor.Enter(MessageDispatcher.Instance.endPoint);
-            MessageDispatcher.Instance.endPoint.SendMessage(message);
-            Monitor.Exit(MessageDispatcher.Instance.endPoint);
+            // send message; the lock is released even when the endpoint throws
+            lock (MessageDispatcher.Instance.endPoint)
+                MessageDispatcher.Instance.endPoint.SendMessage(message);
         }
 
         /// <summary>
