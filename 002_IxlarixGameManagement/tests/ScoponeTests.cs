@@ -94,6 +94,39 @@ namespace Ixlarix.GameManagement.Tests
             Assert.Null(table.MatchChannel.GetScoponeMatchById(table.Match.MatchId));
         }
 
+        [Fact]
+        public void TheChannelCreatesTheGameAskedForAndDestroysItsMatch()
+        {
+            Table table = new Table();
+            Guid created = table.MatchChannel.CreateMatch("Tavolo 2", MatchType.FourPlayer, MatchSetType.UnSet, false, GameIdType.Scopone);
+            Assert.False(((ScoponeServerMatch)table.MatchChannel.GetScoponeMatchById(created)).AllowObservers);
+            Assert.Null(table.MatchChannel.GetMatchById(created));
+
+            table.MatchChannel.DestroyMatch(table.Match.MatchId);
+            Assert.Null(table.MatchChannel.GetScoponeMatchById(table.Match.MatchId));
+            Assert.Equal(0, table.Match.NumberOfUsers);
+        }
+
+        /// <summary>The order of the cards still to draw, in a Burraco match, goes to an admin only.</summary>
+        [Fact]
+        public void TheCardStackGoesToAnAdminOnly()
+        {
+            ServerChannel channel = new ServerChannel(Guid.NewGuid(), "Burraco");
+            new ServerMatchChannel(channel, null);
+            Guid matchId = channel.CreateSession("Tavolo", new GameProtocolMessageFactory().FormatMatchMetadata(MatchType.FourPlayer, MatchSetType.UnSet,
+                true, -1, 0, 0, 120, 120, 120, 120, 0, GameIdType.Burraco));
+            ServerPlayer player = new ServerPlayer(Guid.NewGuid(), "Nord" + Guid.NewGuid().ToString("N"));
+            PlayersDirectory.AddPlayer(player);
+            foreach (bool admin in new[] { false, true })
+            {
+                player.IsAdmin = admin;
+                IMessage ask = new GameProtocolMessageFactory().CreateCommandMessageGetAllCardStack();
+                ask.SenderId = player.PlayerId;
+                ((ServerSession)channel.GetSessionById(matchId)).EnqueueMessage(ask);
+                lock (sent.Messages) Assert.Equal(admin, sent.Messages.Any(m => m.CorrelationId == ask.MessageId));
+            }
+        }
+
         [Theory]
         [InlineData("5C 2S 3B", "5D", "5D 5C", "2S 3B", 0)]       // a card of equal value before a sum
         [InlineData("1S 2B 4C 9C", "7D", "1S 2B 4C 7D", "9C", 0)] // a sum of three

@@ -323,7 +323,7 @@ namespace Ixlarix.GameManagement.Gateways
             }
             catch (MySqlException ) // Its a db issue
             {
-                
+                throw;
             }
             finally
             {

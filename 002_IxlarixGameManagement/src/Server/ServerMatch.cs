@@ -1159,8 +1159,12 @@ namespace Ixlarix.GameManagement.Server
                         }
                         break;
                     case GameProtocolMessageCodes.COMMAND_MESSAGE_GET_ALL_CARDSTACK:
-                        responseMessage = this.messageFactory.CreateResponseMessageGetAllCardStack(commandMessage, this.playingCardStack);
-                        this.session.SendMessage(responseMessage);
+                        // The order of the cards still to draw goes to an admin only.
+                        IPlayer cardStackRequester = this.GetPlayerById(commandMessage.SenderId);
+                        if (cardStackRequester != null && cardStackRequester.IsAdmin) {
+                            responseMessage = this.messageFactory.CreateResponseMessageGetAllCardStack(commandMessage, this.playingCardStack);
+                            this.session.SendMessage(responseMessage);
+                        }
                         break;
 					case GameProtocolMessageCodes.COMMAND_MESSAGE_GET_MATCH_STEPS:
 						responseMessage = this.messageFactory.CreateResponseMessageGetMatchSteps(commandMessage, this.MatchSteps);

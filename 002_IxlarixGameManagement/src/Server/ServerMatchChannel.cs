@@ -141,7 +141,7 @@ namespace Ixlarix.GameManagement.Server
     {
       //CREAZIONE TAVOLI !!!
       
-      if (!this.matches.ContainsMatch(e.MatchId))
+      if (!this.matches.ContainsMatch(e.MatchId) && !this.tressetteMatches.ContainsMatch(e.MatchId) && !this.scoponeMatches.ContainsMatch(e.MatchId))
       {
 
         Ixlarix.CommunicationLayer.ISession session = this.channel.GetSessionById(e.MatchId);
@@ -457,9 +457,11 @@ namespace Ixlarix.GameManagement.Server
 
     public override Guid CreateMatch(string matchName, MatchType matchType, MatchSetType matchSetType, bool allowObservers, GameIdType gameId)
     {
-      Guid sessionId = this.channel.CreateSession(matchName);
+      Guid sessionId = this.channel.CreateSession(matchName,
+        this.messageFactory.FormatMatchMetadata(matchType, matchSetType, allowObservers, -1, 0, 0, 120, 120, 120, 120, 0, gameId));
 
-      MatchEventArgs matchEventArgs = new MatchEventArgs(sessionId, matchName);
+      MatchEventArgs matchEventArgs = new MatchEventArgs(sessionId, matchName, matchType, matchSetType, allowObservers, -1);
+      matchEventArgs.GameId = gameId;
 
       this.OnMatchCreated(matchEventArgs);
 
@@ -494,11 +496,13 @@ namespace Ixlarix.GameManagement.Server
     {
       IMatch match = matches.GetMatchById(matchId);
 
+      // The session's destroyed event lets OnMatchDestroyed find the match and destroy it, so the
+      // session goes first.
+      this.channel.DestroySession(matchId);
+
       this.matches.RemoveMatch(matchId);
       this.tressetteMatches.RemoveMatch(matchId);
       this.scoponeMatches.RemoveMatch(matchId);
-
-      this.channel.DestroySession(matchId);
     }
 
     public override IPlayer GetPlayerById(Guid playerId)
