@@ -369,7 +369,7 @@ Public Class TorneoTurnoClassifica
                     Aclass.m_UserID = Apart.AssociatoID
                     Aclass.m_TorneoNome = Torneo.Descrizione
                     Aclass.m_TorneoStartData = Torneo.TorneoInizioData
-                    Aclass.AddNew()
+                    If Aclass.AddNew() <= 0 Then Return "Errore nell'importazione del torneo"
                 Else
                     ErrorReturn &= .Item("Partecipante1ID") & ","
                 End If
@@ -387,7 +387,7 @@ Public Class TorneoTurnoClassifica
                     Aclass.m_UserID = Apart.AssociatoID
                     Aclass.m_TorneoNome = Torneo.Descrizione
                     Aclass.m_TorneoStartData = Torneo.TorneoInizioData
-                    Aclass.AddNew()
+                    If Aclass.AddNew() <= 0 Then Return "Errore nell'importazione del torneo"
                 Else
                     ErrorReturn &= .Item("Partecipante2ID") & ","
                 End If
@@ -450,6 +450,10 @@ Public Class TorneoTurnoClassifica
                 DT.DefaultView.Sort = "Punteggio Desc,Risultato Desc"
             Catch ex As Exception
             End Try
+        Next
+        ' Positions follow the sorted standings, not the username order of the rows.
+        For i = 0 To DT.DefaultView.Count - 1
+            DT.DefaultView(i).Item("Posizione") = i + 1
         Next
 
         Return DT

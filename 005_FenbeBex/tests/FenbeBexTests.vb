@@ -187,6 +187,11 @@ Public Class FenbeBexTests
         Dim names(3) As String
         Dim torneoID As Integer = NewTournament(names)
         PlayMatch(torneoID, 130, 100)
+        ' The winners' names sort after the losers': the positions follow the score.
+        For i As Integer = 0 To 1
+            Execute("Update aspnet_users set UserName = ?p0 where UserName = ?p1", "zz" & names(i), names(i))
+            names(i) = "zz" & names(i)
+        Next
 
         Assert.Equal("Torneo importato correttamente", TorneoTurnoClassifica.ArchiviaTorneo(torneoID))
         Dim dt As DataTable = TorneoTurnoClassifica.GetClassificaTurni("TorneoID=" & torneoID)
@@ -196,6 +201,7 @@ Public Class FenbeBexTests
         Assert.Equal(12, first("Punteggio"))
         Assert.Equal(30, first("Risultato"))
         Assert.Equal(1, first("Turni"))
+        Assert.Equal(New String() {"1", "2", "3", "4"}, dt.DefaultView.Cast(Of DataRowView)().Select(Function(r) CStr(r("Posizione"))))
     End Sub
 
     <Fact>
