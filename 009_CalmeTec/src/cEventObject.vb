@@ -235,6 +235,7 @@ Public Class cEventObject
         Dim sOldSource As String
 
         eventLog.Log = Log
+        eventLog.MachineName = MachineName
         sOldSource = ""
 
         lst.Items.Clear()
@@ -246,7 +247,7 @@ Public Class cEventObject
 			If (UCase(sOldSource) <> UCase(sLog.Source)) Then
 
 				'pes la propriet Source non sempre coincide con il proprio nome. Controlla se pu essere aperto tramite il proprio nome
-				If (EventLog.SourceExists(sLog.Source) = True) Then
+				If (EventLog.SourceExists(sLog.Source, MachineName) = True) Then
 
 					' Updated only when the source exists, so a source that cannot be opened is
 					' checked again on every entry.

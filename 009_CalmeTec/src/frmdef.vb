@@ -25,9 +25,9 @@ Public Class FrmDef
             Case 4
                 Me.Text = "Seleziona applicazione"
                 cmdApri.Text = "Esporta"
-                ' Slashes from the current date and time are swapped for dots, so they do not
-                ' become folder separators in the path.
-                txtFileName.Text = Application.StartupPath & "\LogEvent" & Replace(Now, "/", ".") & ".txt"
+                ' Slashes and colons from the current date and time are swapped for dots, so they
+                ' do not become folder separators or a drive mark in the path.
+                txtFileName.Text = Application.StartupPath & "\LogEvent" & Replace(Replace(Now, "/", "."), ":", ".") & ".txt"
                 ' The designer places the destination group at Top 256, below the visible client
                 ' area. Mode 4 adds 60 pixels, moves the group to the top and pushes the other
                 ' top-level controls down by 60.
@@ -42,7 +42,7 @@ Public Class FrmDef
             Case 5
                 Me.Text = "Seleziona Contenitore"
                 cmdApri.Text = "Esporta"
-                txtFileName.Text = Application.StartupPath & "\LogEvent" & Replace(Now, "/", ".") & ".txt"
+                txtFileName.Text = Application.StartupPath & "\LogEvent" & Replace(Replace(Now, "/", "."), ":", ".") & ".txt"
                 Me.Height = Me.Height - 60
                 GrpDestinazione.Visible = True
                 GrpDestinazione.Top = 5

@@ -62,6 +62,12 @@ Public Class EventLogViewerTests
         Assert.EndsWith("   " & Environment.MachineName & "   Avvio   ", lines(1))
         Viewer("Server").ExportLog(target, True)
         Assert.Equal(4, File.ReadAllLines(target).Length)
+        ' The export dialog names its file by the date and time, with no colon of the clock.
+        Using dlg As New FrmDef()
+            dlg.IdOp = IdOperation.ExportApplication
+            dlg.Show()
+            Assert.DoesNotContain(":", dlg.txtFileName.Text)
+        End Using
     End Sub
 
     <Fact>
