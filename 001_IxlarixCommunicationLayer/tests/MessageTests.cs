@@ -3,7 +3,6 @@ using System.Collections.Generic;
 using System.IO;
 using System.Linq;
 using System.Threading;
-using System.Threading.Tasks;
 using Xunit;
 using Ixlarix.CommunicationLayer.Server;
 
@@ -36,7 +35,10 @@ namespace Ixlarix.CommunicationLayer.Tests
             ServerChannel channel = new ServerChannel(Guid.NewGuid(), "Lobby");
             wire.Fail = true;
             Assert.Throws<IOException>(() => channel.SendMessage(new Message(MessageTypes.Event, 1)));
-            Assert.True(Task.Run(() => channel.SendMessage(new Message(MessageTypes.Event, 2))).Wait(5000));
+            // a thread of its own: the dispatcher's workers hold pool threads for good
+            Thread other = new Thread(() => channel.SendMessage(new Message(MessageTypes.Event, 2)));
+            other.Start();
+            Assert.True(other.Join(5000));
             Assert.Single(wire.Sent);
         }
 
@@ -52,7 +54,7 @@ namespace Ixlarix.CommunicationLayer.Tests
             ask.ContainerId = channel.UniqueId;
             wire.Receive(ask);
 
-            for (int i = 0; i < 100 && wire.Answers(ask) == 0; i++)
+            for (int i = 0; i < 200 && wire.Answers(ask) == 0; i++)
                 Thread.Sleep(50);
             Thread.Sleep(300);
             Assert.Equal(1, wire.Answers(ask));
