@@ -557,15 +557,26 @@ static class Program
     }
 
     // The directory's list is live: the dispatch thread adds a user who logs in meanwhile, so it
-    // is copied under the lock its writers take.
+    // is copied under the lock its writers take. GetPlayers itself walks the live user list with
+    // no lock, and a connect event that comes in meanwhile (this user's own among them) breaks
+    // the walk: then it is walked again.
     static IPlayer[] Online()
     {
-        PlayersCollection players = container.GetPlayers();
-        lock (players.SyncRoot)
+        for (int tries = 1; ; tries++)
         {
-            IPlayer[] online = new IPlayer[players.Count];
-            players.GetPlayers().CopyTo(online, 0);
-            return online;
+            try
+            {
+                PlayersCollection players = container.GetPlayers();
+                lock (players.SyncRoot)
+                {
+                    IPlayer[] online = new IPlayer[players.Count];
+                    players.GetPlayers().CopyTo(online, 0);
+                    return online;
+                }
+            }
+            catch (InvalidOperationException) when (tries < 3)
+            {
+            }
         }
     }
 
