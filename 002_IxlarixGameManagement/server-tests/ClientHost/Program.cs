@@ -557,26 +557,15 @@ static class Program
     }
 
     // The directory's list is live: the dispatch thread adds a user who logs in meanwhile, so it
-    // is copied under the lock its writers take. GetPlayers itself walks the live user list with
-    // no lock, and a connect event that comes in meanwhile (this user's own among them) breaks
-    // the walk: then it is walked again.
+    // is copied under the lock its writers take.
     static IPlayer[] Online()
     {
-        for (int tries = 1; ; tries++)
+        PlayersCollection players = container.GetPlayers();
+        lock (players.SyncRoot)
         {
-            try
-            {
-                PlayersCollection players = container.GetPlayers();
-                lock (players.SyncRoot)
-                {
-                    IPlayer[] online = new IPlayer[players.Count];
-                    players.GetPlayers().CopyTo(online, 0);
-                    return online;
-                }
-            }
-            catch (InvalidOperationException) when (tries < 3)
-            {
-            }
+            IPlayer[] online = new IPlayer[players.Count];
+            players.GetPlayers().CopyTo(online, 0);
+            return online;
         }
     }
 

@@ -397,6 +397,8 @@ namespace Ixlarix.GameManagement.Client
             // data set on earlier player objects.
             Ixlarix.GameManagement.Types.PlayersDirectory.ClearPlayers();
             CommunicationLayer.UserCollection users = channelContainer.GetUsers();
+            // The user list is live: a connect event adds to it meanwhile, under this lock.
+            lock (users.SyncRoot)
             foreach (CommunicationLayer.IUser us in users)
             {
                 ClientPlayer matchPlayer = new ClientPlayer((CommunicationLayer.Client.ClientUser)us);
